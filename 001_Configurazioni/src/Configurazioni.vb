@@ -360,6 +360,11 @@ Public Class Enums
         RicercaDestra = 2
         RicercaSotto = 3
         RicercaSeparata = 4
+        CurrentRecord = 5
+        CurrentRecordMulti = 6
+        CurrentRecordStorico = 7
+        SearchPanel = 8
+        SearchPanelStorico = 9
         ModificaRapida = 99
     End Enum
 

@@ -224,7 +224,7 @@ Public Class ConfigurazioniSoftware
         ' Builds the view in three stages. Exact filters become a DataView RowFilter expression.
         ' Partial filters are checked in code and stored in the IsGood column. Grid-combo filters
         ' are then checked against each record's own table file.
-        Dim strFiltri As New Text.StringBuilder
+        Dim strFiltri As New System.Text.StringBuilder
         For Each strCampo In collFiltri_Esatti.Keys
             ' A key starting with "@#@" names a Boolean column. A value of "N" negates it, so
             ' "@#@Sala" with "N" adds "NOT [Sala]".
@@ -350,7 +350,7 @@ Public Class ConfigurazioniSoftware
     Public Function GetSoftwareRequestsPage(GestioneLicenza As Licenza, RequestType As RequestTypeEnum) As String
         ' Builds the query string by hand. Only "&" is escaped, and only in company, name and
         ' address fields; other values go in as they are.
-        Dim strParametriPagina As New Text.StringBuilder
+        Dim strParametriPagina As New System.Text.StringBuilder
         strParametriPagina.Append("http://shop.catalogsoftware.example?")
         '
         With Me.CurrentUser
@@ -550,11 +550,11 @@ Public Class ConfigurazioniSoftware
                                                 Dim strIntero As String = String.Empty
                                                 Dim strDecimali As String = String.Empty
                                                 If strImporto.Contains(",") Then
-                                                    strIntero = strImporto.Split(CChar(",")).Item(0).Trim
-                                                    strDecimali = strImporto.Split(CChar(",")).Item(1).Trim
+                                                    strIntero = strImporto.Split(CChar(","))(0).Trim
+                                                    strDecimali = strImporto.Split(CChar(","))(1).Trim
                                                 ElseIf strImporto.Contains(".") Then
-                                                    strIntero = strImporto.Split(CChar(".")).Item(0)
-                                                    strDecimali = strImporto.Split(CChar(".")).Item(1)
+                                                    strIntero = strImporto.Split(CChar("."))(0)
+                                                    strDecimali = strImporto.Split(CChar("."))(1)
                                                 ElseIf strImporto.Length > 0 Then
                                                     strIntero = strImporto
                                                 End If
@@ -630,11 +630,11 @@ Public Class ConfigurazioniSoftware
                                     Dim strIntero As String = String.Empty
                                     Dim strDecimali As String = String.Empty
                                     If strValore.Contains(",") Then
-                                        strIntero = strValore.Split(CChar(",")).Item(0).Trim
-                                        strDecimali = strValore.Split(CChar(",")).Item(1).Trim
+                                        strIntero = strValore.Split(CChar(","))(0).Trim
+                                        strDecimali = strValore.Split(CChar(","))(1).Trim
                                     ElseIf strValore.Contains(".") Then
-                                        strIntero = strValore.Split(CChar(".")).Item(0)
-                                        strDecimali = strValore.Split(CChar(".")).Item(1)
+                                        strIntero = strValore.Split(CChar("."))(0)
+                                        strDecimali = strValore.Split(CChar("."))(1)
                                     ElseIf strValore.Length > 0 Then
                                         strIntero = strValore
                                     End If

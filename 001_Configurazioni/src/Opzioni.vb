@@ -319,6 +319,11 @@ Public Class Opzioni
       End Set
    End Property
 
+   ''' <summary>
+   ''' The customer code sent with the archives to support.
+   ''' </summary>
+   Public Property ClientID As String = String.Empty
+
    Private _MonitorSettings As String = String.Empty
    Public Property MonitorSettings() As String
       Get

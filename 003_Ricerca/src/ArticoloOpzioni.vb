@@ -138,7 +138,7 @@ Partial Public Class ArticoloOpzioni
         With gridExportCampi_colNome
             .IndiceDescrizione = 24
             .DataField = "Descrizione"
-            .Allineamento = Configurazioni.MyDataGridTextColumn.valAllineamento.Left
+            .Allineamento = Configurazioni.MyDataGridTextColumn.valAllineamento.Sinistra
             .Locked = True
             .Width = CInt(Configurazioni.MyUiScale.ActiveMonitor.Bounds.Width * 0.3)
         End With

@@ -1154,7 +1154,7 @@ Public Class Parametri
         With gridWebCampi_colNome
             .IndiceDescrizione = 24
             .DataField = "Descrizione"
-            .Allineamento = MyDataGridTextColumn.valAllineamento.Left
+            .Allineamento = MyDataGridTextColumn.valAllineamento.Sinistra
             .Locked = True
             .Width = Configurazioni.MyUiScale.ActiveMonitor.Bounds.Width * 0.3
         End With

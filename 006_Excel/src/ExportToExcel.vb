@@ -16,6 +16,10 @@ Partial Public Class ExportToExcel
     Public Property FieldElaborazione As String = String.Empty
     Public Property GridToExport As Configurazioni.MyDataGrid
     Public Property GridToExport_New As Configurazioni.MyDataGrid_New
+    ''' <summary>
+    ''' Folder of the photo thumbnails, with the closing backslash.
+    ''' </summary>
+    Public Property ImagePathDefault As String = String.Empty
 #End Region
 #Region " Dati Funzionali "
     Private ReadOnly Workbook As IWorkbook = Factory.GetWorkbook
@@ -36,6 +40,42 @@ Partial Public Class ExportToExcel
     Private ColImageWidth As Integer
 #End Region
 
+    ''' <summary>
+    ''' Writes the rows of GridToExport_New under the headers of its visible columns and returns
+    ''' the workbook. An image column gets the row's photo: the thumbnail in ImagePathDefault named
+    ''' by the field without "_Image" (Foto_Image2 shows Foto2), apostrophes removed. A sheet holds
+    ''' 65536 rows, as in .xls; the next row starts a new sheet with its headers.
+    ''' </summary>
+    Public Function Esporta() As IWorkbook
+        RaiseEvent IniziaElaborazione(GridToExport_New.Rows.Count)
+        NuovoFoglio()
+        For Each Riga As Telerik.WinControls.UI.GridViewRowInfo In GridToExport_New.Rows
+            If nRiga > 65535 Then NuovoFoglio()
+            nColonna = 0
+            For Each col As Telerik.WinControls.UI.GridViewDataColumn In GridToExport_New.Columns
+                If col.IsVisible AndAlso col.FieldName.Length > 0 Then
+                    FormatText_New(col, Riga.Cells(col.FieldName))
+                    Dim Immagine As String = String.Empty
+                    If TypeOf col Is Telerik.WinControls.UI.GridViewImageColumn Then Immagine = ImagePathDefault & Convert.ToString(Riga.Cells(col.FieldName.Replace("_Image", String.Empty)).Value).Replace("'", String.Empty)
+                    If FunzioniFiles.File.TestaEsistenza(Immagine) Then
+                        Dim myImage As New FunzioniComuni.ImageClass(Immagine, DimensioneImmagine, Nothing)
+                        Worksheet.Shapes.AddPicture(Immagine, Worksheet.WindowInfo.ColumnToPoints(nColonna), Worksheet.WindowInfo.RowToPoints(nRiga), myImage.Width, myImage.Height)
+                        If Not FotoRowsList.Contains(nRiga) Then FotoRowsList.Add(nRiga)
+                        ' FormattaFoglio takes the photos to be in columns 0 and 1. A column
+                        ' character is 5.25 points wide.
+                        If nColonna = 1 Then HasFoto2 = True
+                        ColImageWidth = Math.Max(ColImageWidth, CInt(myImage.Width / 5.25) + 1)
+                    End If
+                    nColonna = nColonna + 1
+                End If
+            Next
+            nRiga = nRiga + 1
+            RaiseEvent ContinuaElaborazione(If(FieldElaborazione.Length > 0, Convert.ToString(Riga.Cells(FieldElaborazione).Value), (Riga.Index + 1).ToString & " / " & GridToExport_New.Rows.Count.ToString))
+        Next
+        FormattaFoglio()
+        RaiseEvent ElaborazioneTerminata()
+        Return Workbook
+    End Function
     ''' <summary>
     ''' Before moving on, the current sheet is finalised. Sheets already in the workbook are reused
     ''' in order before new ones are added, and sheets are named "1", "2", ….
@@ -99,6 +139,22 @@ Partial Public Class ExportToExcel
             With Worksheet
                 ExcelFunctions.FormatCell(.Cells(nRiga, nColonna), ExcelEnum.tFormat.Format_Text)
                 .Cells(nRiga, nColonna).Value = GridColumn.HeaderText
+                Call ExcelFunctions.FormatCell(.Cells(nRiga, nColonna), ExcelEnum.tFormat.AlineamentoOrizzontale_Centrato)
+                Call ExcelFunctions.FormatCell(.Cells(nRiga, nColonna), ExcelEnum.tFormat.Format_BordatoGrigio)
+                Call ExcelFunctions.FormatCell(.Cells(nRiga, nColonna), ExcelEnum.tFormat.Font_Bold)
+                nColonna = nColonna + 1
+            End With
+        End If
+    End Sub
+    ''' <summary>
+    ''' As IntestaColonna_New for the C1 grid: columns hidden in the first split and columns with
+    ''' an empty DataField get no header.
+    ''' </summary>
+    Private Sub IntestaColonna(ByVal GridColumn As C1.Win.C1TrueDBGrid.C1DataColumn)
+        If GridToExport.Splits(0).DisplayColumns(GridColumn).Visible AndAlso GridColumn.DataField.Length > 0 Then
+            With Worksheet
+                ExcelFunctions.FormatCell(.Cells(nRiga, nColonna), ExcelEnum.tFormat.Format_Text)
+                .Cells(nRiga, nColonna).Value = GridColumn.Caption
                 Call ExcelFunctions.FormatCell(.Cells(nRiga, nColonna), ExcelEnum.tFormat.AlineamentoOrizzontale_Centrato)
                 Call ExcelFunctions.FormatCell(.Cells(nRiga, nColonna), ExcelEnum.tFormat.Format_BordatoGrigio)
                 Call ExcelFunctions.FormatCell(.Cells(nRiga, nColonna), ExcelEnum.tFormat.Font_Bold)

@@ -193,14 +193,14 @@ Public Class Backup
         With gridCopie_colUltimaModifica
             .IndiceDescrizione = 82
             .DataField = "UltimaModifica"
-            .Allineamento = Configurazioni.MyDataGridTextColumn.valAllineamento.Center
+            .Allineamento = Configurazioni.MyDataGridTextColumn.valAllineamento.Centro
             .Locked = True
         End With
 
         With gridCopie_colUltimoSalvataggio
             .IndiceDescrizione = 83
             .DataField = "UltimoSalvataggio"
-            .Allineamento = Configurazioni.MyDataGridTextColumn.valAllineamento.Center
+            .Allineamento = Configurazioni.MyDataGridTextColumn.valAllineamento.Centro
             .Locked = True
         End With
 

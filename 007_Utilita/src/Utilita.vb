@@ -287,7 +287,7 @@ Partial Public Class Utilita
 
         SfogliaID.Description = "Seleziona la cartella contenente i files Excel"
         SfogliaID.SelectedPath = System.IO.Directory.GetDirectoryRoot(ConfigurazioniSoftware.PercorsoFilesDB)
-        If (SfogliaID.ShowDialog = Windows.Forms.DialogResult.OK) Then sPercorsoFiles = SfogliaID.SelectedPath & DirectorySeparatorChar
+        If (SfogliaID.ShowDialog = Windows.Forms.DialogResult.OK) Then sPercorsoFiles = SfogliaID.SelectedPath & Path.DirectorySeparatorChar
         SfogliaID = Nothing
         If sPercorsoFiles.Length = 0 Then Exit Sub
 
