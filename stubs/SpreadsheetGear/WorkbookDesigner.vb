@@ -6,9 +6,10 @@ Namespace SpreadsheetGear.Windows.Forms
     Public Class WorkbookDesigner
         Inherits Form
 
+        ' The grid keeps its own font: the window's font is the program's, set from outside.
         Private ReadOnly Griglia As New DataGridView With {.Dock = DockStyle.Fill, .VirtualMode = True, .ReadOnly = True,
             .AllowUserToAddRows = False, .AllowUserToDeleteRows = False, .AllowUserToResizeRows = False, .RowHeadersWidth = 60,
-            .BackgroundColor = Color.White, .SelectionMode = DataGridViewSelectionMode.CellSelect}
+            .BackgroundColor = Color.White, .SelectionMode = DataGridViewSelectionMode.CellSelect, .Font = New Font(FontFamily.GenericSansSerif, 9)}
         Private ReadOnly Strumenti As New ToolStrip With {.Dock = DockStyle.Top, .GripStyle = ToolStripGripStyle.Hidden}
         Private ReadOnly btnSalva As New ToolStripButton("Save as Excel workbook (.xlsx)...")
         Private ReadOnly cmbFogli As New ToolStripComboBox With {.DropDownStyle = ComboBoxStyle.DropDownList}

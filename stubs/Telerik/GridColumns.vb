@@ -29,7 +29,7 @@ Namespace Telerik.WinControls.UI
             End Set
         End Property
 
-        ''' <summary>The bound field: DataPropertyName and name of the DataGridView column.</summary>
+        ''' <summary>The bound field: DataPropertyName of the DataGridView column.</summary>
         Public Property FieldName As String
             Get
                 Return _fieldName
@@ -37,7 +37,6 @@ Namespace Telerik.WinControls.UI
             Set(value As String)
                 _fieldName = If(value, String.Empty)
                 GridColumn.DataPropertyName = _fieldName
-                GridColumn.Name = _fieldName
             End Set
         End Property
 

@@ -34,7 +34,6 @@ Namespace Telerik.WinControls.UI
             With _footer
                 .Dock = DockStyle.Bottom
                 .AutoSize = False
-                .Height = 20
                 .TextAlign = ContentAlignment.MiddleRight
                 .Visible = False
             End With
@@ -282,6 +281,9 @@ Namespace Telerik.WinControls.UI
             Dim args As New GridViewCollectionChangingEventArgs(If(sameField, "Direction", col.FieldName))
             RaiseEvent SortChanging(Me, args)
             If args.Cancel Then Return
+            ' The handler may have changed or replaced the view.
+            view = TryCast(BoundList(), DataView)
+            If view Is Nothing OrElse Not view.Table.Columns.Contains(col.FieldName) Then Return
             view.Sort = "[" & col.FieldName & "]" & If(descending, " DESC", "")
             UpdateSortGlyphs()
         End Sub
@@ -327,6 +329,7 @@ Namespace Telerik.WinControls.UI
                 parts.Add(text)
             Next
             _footer.Text = String.Join("     ", parts)
+            _footer.Height = Font.Height + 6
             _footer.Visible = True
         End Sub
 
