@@ -35,6 +35,39 @@ Public Class Ambiente
     End Function
 
     ''' <summary>
+    ''' Writes records 1 to Quante into LIBRI's chunk files through Archivi: Titolo "Libro n",
+    ''' Autore "Autore n mod 3", Prezzo n, Letto for even n.
+    ''' </summary>
+    Public Sub AggiungiSchede(Config As ConfigurazioniSoftware, Quante As Integer)
+        Dim GestioneArchivi As New Archivi With {.ConfigurazioniSoftware = Config}
+        GestioneArchivi.GeneraArchivioCompleto("LIBRI")
+        For Codice As Integer = 1 To Quante
+            Dim Indice As Integer = CInt(Math.Ceiling(Codice / Config.RecordMAX))
+            If Not GestioneArchivi.Gestione_List.ContainsKey(Indice) Then GestioneArchivi.Gestione_List.Add(Indice, GestioneArchivi.Gestione_List(0).Clone)
+            Dim Riga As DataRow = GestioneArchivi.Gestione_List(Indice).NewRow
+            Riga("Codice") = Codice
+            Riga("C1") = "Libro " & Codice
+            Riga("C2") = "Autore " & (Codice Mod 3)
+            Riga("C5") = Codice
+            Riga("C7") = (Codice Mod 2 = 0)
+            GestioneArchivi.Gestione_List(Indice).Rows.Add(Riga)
+        Next
+        For Each Blocco As DataTable In GestioneArchivi.Gestione_List.Values.Where(Function(t) t.Rows.Count > 0)
+            GestioneArchivi.SaveTable("LIBRI", Blocco)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' The main window with LIBRI loaded, as choosing it in Collezione does.
+    ''' </summary>
+    Public Function FinestraConCatalogo(Config As ConfigurazioniSoftware) As Avvio.FormPrincipale
+        Dim Finestra As New Avvio.FormPrincipale With {.ConfigurazioniSoftware = Config, .Size = New Size(1200, 800)}
+        Finestra.CreateControl()
+        Finestra.CaricaCatalogo("LIBRI")
+        Return Finestra
+    End Function
+
+    ''' <summary>
     ''' Closes each message box as it shows, keeping its text.
     ''' </summary>
     Private Sub Risponditore_Tick(sender As Object, e As EventArgs) Handles Risponditore.Tick
