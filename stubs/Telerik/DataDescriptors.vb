@@ -58,16 +58,19 @@ Namespace Telerik.WinControls.Data
         End Function
     End Class
 
-    Public Class SortDescriptorCollection
-        Inherits System.Collections.ObjectModel.Collection(Of SortDescriptor)
+    ''' <summary>
+    ''' A descriptor list that tells its grid when it changes.
+    ''' </summary>
+    Public Class DescriptorCollection(Of T)
+        Inherits System.Collections.ObjectModel.Collection(Of T)
 
         Friend Event Changed As EventHandler
 
-        Protected Overrides Sub InsertItem(index As Integer, item As SortDescriptor)
+        Protected Overrides Sub InsertItem(index As Integer, item As T)
             MyBase.InsertItem(index, item)
             RaiseEvent Changed(Me, EventArgs.Empty)
         End Sub
-        Protected Overrides Sub SetItem(index As Integer, item As SortDescriptor)
+        Protected Overrides Sub SetItem(index As Integer, item As T)
             MyBase.SetItem(index, item)
             RaiseEvent Changed(Me, EventArgs.Empty)
         End Sub
@@ -81,27 +84,12 @@ Namespace Telerik.WinControls.Data
         End Sub
     End Class
 
+    Public Class SortDescriptorCollection
+        Inherits DescriptorCollection(Of SortDescriptor)
+    End Class
+
     Public Class FilterDescriptorCollection
-        Inherits System.Collections.ObjectModel.Collection(Of FilterDescriptor)
-
-        Friend Event Changed As EventHandler
-
-        Protected Overrides Sub InsertItem(index As Integer, item As FilterDescriptor)
-            MyBase.InsertItem(index, item)
-            RaiseEvent Changed(Me, EventArgs.Empty)
-        End Sub
-        Protected Overrides Sub SetItem(index As Integer, item As FilterDescriptor)
-            MyBase.SetItem(index, item)
-            RaiseEvent Changed(Me, EventArgs.Empty)
-        End Sub
-        Protected Overrides Sub RemoveItem(index As Integer)
-            MyBase.RemoveItem(index)
-            RaiseEvent Changed(Me, EventArgs.Empty)
-        End Sub
-        Protected Overrides Sub ClearItems()
-            MyBase.ClearItems()
-            RaiseEvent Changed(Me, EventArgs.Empty)
-        End Sub
+        Inherits DescriptorCollection(Of FilterDescriptor)
     End Class
 
 End Namespace
