@@ -73,7 +73,8 @@ Public Class Ambiente
     Private Sub Risponditore_Tick(sender As Object, e As EventArgs) Handles Risponditore.Tick
         For Each Finestra As Form In Application.OpenForms.Cast(Of Form).ToList
             If Finestra.GetType.Name.Contains("MessageBox") Then
-                Messaggi.Add(String.Join(" ", Finestra.Controls.Cast(Of Control).Select(Function(c) c.Text)) & " " & Finestra.Text)
+                ' The box draws its message itself: its text is in the form's own string fields.
+                Messaggi.Add(String.Join(" ", Finestra.GetType.GetFields(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Where(Function(c) c.FieldType Is GetType(String)).Select(Function(c) c.GetValue(Finestra))) & " " & Finestra.Text)
                 Finestra.DialogResult = DialogResult.Yes
                 Finestra.Close()
             End If

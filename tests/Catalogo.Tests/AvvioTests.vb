@@ -30,7 +30,7 @@ Public Class AvvioTests
 
             Config = Amb.Avvia()
             Assert.Equal(ControlloTrialResult.Disabled, Config.CurrentUser.Trial.Validita)
-            Assert.Single(Amb.Messaggi)
+            Assert.Contains(Config.DescrizioniInLingua(127), Assert.Single(Amb.Messaggi))
             Using Finestra As Form = Avvio.Programma.ApriFinestra(Config, GestioneLicenza)
                 Assert.IsType(Of Registrazione.Registrazione)(Finestra)
             End Using
