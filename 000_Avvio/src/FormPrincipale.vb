@@ -64,6 +64,9 @@ Public Class FormPrincipale
         Me.Controls.Add(mnuPrincipale)
         ConfigurazioniSoftware.ConfigurazioneStandardOggetti(Me)
         mnuPrincipale.Dock = DockStyle.Top
+        ' The clock sits at the toolbar's right end, clear of the buttons, as in the other forms.
+        tlbStandard.ToolTip.Left = tlbStandard.Width - tlbStandard.ToolTip.Width
+        tlbStandard.ToolTip.Anchor = AnchorStyles.Top Or AnchorStyles.Right
     End Sub
 
     ''' <summary>
@@ -130,7 +133,7 @@ Public Class FormPrincipale
             .CatalogoSelezionato = CatalogoSelezionato,
             .CatalogoStruttura = CatalogoStruttura,
             .collTitoli = Scheda.collTitoli,
-            .LayoutType = Enums.GestioneArchiviLayout.RicercaSinistra,
+            .LayoutType = Enums.GestioneArchiviLayout.CurrentRecordMulti,
             .frmChiamante = Scheda,
             .Dock = DockStyle.Left,
             .Width = CInt(Me.ClientSize.Width * 0.6)}
@@ -158,6 +161,8 @@ Public Class FormPrincipale
             .CatalogoSelezionato = CatalogoSelezionato,
             .CatalogoStruttura = CatalogoStruttura,
             .Collezione = CatalogoSelezionato.Codice,
+            .GestioneFoto = CatalogoSelezionato.HasFoto,
+            .collTabelle = New Specialized.StringCollection,
             .GestioneArchivi = GestioneArchivi,
             .frmChiamante = Scheda}
             frm.ShowDialog(Me)

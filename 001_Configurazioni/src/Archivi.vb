@@ -360,6 +360,7 @@ Public Class Archivi
     ''' </summary>
     Public Sub SaveTable(ByVal NomeArchivio As String, ByVal dt As DataTable)
         If dt Is Nothing Then Exit Sub
+        Call New Backup With {.ConfigurazioniSoftware = ConfigurazioniSoftware}.SaveLastModify(NomeArchivio)
 
         Dim Indice As Integer = GetIndiceTabella(dt)
         Dim Percorso As String = PercorsoArchivio(NomeArchivio)

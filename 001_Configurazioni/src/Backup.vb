@@ -150,7 +150,7 @@ Public Class Backup
                     Else
 
                         'è stato fatta una modifica dopo l'ultimo salvataggio
-                        If DateDiff(DateInterval.Day, CDate(X("UltimaModifica")), CDate(X("UltimoSalvataggio"))) = 0 Then Continue For
+                        If DateDiff(DateInterval.Day, CDate(X("UltimaModifica")), CDate(X("UltimoSalvataggio"))) >= 0 Then Continue For
 
                         HasSegnalazione = True
 

@@ -284,7 +284,7 @@ Public Class About
             .Top = Me.lblMail.Top + Me.lblMail.Height + 15 * MyGlobalScreen_Height_FattoreMoltiplicativo
             .Left = Me.lblSoftware.Left
             .Width = Me.lblSoftware.Width
-            .Height = .Height * 1.5
+            .Height = .Height * 1.5 * MyGlobalScreen_Height_FattoreMoltiplicativo
             'la seguente riga e' da commentare quando non usa il check degli aggiornamenti
             If FunzioniWeb.WebSiteIsAvailable Then
                 'la cosa è discutibile, visto che la versione php passa la chiave e permette di validare l'utenza,
@@ -309,7 +309,7 @@ Public Class About
             .Top = Me.txtUpdates_Check.Top + Me.txtUpdates_Check.Height + 5 * MyGlobalScreen_Height_FattoreMoltiplicativo
             .Left = Me.lblSoftware.Left
             .Width = Me.lblSoftware.Width
-            .Height = .Height * 1.5
+            .Height = .Height * 1.5 * MyGlobalScreen_Height_FattoreMoltiplicativo
             ' The list link starts hidden and is shown only for Italian users. Its click handler
             ' checks the language again.
             .Visible = False

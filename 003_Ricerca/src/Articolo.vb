@@ -653,10 +653,6 @@ Public Class Articolo
 
         Me.gridRicerca_NEW.DataSource = dvRicerca
 
-        If Me.GestioneArchivi.dtGestioneGlobale.Rows.Count = 1 Then
-            Me.Initialize()
-        End If
-
         Me.txtRecord.Text = Me.dvRicerca.Count.ToString.Trim
 
         Me.GoToRow(ItemID)
@@ -1354,7 +1350,7 @@ Public Class Articolo
                     For Each gridCol As GridViewDataColumn In Me.gridRicerca_NEW.Columns
                         ' All data columns are shown again, then the ones listed in
                         ' RicercaCampiNotVisible are hidden.
-                        If gridCol IsNot Me.gridRicerca_colID_New AndAlso gridCol IsNot Me.gridRicerca_colImage_NEW AndAlso gridCol IsNot Me.gridRicerca_colImage2_NEW AndAlso gridCol.FieldName.ToLower <> "foto_path" Then
+                        If gridCol IsNot Me.gridRicerca_colID_New AndAlso gridCol IsNot Me.gridRicerca_colImage_NEW AndAlso gridCol IsNot Me.gridRicerca_colImage2_NEW AndAlso Not gridCol.FieldName.ToLower.StartsWith("foto") Then
                             With gridCol
                                 .IsVisible = True
 

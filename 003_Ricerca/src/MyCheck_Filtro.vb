@@ -49,14 +49,14 @@ Public Class MyCheck_Filtro : Inherits Configurazioni.MyCheckBox
                     ObjTipoRicerca.SelectedIndex = -1
                     ObjTipoRicerca.SelectedIndex = 0
                 Else
-                    ObjTipoRicerca.ObjCombo.Enabled = False
+                    ObjCollegato.Enabled = False
                     ' The text box is optional for list filters but required under TESTO.
                     If ObjTipoRicerca.ObjTextBox IsNot Nothing Then
                         ObjTipoRicerca.ObjTextBox.Enabled = False
                         ObjTipoRicerca.ObjTextBox.Text = String.Empty
                     End If
                     ' Clear the selection so no value stays picked while the filter is off.
-                    ObjTipoRicerca.ObjCombo.SelectedIndex = -1
+                    ObjCollegato.SelectedIndex = -1
                     ObjTipoRicerca.Enabled = False
                 End If
 

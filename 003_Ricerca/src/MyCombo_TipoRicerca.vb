@@ -1,6 +1,6 @@
 ''' <summary>
-''' Shows the input for the chosen search mode: value 0 shows ObjCombo, and any other value shows
-''' ObjTextBox. A target left as Nothing is skipped.
+''' Shows the input for the chosen search mode: value 0 shows ObjCombo and enables ObjComboFree,
+''' and any other value shows ObjTextBox. A target left as Nothing is skipped.
 ''' </summary>
 Public Class MyCombo_TipoRicerca : Inherits Configurazioni.MyComboBox
 
@@ -51,6 +51,7 @@ Public Class MyCombo_TipoRicerca : Inherits Configurazioni.MyComboBox
                     ObjCombo.Visible = True
                     ObjCombo.Enabled = True
                 End If
+                If ObjComboFree IsNot Nothing Then ObjComboFree.Enabled = True
 
                 If ObjTextBox IsNot Nothing Then
                     ObjTextBox.Visible = False

@@ -1381,7 +1381,7 @@ Public Class Parametri
                                             ' date as month/day/year with a 24-hour time. A
                                             ' DataView expression expects that form between #
                                             ' signs, whatever the user's locale.
-                                            strTemp &= String.Format(Globalization.CultureInfo.InvariantCulture.DateTimeFormat, "[" & chk.DataField & "] >= #{0}#", currDateBox.Value)
+                                            strTemp &= String.Format(Globalization.CultureInfo.InvariantCulture.DateTimeFormat, "[" & chk.DataField & "] >= #{0}#", currDateBox.Value.Date)
                                             strTemp &= " AND "
                                         Case "DATA-A"
                                             strTemp &= String.Format(Globalization.CultureInfo.InvariantCulture.DateTimeFormat, "[" & chk.DataField & "] <= #{0}#", currDateBox.Value)
@@ -1426,9 +1426,6 @@ Public Class Parametri
         ' them.
         Dim dvArticoli As DataView = ConfigurazioniSoftware.GetFilters(CatalogoSelezionato.Codice, dtArticoli, collFiltri_Esatti, collFiltri_GridCombo, collFiltri_Parziali)
 
-        ' This is set before the empty-result checks, so it is True whenever OK was pressed, even
-        ' when the dialog then stays open.
-        bSeleziona = True
         If MascheraDaAprire = "EXPORT" Then
 
             Dim strSort As New System.Text.StringBuilder
@@ -1444,9 +1441,9 @@ Public Class Parametri
                 ' FormatException.
                 ConfigurazioniSoftware.CurrentOptions.ImmagineDimensionePerc = Integer.Parse(txtImmaginePerc.Text)
                 ConfigurazioniSoftware.CurrentOptions.HasImmagineDestra = chkImmagineDestra.Checked
-                ConfigurazioniSoftware.CurrentOptions.HasBlankFields = chkStampaBlank.Checked
-                ConfigurazioniSoftware.CurrentOptions.Save()
             End If
+            ConfigurazioniSoftware.CurrentOptions.HasBlankFields = chkStampaBlank.Checked
+            ConfigurazioniSoftware.CurrentOptions.Save()
 
             Dim currCatalogo As New Cataloghi
             currCatalogo.ConfigurazioniSoftware = ConfigurazioniSoftware
@@ -1512,6 +1509,7 @@ Public Class Parametri
                     Return
                 End If
 
+                bSeleziona = True
                 Me.Close()
             End If
         End If

@@ -269,11 +269,11 @@ Public Class clsExport
                                     ws.Cells(nRiga, nColonna).Value = dRowsCatalogo.Item(dcCatalogo.ToString).ToString
                                     ExcelFunctions.FormatCell(ws.Cells(nRiga, nColonna), Excel.ExcelEnum.tFormat.Wrap)
                                     nColonna -= 1
-                                End If
-                                'Immagine gia riportata, passo all'articolo successivo
-                                If NewRow() = True Then
-                                    nArticolo -= 1
-                                    Exit For
+                                    'Immagine gia riportata, passo all'articolo successivo
+                                    If NewRow() = True Then
+                                        nArticolo -= 1
+                                        Exit For
+                                    End If
                                 End If
                             ElseIf dcCatalogo.DataType Is GetType(DateTime) Then
                                 ' With HasBlankFields True the field is written whether or not it
@@ -292,11 +292,11 @@ Public Class clsExport
                                     End If
                                     ExcelFunctions.FormatCell(ws.Cells(nRiga, nColonna), Excel.ExcelEnum.tFormat.Wrap)
                                     nColonna -= 1
-                                End If
-                                'Immagine gia riportata, passo all'articolo successivo
-                                If NewRow() = True Then
-                                    nArticolo -= 1
-                                    Exit For
+                                    'Immagine gia riportata, passo all'articolo successivo
+                                    If NewRow() = True Then
+                                        nArticolo -= 1
+                                        Exit For
+                                    End If
                                 End If
                             ElseIf dcCatalogo.DataType Is GetType(Boolean) Then
                                 If ConfigurazioniSoftware.CurrentOptions.HasBlankFields = True OrElse (dRowsCatalogo.Item(dcCatalogo.ToString) IsNot DBNull.Value AndAlso CampiToExport.Contains(dcCatalogo.ToString) = True) Then
@@ -313,10 +313,10 @@ Public Class clsExport
                                     End If
                                     ExcelFunctions.FormatCell(ws.Cells(nRiga, nColonna), Excel.ExcelEnum.tFormat.Wrap)
                                     nColonna -= 1
-                                End If
-                                If NewRow() = True Then
-                                    nArticolo -= 1
-                                    Exit For
+                                    If NewRow() = True Then
+                                        nArticolo -= 1
+                                        Exit For
+                                    End If
                                 End If
                             End If
                         End If

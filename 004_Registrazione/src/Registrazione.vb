@@ -304,18 +304,21 @@ Partial Public Class Registrazione
         btnAnnulla.Image = ConfigurazioniSoftware.imlMenu.Images("ESCI")
         btnAnnulla.ImageAlign = ContentAlignment.TopCenter
         btnAnnulla.TextAlign = ContentAlignment.BottomCenter
+        btnAnnulla.TextImageRelation = TextImageRelation.Overlay
         Me.Controls.Add(btnAnnulla)
 
         btnInvia.IndiceDescrizione = 71
         btnInvia.Image = ConfigurazioniSoftware.imlMenu.Images("MAIL")
         btnInvia.ImageAlign = ContentAlignment.TopCenter
         btnInvia.TextAlign = ContentAlignment.BottomCenter
+        btnInvia.TextImageRelation = TextImageRelation.Overlay
         Me.Controls.Add(btnInvia)
 
         btnRegistra.IndiceDescrizione = 70
         btnRegistra.Image = ConfigurazioniSoftware.imlMenu.Images("REGISTRA")
         btnRegistra.ImageAlign = ContentAlignment.TopCenter
         btnRegistra.TextAlign = ContentAlignment.BottomCenter
+        btnRegistra.TextImageRelation = TextImageRelation.Overlay
         Me.Controls.Add(btnRegistra)
 
         ConfiguraOggetti()

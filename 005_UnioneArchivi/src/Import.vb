@@ -105,9 +105,11 @@ Public Class Import
         With tvwCampi
             .PosizioneRiga = lblCampi.PosizioneRiga + 1
             .PosizioneColonna = lblCampi.PosizioneColonna
+            .ImageList = ConfigurazioniSoftware.imlCheck
             panelChiavi.Controls.Add(tvwCampi)
         End With
 
+        tvwChiavi.ImageList = ConfigurazioniSoftware.imlCheck
         panelChiavi.Controls.Add(tvwChiavi)
 
         btnChiaveAggiungi.Image = ConfigurazioniSoftware.imlStandard.Images("AGGIUNGI")
@@ -240,7 +242,7 @@ Public Class Import
                     ' Only rows with a non-empty Tipo are fields. They are keyed "C" plus Codice,
                     ' and Dictionary.Add throws if two rows share a Codice.
                     If Row.Item("Tipo") IsNot DBNull.Value AndAlso Row.Item("Tipo").ToString.Trim.Length > 0 Then
-                        tvwCampi.Nodes.Add("C" & Row.Item("Codice").ToString.Trim, Row.Item("Descrizione").ToString.Trim)
+                        tvwCampi.Nodes.Add(New MyTreeViewNodeCheck With {.Name = "C" & Row.Item("Codice").ToString.Trim, .Text = Row.Item("Descrizione").ToString.Trim})
                         collStrutturaCampi.Add("C" & Row.Item("Codice").ToString.Trim, Row.Item("Tipo").ToString.Trim)
                     End If
                 Next
@@ -405,15 +407,14 @@ Public Class Import
                         Next
                     Next
                     dt_Principale.Rows.Add(row_principale)
-                    ' The related table file is matched by the suffix "_C" plus the old code,
-                    ' ignoring case. Only the first match is copied. It is renamed with the new
-                    ' code, so "X_C7.xml" with new code 1523 becomes "X_C1523.xml". File.Copy
-                    ' without overwrite throws if the target name already exists.
+                    ' The related table files are matched by the suffix "_C" plus the old code,
+                    ' ignoring case. Each is renamed with the new code, so "X_C7.xml" with new
+                    ' code 1523 becomes "X_C1523.xml". File.Copy without overwrite throws if the
+                    ' target name already exists.
                     For Each File_Tabelle As String In Directory.GetFiles(strArchivioSecondario & "Tabelle\")
                         Dim TableName As String = Path.GetFileName(File_Tabelle)
                         If TableName.ToUpper.EndsWith("_C" & row_secondario.Item("Codice").ToString.Trim & ".XML") Then
                             File.Copy(strArchivioSecondario & "Tabelle\" & TableName, strArchivioPrincipale & "Tabelle\" & TableName.Replace("_C" & row_secondario.Item("Codice").ToString.Trim, "_C" & row_principale.Item("Codice").ToString.Trim))
-                            Exit For
                         End If
                     Next
                     ' The per-record photo list is named by the record code, so it is copied under

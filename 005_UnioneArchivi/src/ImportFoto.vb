@@ -190,9 +190,9 @@ Public Class ImportFoto
 
     Private Sub cmbArchivioPrincipale_SelectedIndexChanged(sender As Object, e As EventArgs)
         Dim dtTable As List(Of Configurazioni.CampoClass) = Me.GestioneCatalogoStruttura.Load(Me.cmbArchivioPrincipale.SelectedValue.ToString())
-        ' The FOTO choice is offered only when the first row of dtArchivio has its Foto flag set;
-        ' -1 marks it because it is not a real field code.
-        If CBool(Me.GestioneCataloghi.dtArchivio.Rows(0)(NameOf(Configurazioni.ArchiviClass.Foto))) Then
+        ' The FOTO choice is offered only when the chosen catalogue has its Foto flag set; -1
+        ' marks it because it is not a real field code.
+        If Me.GestioneCataloghi.GetCatalogo(Me.cmbArchivioPrincipale.SelectedValue.ToString()).HasFoto Then
             dtTable.Add(New Configurazioni.CampoClass() With {.Codice = -1, .Descrizione = "FOTO"})
         End If
 

@@ -880,24 +880,24 @@ Public Class ImportFromXML
         For Each oDataRow As DataRow In MyDt.Rows
             oDataRow("Codice") = Indice
 
-            oArchivi.Gestione_List(IndiceTabella).ImportRow(oDataRow)
-
-            Indice += 1
-            ' Indice has already moved past the row just copied. With RecordMAX = 1000, the 1000th
-            ' row makes Indice 1001, and Ceiling(1.001) = 2 is greater than 1. So chunk 1 is saved
-            ' and chunk 2 begins.
+            ' With RecordMAX = 1000, the 1001st row gets Indice 1001, and Ceiling(1.001) = 2 is
+            ' greater than 1. So chunk 1 is saved and chunk 2 begins.
             If Math.Ceiling(Indice / ConfigurazioniSoftware.RecordMAX) > IndiceTabella Then
                 oArchivi.SaveTable(StrArchivio, oArchivi.Gestione_List(IndiceTabella))
                 IndiceTabella += 1
                 oArchivi.Gestione_List(IndiceTabella).Rows.Clear()
             End If
+
+            oArchivi.Gestione_List(IndiceTabella).ImportRow(oDataRow)
+
+            Indice += 1
         Next
         oArchivi.SaveTable(StrArchivio, oArchivi.Gestione_List(IndiceTabella))
 
         For Each StrFile In IO.Directory.GetFiles(Percorso)
             FirstFile = IO.Path.GetFileNameWithoutExtension(StrFile)
             If Mid(FirstFile, 1, 1).ToUpper = "A" Then
-                If LastFile.Length = 0 OrElse Long.Parse(Mid(FirstFile, 2)) >= IndiceTabella Then
+                If LastFile.Length = 0 OrElse Long.Parse(Mid(FirstFile, 2)) > IndiceTabella Then
                     IO.File.Delete(StrFile)
                 End If
             End If
@@ -992,16 +992,18 @@ Public Class ImportFromXML
                 DsXml.ReadXml(StrFile)
 
                 If DsXml.DataSetName.ToLower = "onixmessage" Then
-                    ' Each row of the feed's first table becomes one record.
-                    For Each row As DataRow In DsXml.Tables(0).Rows
+                    ' Each Product of the feed becomes one record.
+                    For Each row As DataRow In DsXml.Tables("Product").Rows
                         ' When Indice falls into a later chunk than dt, dt is saved and replaced
-                        ' by an empty table built from the schema file. With RecordMAX = 1000,
-                        ' Indice 1001 belongs to chunk 2.
+                        ' by an empty table built from the schema file, which takes that chunk's
+                        ' place in Gestione_List. With RecordMAX = 1000, Indice 1001 belongs to
+                        ' chunk 2.
                         If oArchivi.GetIndiceTabella(dt) <> Math.Ceiling(Indice / ConfigurazioniSoftware.RecordMAX) Then
                             oArchivi.SaveTable(StrArchivio, dt)
                             dt.Dispose()
                             dt = New DataTable
                             dt.ReadXmlSchema(Percorso & "SchemaImport.xsd")
+                            oArchivi.Gestione_List(CInt(Math.Ceiling(Indice / ConfigurazioniSoftware.RecordMAX))) = dt
                             GC.Collect()
                             GC.WaitForPendingFinalizers()
                         End If
@@ -1019,9 +1021,9 @@ Public Class ImportFromXML
                                             Dim Filtro As String = String.Empty
 
                                             ' Only the XML table named in the tag feeds this
-                                            ' column. A "#" part in the tag becomes the DataView
-                                            ' filter, for example ProductIDType = '15' for
-                                            ' idvalue.
+                                            ' column, and only its rows of this Product. A "#"
+                                            ' part in the tag is added to the DataView filter,
+                                            ' for example ProductIDType = '15' for idvalue.
                                             If StrCampoXml.Split("§")(0) = DataTab.TableName Then
                                                 StrCampoTabella = StrCampoXml.Split("§")(1)
                                                 If StrCampoTabella.Contains("#") Then
@@ -1031,7 +1033,7 @@ Public Class ImportFromXML
                                                     Filtro = String.Empty
                                                 End If
 
-                                                Dim dv As New DataView(DataTab, Filtro, String.Empty, DataViewRowState.CurrentRows)
+                                                Dim dv As New DataView(DataTab, String.Join(" AND ", {Filtro, If(DataTab.Columns.Contains("Product_Id"), "Product_Id = " & row("Product_Id").ToString, "")}.Where(Function(f) f.Length > 0)), String.Empty, DataViewRowState.CurrentRows)
 
                                                 For Each Col As DataColumn In DataTab.Columns
                                                     If Col.ColumnName = StrCampoTabella Then

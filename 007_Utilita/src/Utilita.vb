@@ -295,14 +295,14 @@ Partial Public Class Utilita
             sNomeFile = System.IO.Path.GetFileNameWithoutExtension(filename)
             sEstensione = System.IO.Path.GetExtension(filename).ToLower
             If (sEstensione = ".xls" OrElse sEstensione = ".xlsx") Then
-                Dim ConnessioneExcel As OleDb.OleDbConnection
+                Dim ConnessioneExcel As OleDbExcel.OleDbConnection
                 If (sEstensione = ".xlsx") Then
-                    ConnessioneExcel = New OleDb.OleDbConnection("Provider=Microsoft.ACE.OLEDB.12.0;Data Source='" & CStr(sPercorsoFiles & sNomeFile & sEstensione) & "'; Extended Properties=Excel 12.0;")
+                    ConnessioneExcel = New OleDbExcel.OleDbConnection("Provider=Microsoft.ACE.OLEDB.12.0;Data Source='" & CStr(sPercorsoFiles & sNomeFile & sEstensione) & "'; Extended Properties=Excel 12.0;")
                 Else
-                    ConnessioneExcel = New OleDb.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source='" & CStr(sPercorsoFiles & sNomeFile & sEstensione) & "'; Extended Properties=Excel 8.0;")
+                    ConnessioneExcel = New OleDbExcel.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source='" & CStr(sPercorsoFiles & sNomeFile & sEstensione) & "'; Extended Properties=Excel 8.0;")
                 End If
                 Try
-                    Dim FillDataAdapter As New OleDb.OleDbDataAdapter("select * from [Foglio1$]", ConnessioneExcel)
+                    Dim FillDataAdapter As New OleDbExcel.OleDbDataAdapter("select * from [Foglio1$]", ConnessioneExcel)
                     FillDataAdapter.TableMappings.Add("Table", "ImportTable")
                     Dim dataExcel As New DataSet
                     FillDataAdapter.Fill(dataExcel)

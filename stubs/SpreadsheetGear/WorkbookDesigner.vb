@@ -33,6 +33,7 @@ Namespace SpreadsheetGear.Windows.Forms
             AddHandler Griglia.CellValueNeeded, AddressOf Griglia_CellValueNeeded
             AddHandler Griglia.CellFormatting, AddressOf Griglia_CellFormatting
             AddHandler Griglia.CellPainting, AddressOf Griglia_CellPainting
+            AddHandler Griglia.Paint, AddressOf Griglia_Paint
         End Sub
 
         Protected Overrides Sub OnLoad(ByVal e As EventArgs)
@@ -92,26 +93,31 @@ Namespace SpreadsheetGear.Windows.Forms
             e.CellStyle.Alignment = CType((1 << Orizzontale) << (4 * Verticale), DataGridViewContentAlignment)
         End Sub
 
-        ''' <summary>Pictures are drawn over the cell they are anchored to, clipped to that cell.</summary>
+        ''' <summary>The row headers show the row numbers.</summary>
         Private Sub Griglia_CellPainting(ByVal sender As Object, ByVal e As DataGridViewCellPaintingEventArgs)
-            If e.RowIndex < 0 Then Return
-            If e.ColumnIndex < 0 Then
-                e.PaintBackground(e.CellBounds, False)
-                TextRenderer.DrawText(e.Graphics, (e.RowIndex + 1).ToString, Griglia.Font, e.CellBounds, Color.Black, TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter)
-                e.Handled = True
-                Return
-            End If
-            Dim Figure = Foglio.Shapes.List.Where(Function(s) s.Row = e.RowIndex AndAlso s.Column = e.ColumnIndex).ToList
-            If Figure.Count = 0 Then Return
-            e.Paint(e.ClipBounds, DataGridViewPaintParts.All)
+            If e.RowIndex < 0 OrElse e.ColumnIndex >= 0 Then Return
+            e.PaintBackground(e.CellBounds, False)
+            TextRenderer.DrawText(e.Graphics, (e.RowIndex + 1).ToString, Griglia.Font, e.CellBounds, Color.Black, TextFormatFlags.HorizontalCenter Or TextFormatFlags.VerticalCenter)
+            e.Handled = True
+        End Sub
+
+        ''' <summary>Pictures are drawn over the cells at their size on the sheet, from the corner of
+        ''' the cell they are anchored to, even when that cell is scrolled off.</summary>
+        Private Sub Griglia_Paint(ByVal sender As Object, ByVal e As PaintEventArgs)
+            Dim PrimaRiga As Integer = Griglia.Rows.GetFirstRow(DataGridViewElementStates.Displayed)
+            If Foglio Is Nothing OrElse Foglio.Shapes.Count = 0 OrElse PrimaRiga < 0 Then Return
+            Dim PrimaColonna As Integer = Enumerable.Range(0, Griglia.ColumnCount).FirstOrDefault(Function(c) Griglia.GetColumnDisplayRectangle(c, True).Width > 0)
+            Dim Origine As Point = Griglia.GetCellDisplayRectangle(PrimaColonna, PrimaRiga, False).Location
             Dim Stato = e.Graphics.Save
-            e.Graphics.SetClip(e.CellBounds)
-            For Each Shape In Figure
+            e.Graphics.SetClip(Rectangle.FromLTRB(Griglia.RowHeadersWidth, Griglia.ColumnHeadersHeight, Griglia.ClientSize.Width, Griglia.ClientSize.Height))
+            For Each Shape In Foglio.Shapes.List.Where(Function(s) s.Row < Griglia.RowCount AndAlso s.Column < Griglia.ColumnCount)
                 If Not Miniature.ContainsKey(Shape) Then Miniature(Shape) = Miniatura(Shape)
-                If Miniature(Shape) IsNot Nothing Then e.Graphics.DrawImage(Miniature(Shape), e.CellBounds.X + CInt(Shape.OffsetX / 0.75), e.CellBounds.Y + CInt(Shape.OffsetY / 0.75))
+                If Miniature(Shape) Is Nothing Then Continue For
+                Dim x As Integer = Origine.X + Math.Sign(Shape.Column - PrimaColonna) * Enumerable.Range(Math.Min(Shape.Column, PrimaColonna), Math.Abs(Shape.Column - PrimaColonna)).Sum(Function(c) Griglia.Columns(c).Width)
+                Dim y As Integer = Origine.Y + Math.Sign(Shape.Row - PrimaRiga) * Enumerable.Range(Math.Min(Shape.Row, PrimaRiga), Math.Abs(Shape.Row - PrimaRiga)).Sum(Function(r) Griglia.Rows(r).Height)
+                e.Graphics.DrawImage(Miniature(Shape), x + CInt(Shape.OffsetX / 0.75), y + CInt(Shape.OffsetY / 0.75))
             Next
             e.Graphics.Restore(Stato)
-            e.Handled = True
         End Sub
 
         ''' <summary>The picture at its size on the sheet, or Nothing when the file cannot be read.</summary>

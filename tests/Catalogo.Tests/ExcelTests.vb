@@ -1,0 +1,173 @@
+Imports System.Reflection
+Imports Configurazioni
+Imports NPOI.SS.UserModel
+Imports NPOI.XSSF.UserModel
+Imports Xunit
+
+Public Class ExcelTests
+
+    <Fact>
+    Public Sub ExcelDallaRicerca_SalvaIntestazioniEValoriDellaGriglia()
+        Using Amb As New Ambiente
+            Dim Config As ConfigurazioniSoftware = Amb.Avvia()
+            Amb.AggiungiSchede(Config, 4)
+            Using Finestra As Avvio.FormPrincipale = Amb.FinestraConCatalogo(Config)
+                Dim File As String = SalvaDalDesigner(Amb, "griglia.xlsx", Sub() Finestra.Ricerca.FunzioniToolbar("EXCEL"))
+
+                Dim Foglio As ISheet = Leggi(File).GetSheetAt(0)
+                Dim Intestazioni As List(Of String) = Enumerable.Range(0, Foglio.GetRow(0).LastCellNum).Select(Function(c) Testo(Foglio, 0, c)).ToList
+                Assert.Equal({"Titolo", "Autore", "Editore", "Genere", "Prezzo", "Data acquisto", "Letto"}, Intestazioni)
+                For i As Integer = 0 To Finestra.Ricerca.dvRicerca.Count - 1
+                    Dim Scheda As DataRowView = Finestra.Ricerca.dvRicerca(i)
+                    Assert.Equal(Scheda("C1").ToString, Testo(Foglio, i + 1, Intestazioni.IndexOf("Titolo")))
+                    Assert.Equal(CDbl(Scheda("C5")), Foglio.GetRow(i + 1).GetCell(Intestazioni.IndexOf("Prezzo")).NumericCellValue)
+                    Assert.Equal(If(CBool(Scheda("C7")), "X", "-"), Testo(Foglio, i + 1, Intestazioni.IndexOf("Letto")))
+                Next
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EsportaCollezione_SalvaTitoliValoriEFotoDiOgniScheda()
+        Using Amb As New Ambiente
+            Dim Config As ConfigurazioniSoftware = Amb.Avvia()
+            Amb.AggiungiSchede(Config, 3)
+            ' The collection keeps photos; records 1 and 2 have theirs in Dati\LIBRI\Foto\.
+            Dim Cataloghi As New Cataloghi With {.ConfigurazioniSoftware = Config}
+            Dim Catalogo As CatalogoClass = Cataloghi.GetCatalogo("LIBRI")
+            Catalogo.HasFoto = True
+            Cataloghi.Save(Catalogo)
+            Dim Archivio As New Archivi With {.ConfigurazioniSoftware = Config}
+            Archivio.GeneraArchivioCompleto("LIBRI")
+            IO.Directory.CreateDirectory(IO.Path.Combine(Amb.Cartella, "Dati", "LIBRI", "Foto"))
+            For Codice As Integer = 1 To 2
+                Using Immagine As New Bitmap(40, 30)
+                    Immagine.Save(IO.Path.Combine(Amb.Cartella, "Dati", "LIBRI", "Foto", Codice & ".png"), Imaging.ImageFormat.Png)
+                End Using
+                Archivio.Gestione_List(1).Rows.Find(Codice)("Foto") = Codice & ".png"
+            Next
+            Archivio.SaveTable("LIBRI", Archivio.Gestione_List(1))
+
+            Using Finestra As Avvio.FormPrincipale = Amb.FinestraConCatalogo(Config)
+                Dim File As String = SalvaDalDesigner(Amb, "collezione.xlsx", Sub() EsportaConOK(Finestra, Nothing))
+
+                Dim Foglio As XSSFSheet = CType(Leggi(File).GetSheetAt(0), XSSFSheet)
+                Dim Titoli As Dictionary(Of String, Integer) = RigheDelTitolo(Foglio, "Titolo")
+                Assert.Equal({"Libro 1", "Libro 2", "Libro 3"}, Titoli.Keys.OrderBy(Function(t) t))
+                Assert.Equal({"Autore 0", "Autore 1", "Autore 2"}, RigheDelTitolo(Foglio, "Autore").Keys.OrderBy(Function(t) t))
+                Assert.Equal({"1", "2", "3"}, RigheDelTitolo(Foglio, "Prezzo").Keys.OrderBy(Function(t) t))
+                Dim Foto = Foglio.GetDrawingPatriarch.GetShapes.OfType(Of XSSFPicture).ToList
+                Assert.Equal({Titoli("Libro 1"), Titoli("Libro 2")}, Foto.Select(Function(f) f.ClientAnchor.Row1).OrderBy(Function(r) r))
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EsportaCollezione_CampiSaltatiNonLascianoRigheVuote()
+        Using Amb As New Ambiente
+            Dim Config As ConfigurazioniSoftware = Amb.Avvia()
+            Amb.AggiungiSchede(Config, 2)
+            Using Finestra As Avvio.FormPrincipale = Amb.FinestraConCatalogo(Config)
+                ' Record 1 has no number, date or yes/no; blank fields are not printed.
+                Finestra.GestioneArchivi.dtGestioneGlobale.Rows.Find(1)("C5") = DBNull.Value
+                Finestra.GestioneArchivi.dtGestioneGlobale.Rows.Find(1)("C7") = DBNull.Value
+                Dim File As String = SalvaDalDesigner(Amb, "vuoti.xlsx", Sub() EsportaConOK(Finestra, False))
+
+                Dim Foglio As ISheet = Leggi(File).GetSheetAt(0)
+                For Riga As Integer = 0 To Foglio.LastRowNum
+                    Assert.NotEqual(String.Empty, Testo(Foglio, Riga, 0))
+                Next
+                Assert.Equal(2 + 4, Foglio.LastRowNum + 1)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StampaCampiVuoti_SiSalvaAncheSenzaFoto()
+        Using Amb As New Ambiente
+            Dim Config As ConfigurazioniSoftware = Amb.Avvia()
+            Amb.AggiungiSchede(Config, 1)
+            Using Finestra As Avvio.FormPrincipale = Amb.FinestraConCatalogo(Config)
+                Dim File As String = SalvaDalDesigner(Amb, "campivuoti.xlsx", Sub() EsportaConOK(Finestra, True))
+
+                Assert.True(Config.CurrentOptions.HasBlankFields)
+                Assert.Equal({String.Empty}, RigheDelTitolo(Leggi(File).GetSheetAt(0), "Editore").Keys)
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Runs Azione, which opens the workbook window; the workbook it shows is saved as the user
+    ''' saves it, and the window closed.
+    ''' </summary>
+    Private Shared Function SalvaDalDesigner(Amb As Ambiente, Nome As String, Azione As Action) As String
+        Dim File As String = IO.Path.Combine(Amb.Cartella, Nome)
+        Using Orologio As Timer = AlComparire(Of SpreadsheetGear.Windows.Forms.WorkbookDesigner)(
+                Sub(Designer)
+                    Designer.Workbook.SaveAs(File)
+                    Designer.Close()
+                End Sub)
+            Azione()
+        End Using
+        Assert.True(IO.File.Exists(File))
+        Return File
+    End Function
+
+    ''' <summary>
+    ''' The main window's "Esporta in Excel": the EXPORT form confirmed with OK, its "print blank
+    ''' fields" box set first unless StampaBlank is Nothing.
+    ''' </summary>
+    Private Shared Sub EsportaConOK(Finestra As Avvio.FormPrincipale, StampaBlank As Boolean?)
+        Using Orologio As Timer = AlComparire(Of Ricerca.Parametri)(
+                Sub(Parametri)
+                    If StampaBlank.HasValue Then Campo(Of MyCheckBox)(Parametri, "chkStampaBlank").Checked = StampaBlank.Value
+                    Campo(Of MyButton)(Parametri, "btnOK").PerformClick()
+                End Sub)
+            Finestra.Esporta()
+        End Using
+    End Sub
+
+    Private Shared Function Campo(Of T)(Parametri As Ricerca.Parametri, Nome As String) As T
+        Return CType(GetType(Ricerca.Parametri).GetField(Nome, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Parametri), T)
+    End Function
+
+    ''' <summary>
+    ''' Calls Azione once with the first shown form of type T, from a timer started now.
+    ''' </summary>
+    Private Shared Function AlComparire(Of T As Form)(Azione As Action(Of T)) As Timer
+        Dim Orologio As New Timer With {.Interval = 300}
+        AddHandler Orologio.Tick, Sub()
+                                      Dim Aperta As T = Application.OpenForms.OfType(Of T).FirstOrDefault(Function(f) f.Visible)
+                                      If Aperta Is Nothing Then Return
+                                      Orologio.Stop()
+                                      Azione(Aperta)
+                                  End Sub
+        Orologio.Start()
+        Return Orologio
+    End Function
+
+    Private Shared Function Leggi(File As String) As XSSFWorkbook
+        Using Flusso As New IO.FileStream(File, IO.FileMode.Open, IO.FileAccess.Read)
+            Return New XSSFWorkbook(Flusso)
+        End Using
+    End Function
+
+    Private Shared Function Testo(Foglio As ISheet, Riga As Integer, Colonna As Integer) As String
+        Dim Cella As ICell = Foglio.GetRow(Riga)?.GetCell(Colonna)
+        Return If(Cella Is Nothing, String.Empty, Cella.ToString)
+    End Function
+
+    ''' <summary>
+    ''' Each value written beside the title Titolo, with the row it is on.
+    ''' </summary>
+    Private Shared Function RigheDelTitolo(Foglio As ISheet, Titolo As String) As Dictionary(Of String, Integer)
+        Dim Valori As New Dictionary(Of String, Integer)
+        For Riga As Integer = 0 To Foglio.LastRowNum
+            For Colonna As Integer = 0 To If(Foglio.GetRow(Riga)?.LastCellNum, 0)
+                If Testo(Foglio, Riga, Colonna) = Titolo Then Valori.Add(Testo(Foglio, Riga, Colonna + 1), Riga)
+            Next
+        Next
+        Return Valori
+    End Function
+
+End Class
