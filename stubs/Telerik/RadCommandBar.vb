@@ -91,7 +91,7 @@ Namespace Telerik.WinControls.UI
     Public Property BorderColor As Color
   End Class
 
-  ''' <summary>Image button with tooltip; shows the tooltip text as caption while it has no image.</summary>
+  ''' <summary>Image button with tooltip; shows the tooltip text as its caption beside the image.</summary>
   Public Class CommandBarButton
     Inherits RadElement
 
@@ -126,8 +126,8 @@ Namespace Telerik.WinControls.UI
     End Property
 
     Private Sub UpdateCaption()
-      Item.Text = If(Item.Image Is Nothing, _ToolTipText, String.Empty)
-      Item.DisplayStyle = If(Item.Image Is Nothing, ToolStripItemDisplayStyle.Text, ToolStripItemDisplayStyle.Image)
+      Item.Text = _ToolTipText
+      Item.DisplayStyle = If(Item.Image Is Nothing, ToolStripItemDisplayStyle.Text, ToolStripItemDisplayStyle.ImageAndText)
     End Sub
   End Class
 
