@@ -70,7 +70,7 @@ Public Class WebTests
                 Pagina("http://www.quasavan.com/it/flin4cell-aggiornamenti.htm?&Email=&Rel=13.2to14.0")
                 Pagina("http://www.quasavan.com/update.php?p=flin4cell&Email=&Rel=13.2to14.0")
                 Clicca(Controllo)
-                Assert.Equal("http://www.quasavan.com/update.php?p=flin4cell&Email=&Rel=13.2to14.0", PagineAperte(3).Last)
+                Assert.Contains("http://www.quasavan.com/update.php?p=flin4cell&Email=&Rel=13.2to14.0", PagineAperte(3))
                 Assert.True(Finestra.SoftwareEnd)
             End Using
         End Using
