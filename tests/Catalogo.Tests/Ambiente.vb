@@ -91,3 +91,32 @@ Public Class Ambiente
     End Sub
 
 End Class
+
+''' <summary>
+''' The forms' private fields and properties, as the tests read them.
+''' </summary>
+Public Module Riflessione
+
+    Private Const Membri As Reflection.BindingFlags = Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic
+
+    ''' <summary>
+    ''' A field or property of the object or of a base type, by name or by "_" and the name.
+    ''' </summary>
+    Public Function Campo(Oggetto As Object, Nome As String) As Object
+        Dim Tipo As Type = Oggetto.GetType
+        Do
+            For Each Nominato As String In {Nome, "_" & Nome}
+                Dim Info As Reflection.FieldInfo = Tipo.GetField(Nominato, Membri)
+                If Info IsNot Nothing Then Return Info.GetValue(Oggetto)
+            Next
+            Dim Proprieta As Reflection.PropertyInfo = Tipo.GetProperty(Nome, Membri Or Reflection.BindingFlags.DeclaredOnly)
+            If Proprieta IsNot Nothing Then Return Proprieta.GetValue(Oggetto)
+            Tipo = Tipo.BaseType
+        Loop
+    End Function
+
+    Public Function Campo(Of T)(Oggetto As Object, Nome As String) As T
+        Return CType(Campo(Oggetto, Nome), T)
+    End Function
+
+End Module

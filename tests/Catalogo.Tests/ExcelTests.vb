@@ -127,10 +127,6 @@ Public Class ExcelTests
         End Using
     End Sub
 
-    Private Shared Function Campo(Of T)(Parametri As Ricerca.Parametri, Nome As String) As T
-        Return CType(GetType(Ricerca.Parametri).GetField(Nome, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Parametri), T)
-    End Function
-
     ''' <summary>
     ''' Calls Azione once with the first shown form of type T, from a timer started now.
     ''' </summary>

@@ -248,14 +248,6 @@ Public Class ImportTests
     Private Const Privati As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
 
     ''' <summary>
-    ''' A private field of the form (a WithEvents one is stored as _Nome).
-    ''' </summary>
-    Private Shared Function Campo(Of T)(Finestra As Form, Nome As String) As T
-        Dim Info As FieldInfo = If(Finestra.GetType.GetField(Nome, Privati), Finestra.GetType.GetField("_" & Nome, Privati))
-        Return CType(Info.GetValue(Finestra), T)
-    End Function
-
-    ''' <summary>
     ''' Runs a private method of the form: a handler gets no sender and the given arguments.
     ''' </summary>
     Private Shared Sub Esegui(Finestra As Form, Metodo As String, Optional Argomenti As EventArgs = Nothing)

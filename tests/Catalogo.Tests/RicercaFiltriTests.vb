@@ -11,17 +11,6 @@ Public Class RicercaFiltriTests
     Private Const Tutti As BindingFlags = BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic
 
     ''' <summary>
-    ''' A private field or property of the program's forms, e.g. Articolo's txtRicerca.
-    ''' </summary>
-    Private Shared Function Campo(Oggetto As Object, Nome As String) As Object
-        Dim Tipo As Type = Oggetto.GetType
-        Do Until Tipo.GetField(Nome, Tutti) IsNot Nothing OrElse Tipo.GetProperty(Nome, Tutti) IsNot Nothing
-            Tipo = Tipo.BaseType
-        Loop
-        Return If(Tipo.GetField(Nome, Tutti)?.GetValue(Oggetto), Tipo.GetProperty(Nome, Tutti).GetValue(Oggetto))
-    End Function
-
-    ''' <summary>
     ''' Keys as the keyboard sends them: KeyDown, KeyPress, and the character when not handled.
     ''' </summary>
     Private Shared Sub Digita(Casella As Control, Testo As String, Optional Inserisci As Boolean = True)

@@ -152,7 +152,7 @@ Public Class WebTests
                 Finestra.Show()
                 Campo(Of Control)(Finestra, "txtRegistrazione").Text = "ABCDE12345"
                 Campo(Of Button)(Finestra, "btnRegistra").PerformClick()
-                Assert.Single(Amb.Messaggi)
+                Assert.Contains(Config.DescrizioniInLingua(133), Assert.Single(Amb.Messaggi))
                 Assert.Equal(String.Empty, Campo(Of Control)(Finestra, "txtRegistrazione").Text)
             End Using
             Assert.Equal(ControlloTrialResult.TrialMode, Amb.Avvia().CurrentUser.Trial.Validita)
@@ -280,13 +280,6 @@ Public Class WebTests
     Private Shared Sub Clicca(Collegamento As LinkLabel)
         GetType(LinkLabel).GetMethod("OnLinkClicked", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Collegamento, {New LinkLabelLinkClickedEventArgs(Collegamento.Links(0))})
     End Sub
-
-    ''' <summary>
-    ''' A private field of a form, e.g. one of its text boxes or buttons.
-    ''' </summary>
-    Private Shared Function Campo(Of T)(Finestra As Form, Nome As String) As T
-        Return CType(Finestra.GetType.GetField(Nome, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(Finestra), T)
-    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Chiusore.Stop()
