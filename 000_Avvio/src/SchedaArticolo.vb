@@ -50,6 +50,7 @@ Public Class SchedaArticolo
                     Continue For
                 Case Else
                     Input = New MyTextBox(1)
+                    Input.Definisci_MaxLenght(Campo.DefinizioneCampo.CaratteriMax)
             End Select
             Riga += 1
             collTitoli("C" & Campo.Codice) = Campo.Descrizione
@@ -85,7 +86,7 @@ Public Class SchedaArticolo
     ''' </summary>
     Private Sub btnNuovo_Click(sender As Object, e As EventArgs)
         Codice = GestioneArchivi.GetLastCode(GestioneArchivi.dtGestioneGlobale) + 1
-        ConfigurazioniSoftware.RiempiForm(Me, GestioneArchivi.dtGestioneGlobale.NewRow)
+        ConfigurazioniSoftware.AzzeraForm(Me)
     End Sub
 
     Public Sub Salva()
