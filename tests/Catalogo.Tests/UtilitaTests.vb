@@ -84,7 +84,7 @@ Public Class UtilitaTests
             Config.CurrentUser.Write()
             Config.CurrentUser.Read()
             Dim Radice As String = Amb.Cartella & "/ftp"
-            IO.Directory.CreateDirectory(Radice & "/flin4cell/mario.rossi_at_posta.it")
+            IO.Directory.CreateDirectory(Radice & "/" & New ConstantsClass().Site.ArchiviPath & "/mario.rossi_at_posta.it")
             If Not IO.File.ReadAllLines("/etc/hosts").Any(Function(r) r.Split({" "c, ControlChars.Tab}, StringSplitOptions.RemoveEmptyEntries).Skip(1).Contains(Host)) Then
                 IO.File.AppendAllText("/etc/hosts", vbLf & "127.0.0.1 " & Host & vbLf)
             End If
@@ -110,7 +110,7 @@ Public Class UtilitaTests
                 End Try
             End Using
 
-            Dim Arrivo As String = Radice & "/flin4cell/mario.rossi_at_posta.it_1/"
+            Dim Arrivo As String = Radice & "/" & New ConstantsClass().Site.ArchiviPath & "/mario.rossi_at_posta.it_1/"
             Assert.Equal(IO.File.ReadAllText(Config.PercorsoFilesDB.Replace("\", "/") & "LIBRI/A0000000001.xml"), IO.File.ReadAllText(Arrivo & "LIBRI/A0000000001.xml"))
             Assert.True(IO.File.Exists(Arrivo & "Cataloghi.xml"))
             Assert.False(IO.File.Exists(Arrivo & "LIBRI/LEGGIMI.txt"))

@@ -12,9 +12,12 @@ Public Class WebTests
     Implements IDisposable
 
     Private Const Mail As String = "mario.rossi@example.com"
+    ''' <summary>The program's own name and site, as its constants give them.</summary>
+    Private Shared ReadOnly Nome As String = New ConstantsClass().Application.NomeSoftware
+    Private Shared ReadOnly IndirizzoSito As String = "http://" & New ConstantsClass().Site.WebUrl
     ''' <summary>The registration request page for the details that Compila enters.</summary>
-    Private Const Richiesta As String = "http://shop.catalogsoftware.example?Email=" & Mail & "&Cognome=Rossi&Nome=Mario&Indirizzo=Via Roma 1&CAP=00100&Comune=Roma" &
-        "&Provincia=RM&CodiceFiscale=RSSMRA80A01H501U&PartitaIVA=&CodiceDestinatario=&Nazione=Italia&Prod=flin4cell-rinnovo"
+    Private Shared ReadOnly Richiesta As String = "http://shop.catalogsoftware.example?Email=" & Mail & "&Cognome=Rossi&Nome=Mario&Indirizzo=Via Roma 1&CAP=00100&Comune=Roma" &
+        "&Provincia=RM&CodiceFiscale=RSSMRA80A01H501U&PartitaIVA=&CodiceDestinatario=&Nazione=Italia&Prod=" & Nome & "-rinnovo"
     Private ReadOnly Browser As String = PreparaBrowser()
     Private ReadOnly Registro As String = IO.Path.Combine(Browser, "aperte.txt")
     Private ReadOnly ProxyPrima As IWebProxy = WebRequest.DefaultWebProxy
@@ -38,10 +41,10 @@ Public Class WebTests
             Dim Config As ConfigurazioniSoftware = Amb.Avvia()
             Config.CurrentOptions.LinguaUtente = "ENGLISH"
             Config.CurrentOptions.DataTestAggiornamenti = Now.AddDays(-30)
-            Pagina("http://www.quasavan.com/update.php?p=flin4cell&Email=&Rel=13.2to14.0")
+            Pagina(IndirizzoSito & "/update.php?p=" & Nome & "&Email=&Rel=13.2to14.0")
             Using Finestra As Form = Avvio.Programma.ApriFinestra(Config, New Licenza With {.ConfigurazioniSoftware = Config})
                 Finestra.Show()
-                Assert.Equal("http://www.quasavan.com/update.php?p=flin4cell&Email=&Rel=13.2to14.0", PagineAperte(1).Single)
+                Assert.Equal(IndirizzoSito & "/update.php?p=" & Nome & "&Email=&Rel=13.2to14.0", PagineAperte(1).Single)
             End Using
             Assert.Equal(Today, Config.CurrentOptions.DataTestAggiornamenti.Date)
         End Using
@@ -56,21 +59,21 @@ Public Class WebTests
             Using Finestra As New About.About With {.ConfigurazioniSoftware = Config}
                 Finestra.Show()
                 Dim Testi As List(Of String) = Tutti(Of Control)(Finestra).Select(Function(c) c.Text).ToList
-                Assert.Contains("flin4cell", Testi)
+                Assert.Contains(Nome, Testi)
                 Assert.Contains(Config.Constants.Application.Versione, Testi)
                 Assert.Contains(Testi, Function(t) t.StartsWith("13.2 ("))
                 Assert.NotNull(Tutti(Of PictureBox)(Finestra).Single(Function(p) p.Image IsNot Nothing).Image)
 
-                Pagina("http://www.quasavan.com/it/flin4cell-aggiornamenti.htm")
+                Pagina(IndirizzoSito & "/it/" & Nome & "-aggiornamenti.htm")
                 Clicca(Link(Finestra, Config.DescrizioniInLingua(788)))
-                Assert.Equal("http://www.quasavan.com/it/flin4cell-aggiornamenti.htm", PagineAperte(1).Single)
+                Assert.Equal(IndirizzoSito & "/it/" & Nome & "-aggiornamenti.htm", PagineAperte(1).Single)
 
                 Dim Controllo As LinkLabel = Link(Finestra, Config.DescrizioniInLingua(787))
                 Assert.True(Controllo.Visible)
-                Pagina("http://www.quasavan.com/it/flin4cell-aggiornamenti.htm?&Email=&Rel=13.2to14.0")
-                Pagina("http://www.quasavan.com/update.php?p=flin4cell&Email=&Rel=13.2to14.0")
+                Pagina(IndirizzoSito & "/it/" & Nome & "-aggiornamenti.htm?&Email=&Rel=13.2to14.0")
+                Pagina(IndirizzoSito & "/update.php?p=" & Nome & "&Email=&Rel=13.2to14.0")
                 Clicca(Controllo)
-                Assert.Contains("http://www.quasavan.com/update.php?p=flin4cell&Email=&Rel=13.2to14.0", PagineAperte(3))
+                Assert.Contains(IndirizzoSito & "/update.php?p=" & Nome & "&Email=&Rel=13.2to14.0", PagineAperte(3))
                 Assert.True(Finestra.SoftwareEnd)
             End Using
         End Using
@@ -137,7 +140,7 @@ Public Class WebTests
                 Compila(Finestra, Mail)
                 Campo(Of Button)(Finestra, "btnInvia").PerformClick()
             End Using
-            Assert.Contains("location.href='" & Richiesta & "'", IO.File.ReadAllText(IO.Path.Combine(Amb.Cartella, "quasavanRequest.html")))
+            Assert.Contains("location.href='" & Richiesta & "'", IO.File.ReadAllText(IO.Path.Combine(Amb.Cartella, New ConstantsClass().Site.WebUrl.Split("."c)(1) & "Request.html")))
         End Using
     End Sub
 
@@ -173,12 +176,12 @@ Public Class WebTests
     End Sub
 
     ''' <summary>
-    ''' Starts the stand-in on a free port with Release as flin4cell's latest release and points
+    ''' Starts the stand-in on a free port with Release as the program's latest release and points
     ''' the program's requests at it.
     ''' </summary>
     Private Sub AvviaSito(Release As String)
         Dim FileRelease As String = IO.Path.Combine(Browser, "release.txt")
-        IO.File.WriteAllText(FileRelease, "flin4cell=" & Release & vbLf)
+        IO.File.WriteAllText(FileRelease, Nome & "=" & Release & vbLf)
         Dim Libero As New Sockets.TcpListener(IPAddress.Loopback, 0)
         Libero.Start()
         Dim Porta As Integer = CType(Libero.LocalEndpoint, IPEndPoint).Port
