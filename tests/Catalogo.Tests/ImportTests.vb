@@ -215,13 +215,7 @@ Public Class ImportTests
             Next
             Archivio.SaveTable("LIBRI", Archivio.Gestione_List(1))
 
-            Using Finestra As New UnioneArchivi.ImportFromXML With {.ConfigurazioniSoftware = Config}
-                Finestra.Show()
-                Esegui(Finestra, "btnRiallineaIndici_Click")
-            End Using
-
-            Dim Riletto As New Archivi With {.ConfigurazioniSoftware = Config}
-            Riletto.GeneraArchivioCompleto("LIBRI")
+            Dim Riletto As Archivi = Rinumera(Config)
             Assert.Equal(55, Riletto.dtGestioneGlobale.Rows.Count)
             Assert.Equal("Libro 6", Riletto.dtGestioneGlobale.Rows.Find(1)("C1"))
             Assert.Equal("Libro 60", Riletto.dtGestioneGlobale.Rows.Find(55)("C1"))
@@ -234,16 +228,23 @@ Public Class ImportTests
             Dim Config As ConfigurazioniSoftware = Amb.Avvia()
             Amb.AggiungiSchede(Config, 50)
 
-            Using Finestra As New UnioneArchivi.ImportFromXML With {.ConfigurazioniSoftware = Config}
-                Finestra.Show()
-                Esegui(Finestra, "btnRiallineaIndici_Click")
-            End Using
-
-            Dim Riletto As New Archivi With {.ConfigurazioniSoftware = Config}
-            Riletto.GeneraArchivioCompleto("LIBRI")
+            Dim Riletto As Archivi = Rinumera(Config)
             Assert.Equal(50, Riletto.dtGestioneGlobale.Rows.Count)
         End Using
     End Sub
+
+    ''' <summary>
+    ''' Runs ImportFromXML's renumbering on LIBRI and reads the archive back.
+    ''' </summary>
+    Private Shared Function Rinumera(Config As ConfigurazioniSoftware) As Archivi
+        Using Finestra As New UnioneArchivi.ImportFromXML With {.ConfigurazioniSoftware = Config}
+            Finestra.Show()
+            Esegui(Finestra, "btnRiallineaIndici_Click")
+        End Using
+        Dim Riletto As New Archivi With {.ConfigurazioniSoftware = Config}
+        Riletto.GeneraArchivioCompleto("LIBRI")
+        Return Riletto
+    End Function
 
     Private Const Privati As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
 
