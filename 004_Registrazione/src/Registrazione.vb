@@ -350,7 +350,7 @@ Partial Public Class Registrazione
     End Sub
 
     Private Sub btnAnnulla_Click(sender As Object, e As EventArgs)
-        Me.Dispose()
+        Me.Close()
     End Sub
 #End Region
 

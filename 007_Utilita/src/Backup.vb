@@ -163,7 +163,7 @@ Public Class Backup
     End Sub
 
     Private Sub btnAnnulla_Click(sender As Object, e As EventArgs)
-        Dispose()
+        Close()
     End Sub
 
     Private Sub tlbBtnHelp_Click(sender As Object, e As EventArgs)

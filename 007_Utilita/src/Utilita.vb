@@ -218,7 +218,7 @@ Partial Public Class Utilita
     End Sub
 
     Private Sub btnAnnulla_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
-        Me.Dispose()
+        Me.Close()
     End Sub
 
 #Region "ToolBar"
