@@ -224,7 +224,7 @@ Public Class Import
                 ' The archive definition is a file beside the chosen folder, named after it:
                 ' "D:\Arch\Clienti" gives "D:\Arch\Clienti.xml". If that file is absent, the name
                 ' with underscores turned into spaces is tried.
-                strNomeDB = FunzioniStringhe.Stringa_Destra(strNomeDB, strNomeDB.Length - strNomeDB.LastIndexOf("\") - 1) & ".xml"
+                strNomeDB = Path.GetFileName(strNomeDB) & ".xml"
                 If Not FunzioniFiles.File.TestaEsistenza(Path.GetDirectoryName(.SelectedPath) & "\" & strNomeDB) Then
                     If Not FunzioniFiles.File.TestaEsistenza((Path.GetDirectoryName(.SelectedPath) & "\" & strNomeDB).Replace("_", " ")) Then
                         txtArchivioPrincipale.Text = String.Empty
@@ -267,7 +267,7 @@ Public Class Import
                 If .SelectedPath = String.Empty Then Exit Sub
                 txtArchivioSecondario.Text = .SelectedPath & "\"
                 Dim strNomeDB As String = .SelectedPath
-                strNomeDB = FunzioniStringhe.Stringa_Destra(strNomeDB, strNomeDB.Length - strNomeDB.LastIndexOf("\") - 1) & ".xml"
+                strNomeDB = Path.GetFileName(strNomeDB) & ".xml"
                 If Not FunzioniFiles.File.TestaEsistenza(Path.GetDirectoryName(.SelectedPath) & "\" & strNomeDB) Then
                     If Not FunzioniFiles.File.TestaEsistenza((Path.GetDirectoryName(.SelectedPath) & "\" & strNomeDB).Replace("_", " ")) Then
                         txtArchivioSecondario.Text = String.Empty

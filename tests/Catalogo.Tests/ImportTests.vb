@@ -35,9 +35,10 @@ Public Class ImportTests
                 Finestra.Show()
                 Assert.True(Campo(Of Control)(Finestra, "btnImport").Top > Campo(Of Control)(Finestra, "panelChiavi").Bottom)
 
-                Campo(Of Control)(Finestra, "txtArchivioPrincipale").Text = Config.PercorsoFilesDB & "LIBRI"
+                ' The folders as the dialog gives them back here: "/" between the names.
+                Campo(Of Control)(Finestra, "txtArchivioPrincipale").Text = Principale
                 Esegui(Finestra, "btnArchivioPrincipale_Click")
-                Campo(Of Control)(Finestra, "txtArchivioSecondario").Text = Amb.Cartella & "\Altra\Dati\LIBRI"
+                Campo(Of Control)(Finestra, "txtArchivioSecondario").Text = Secondario
                 Esegui(Finestra, "btnArchivioSecondario_Click")
                 Dim Campi As TreeView = Campo(Of TreeView)(Finestra, "tvwCampi")
                 Campi.SelectedNode = Campi.Nodes("C1")
