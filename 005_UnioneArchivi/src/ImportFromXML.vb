@@ -222,8 +222,6 @@ Public Class ImportFromXML
         btnImport.IndiceDescrizione = 749
         Controls.Add(btnImport)
 
-        ConfiguraOggetti()
-
         GestioneCataloghi.ConfigurazioniSoftware = ConfigurazioniSoftware
         GestioneCataloghiStruttura.ConfigurazioniSoftware = ConfigurazioniSoftware
 
@@ -235,6 +233,8 @@ Public Class ImportFromXML
             .DataSource = collzCat
             .SelectedIndex = 0
         End With
+
+        ConfiguraOggetti()
     End Sub
 
     Private Sub btnAnnulla_Click(sender As Object, e As EventArgs) Handles btnAnnulla.Click

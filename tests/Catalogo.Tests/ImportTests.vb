@@ -151,9 +151,14 @@ Public Class ImportTests
             Assert.Equal("Autore 2", Riletto.dtGestioneGlobale.Rows.Find(2)("C2"))
             Assert.Equal(12.0, Riletto.dtGestioneGlobale.Rows.Find(4)("C5"))
 
-            ' Overwrite mode: the three records keep their codes and take the file's values.
+            ' Overwrite mode: the three records keep their codes and take the file's values. The
+            ' keys panel holds the field list, both key buttons and both options.
             Using Finestra As New UnioneArchivi.ImportFromXML With {.ConfigurazioniSoftware = Config}
                 Finestra.Show()
+                Assert.True(Campo(Of Control)(Finestra, "tvwCampi").Height > 0)
+                For Each Nome As String In {"tvwCampi", "btnChiaveAggiungi", "btnChiaveRimuovi", "optAggiungi", "optSovrascrivi"}
+                    Assert.True(Campo(Of Control)(Finestra, "panelChiavi").ClientRectangle.Contains(Campo(Of Control)(Finestra, Nome).Bounds), Nome)
+                Next
                 Campo(Of RadioButton)(Finestra, "optSovrascrivi").Checked = True
                 Esegui(Finestra, "btnImport_Click")
             End Using
