@@ -334,6 +334,57 @@ Namespace C1.Win.C1TrueDBGrid
             RebuildColumns()
         End Sub
 
+#Region "Rows added by the user (Mono 6.8's own new-row handling adds an empty record and loses the typed one)"
+
+        Private _manager As CurrencyManager
+
+        Private ReadOnly Property Bound As Boolean
+            Get
+                Return _manager IsNot Nothing AndAlso MyBase.DataSource IsNot Nothing
+            End Get
+        End Property
+
+        Protected Overrides Sub OnDataBindingComplete(e As DataGridViewBindingCompleteEventArgs)
+            If _manager IsNot Nothing Then RemoveHandler _manager.ListChanged, AddressOf DropDuplicateRow
+            _manager = CType(BindingContext(MyBase.DataSource, MyBase.DataMember), CurrencyManager)
+            AddHandler _manager.ListChanged, AddressOf DropDuplicateRow
+            MyBase.OnDataBindingComplete(e)
+        End Sub
+
+        ''' <summary>Mono's DataView raises ItemAdded again when a new record is committed, and the grid adds a second row for it.</summary>
+        Private Sub DropDuplicateRow(sender As Object, e As ComponentModel.ListChangedEventArgs)
+            Dim last As Integer = Rows.Count - If(AllowUserToAddRows, 2, 1)
+            If Bound AndAlso e.ListChangedType = ComponentModel.ListChangedType.ItemAdded AndAlso last >= _manager.Count Then Rows.RemoveAt(last)
+        End Sub
+
+        ''' <summary>Entering the new row adds no record (Mono's AddNew here runs twice).</summary>
+        Protected Overrides Sub OnUserAddedRow(e As DataGridViewRowEventArgs)
+            If Not Bound Then MyBase.OnUserAddedRow(e)
+        End Sub
+
+        ''' <summary>The first edit in the new row adds the record, above the new row, and edits it.</summary>
+        Protected Overrides Sub OnCellBeginEdit(e As DataGridViewCellCancelEventArgs)
+            If Bound AndAlso e.RowIndex = NewRowIndex Then
+                e.Cancel = True
+                _manager.AddNew()
+                BeginEdit(True)
+            Else
+                MyBase.OnCellBeginEdit(e)
+            End If
+        End Sub
+
+        ''' <summary>Moving into the new row commits the record left.</summary>
+        Protected Overrides Function SetCurrentCellAddressCore(columnIndex As Integer, rowIndex As Integer, setAnchorCellAddress As Boolean, validateCurrentCell As Boolean, throughMouseClick As Boolean) As Boolean
+            If Bound AndAlso rowIndex >= 0 AndAlso rowIndex = NewRowIndex AndAlso (CurrentCell Is Nothing OrElse CurrentCell.RowIndex <> rowIndex) Then
+                If Not EndEdit() Then Return False
+                _manager.EndCurrentEdit()
+                _manager.Position = _manager.Count - 1
+            End If
+            Return MyBase.SetCurrentCellAddressCore(columnIndex, rowIndex, setAnchorCellAddress, validateCurrentCell, throughMouseClick)
+        End Function
+
+#End Region
+
         Protected Overrides Sub OnCellEndEdit(e As DataGridViewCellEventArgs)
             Dim pending As Tuple(Of Object) = _updateValue
             _updateValue = Nothing
