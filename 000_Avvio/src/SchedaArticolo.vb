@@ -14,9 +14,19 @@ Public Class SchedaArticolo
     Public Property Catalogo As String
     Public Property Ricerca As Ricerca.Articolo
     ''' <summary>
-    ''' Each field's title by DataField, as Articolo and Parametri read it.
+    ''' Each field's title by DataField, as Articolo and Parametri read it; a detail table's grid by
+    ''' its Tag, and its columns as "<table>@<column>", as Parametri and clsExport read them.
     ''' </summary>
     Public ReadOnly collTitoli As New Dictionary(Of String, String)
+    ''' <summary>
+    ''' The detail tables of the TABELLA fields, named T and the field's code on two digits, as
+    ''' clsExport and GetFilters read their files Tabelle\<table>_C<record>.xml.
+    ''' </summary>
+    Public ReadOnly collTabelle As New Specialized.StringCollection
+    ''' <summary>
+    ''' Each detail table's grid, with the empty table that gives its columns and name.
+    ''' </summary>
+    Private ReadOnly Tabelle As New Dictionary(Of MyDataGrid, DataTable)
     ''' <summary>
     ''' The record shown, 0 when none.
     ''' </summary>
@@ -33,7 +43,8 @@ Public Class SchedaArticolo
             Dim Input As Object
             Select Case Campo.Tipo
                 Case CampiStandard.Numero_Codice
-                    Input = New MyNumericBox With {.DecimalPlaces = Campo.DefinizioneCampo.DecimaliMax}
+                    Input = New MyNumericBox
+                    Input.Definisci_Limiti(Campo.DefinizioneCampo.ValoreMax, 0, Campo.DefinizioneCampo.DecimaliMax)
                 Case CampiStandard.Data_Codice
                     Input = New MyDateBox
                 Case CampiStandard.Check_Codice
@@ -47,15 +58,17 @@ Public Class SchedaArticolo
                     End If
                     Input = Combo
                 Case CampiStandard.Tabella_Codice
-                    Continue For
+                    Input = NuovaTabella(Campo)
                 Case Else
                     Input = New MyTextBox(1)
                     Input.Definisci_MaxLenght(Campo.DefinizioneCampo.CaratteriMax)
             End Select
             Riga += 1
-            collTitoli("C" & Campo.Codice) = Campo.Descrizione
-            Input.DataField = "C" & Campo.Codice
-            Input.Tag = Campo.Ordine
+            If TypeOf Input IsNot MyDataGrid Then
+                collTitoli("C" & Campo.Codice) = Campo.Descrizione
+                Input.DataField = "C" & Campo.Codice
+                Input.Tag = Campo.Ordine
+            End If
             Input.PosizioneRiga = Riga
             Input.PosizioneColonna = 2
             Me.Controls.Add(New MyLabel(1) With {.Text = Campo.Descrizione, .PosizioneRiga = Riga, .PosizioneColonna = 1})
@@ -72,6 +85,83 @@ Public Class SchedaArticolo
     End Sub
 
     ''' <summary>
+    ''' A TABELLA field's grid: Tag and each column's Tag the field's code, a column per sub-field
+    ''' with DataField "C" and the sub-field's code; a COMBO DROPDOWN sub-field lists its values.
+    ''' </summary>
+    Private Function NuovaTabella(Campo As CampoClass) As MyDataGrid
+        Dim Griglia As New MyDataGrid With {.Tag = Campo.Codice, .MaxRow = 4}
+        Dim Tabella As New DataTable("T" & Campo.Codice.ToString.PadLeft(2, "0"c))
+        collTitoli(Campo.Codice.ToString) = Campo.Descrizione
+        For Each Sottocampo As CampoClass In Campo.CampiTabella
+            Dim Colonna As MyDataGridTextColumn
+            Dim Tipo As Type = GetType(String)
+            Select Case Sottocampo.Tipo
+                Case CampiStandard.Numero_Codice
+                    Dim Numero As New MyDataGridNumericColumn
+                    Numero.Definisci_Limiti(Sottocampo.DefinizioneCampo.ValoreMax, 0, Sottocampo.DefinizioneCampo.DecimaliMax)
+                    Colonna = Numero
+                    Tipo = GetType(Double)
+                Case CampiStandard.Data_Codice
+                    Colonna = New MyDataGridTextColumn
+                    Tipo = GetType(Date)
+                Case CampiStandard.Check_Codice
+                    Colonna = New MyDataGridCheckBoxColumn
+                    Tipo = GetType(Boolean)
+                Case Else
+                    ' No MaxLength: the column is then as wide as its title, and the grid fits the form.
+                    Colonna = New MyDataGridTextColumn
+            End Select
+            If Sottocampo.DefinizioneCampo.PossibiliValori IsNot Nothing Then
+                Colonna.ValueItems.Presentation = C1.Win.C1TrueDBGrid.PresentationEnum.ComboBox
+                For Each Valore As String In Sottocampo.DefinizioneCampo.PossibiliValori
+                    Colonna.ValueItems.Values.Add(New C1.Win.C1TrueDBGrid.ValueItem With {.Value = Valore, .DisplayValue = Valore})
+                Next
+            End If
+            Colonna.DataField = "C" & Sottocampo.Codice
+            Colonna.Caption = Sottocampo.Descrizione
+            Colonna.Tag = Campo.Codice
+            Griglia.Columns.Add(Colonna)
+            Tabella.Columns.Add(Colonna.DataField, Tipo)
+            collTitoli(Tabella.TableName & "@" & Colonna.DataField) = Sottocampo.Descrizione
+        Next
+        collTabelle.Add(Tabella.TableName)
+        Tabelle.Add(Griglia, Tabella)
+        Return Griglia
+    End Function
+
+    Private Function FileTabella(Tabella As DataTable) As String
+        Return ConfigurazioniSoftware.PercorsoFilesDB & Catalogo & "\Tabelle\" & Tabella.TableName & "_C" & Codice & ".xml"
+    End Function
+
+    ''' <summary>
+    ''' Fills each detail table's grid with the rows of the record shown, none when it has no file.
+    ''' </summary>
+    Private Sub CaricaTabelle()
+        For Each Tabella As KeyValuePair(Of MyDataGrid, DataTable) In Tabelle
+            Dim Righe As DataTable = Tabella.Value.Clone
+            If IO.File.Exists(FileTabella(Righe)) Then Righe.ReadXml(FileTabella(Righe))
+            Tabella.Key.SetDataBinding(New DataView(Righe), String.Empty, True)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Writes each detail table's rows to the record's file; a table left empty has none.
+    ''' </summary>
+    Private Sub SalvaTabelle()
+        For Each Griglia As MyDataGrid In Tabelle.Keys
+            Griglia.EditActive = False
+            Griglia.BindingContext(Griglia.DataSource).EndCurrentEdit()
+            Dim Righe As DataTable = DirectCast(Griglia.DataSource, DataView).Table
+            Righe.AcceptChanges()
+            If Righe.Rows.Count = 0 Then
+                IO.File.Delete(FileTabella(Righe))
+            Else
+                Righe.WriteXml(FileTabella(Righe), XmlWriteMode.WriteSchema)
+            End If
+        Next
+    End Sub
+
+    ''' <summary>
     ''' Shows the record; -1 (Annulla in Articolo) leaves the form as it is.
     ''' </summary>
     Public Sub Apri(ItemID As Integer)
@@ -79,6 +169,7 @@ Public Class SchedaArticolo
         If Riga Is Nothing Then Return
         Codice = ItemID
         ConfigurazioniSoftware.RiempiForm(Me, Riga)
+        CaricaTabelle()
     End Sub
 
     ''' <summary>
@@ -87,6 +178,7 @@ Public Class SchedaArticolo
     Private Sub btnNuovo_Click(sender As Object, e As EventArgs)
         Codice = GestioneArchivi.GetLastCode(GestioneArchivi.dtGestioneGlobale) + 1
         ConfigurazioniSoftware.AzzeraForm(Me)
+        CaricaTabelle()
     End Sub
 
     Public Sub Salva()
@@ -109,6 +201,7 @@ Public Class SchedaArticolo
             GestioneArchivi.dtGestioneGlobale.Rows.Add(RigaGlobale)
         End If
         GestioneArchivi.SaveTable(Catalogo, Blocco)
+        SalvaTabelle()
         Ricerca.ItemSave()
         Ricerca.RefreshDataSource(Codice)
     End Sub

@@ -26,4 +26,33 @@ Public Class RicercaTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Prezzo (NUMERO, ValoreMax 99999, 2 decimals) takes a typed decimal price, and an opened
+    ''' item's price survives leaving the box and Salva.
+    ''' </summary>
+    <Fact>
+    Public Sub Scheda_PrezzoDigitatoESalvato()
+        Using Amb As New Ambiente
+            Dim Config As ConfigurazioniSoftware = Amb.Avvia()
+            Amb.AggiungiSchede(Config, 2)
+            Using Finestra As Avvio.FormPrincipale = Amb.FinestraConCatalogo(Config)
+                Dim Prezzo As MyNumericBox = Finestra.Scheda.Controls.OfType(Of MyNumericBox).Single(Function(c) c.DataField = "C5")
+                Dim Esci As Reflection.MethodInfo = GetType(Control).GetMethod("OnLostFocus", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+                Finestra.Scheda.Apri(1)
+                Prezzo.Text = String.Empty
+                RicercaFiltriTests.Digita(Prezzo, "12" & Globalization.CultureInfo.CurrentCulture.NumberFormat.NumberDecimalSeparator & "50")
+                Esci.Invoke(Prezzo, {EventArgs.Empty})
+                Finestra.Scheda.Salva()
+                Finestra.Scheda.Apri(2)
+                Finestra.Scheda.Apri(1)
+                Assert.Equal(12.5, CDbl(Prezzo.Text))
+                Esci.Invoke(Prezzo, {EventArgs.Empty})
+                Finestra.Scheda.Salva()
+            End Using
+            Dim Riletto As New Archivi With {.ConfigurazioniSoftware = Config}
+            Riletto.GeneraArchivioCompleto("LIBRI")
+            Assert.Equal(12.5, Riletto.dtGestioneGlobale.Rows.Find(1)("C5"))
+        End Using
+    End Sub
+
 End Class

@@ -97,6 +97,41 @@ Public Class ExcelTests
     End Sub
 
     ''' <summary>
+    ''' Loans (LIBRI's TABELLA field Prestiti) entered in the item form of two items are kept in
+    ''' their files, shown again after a restart, and exported under their column's title.
+    ''' </summary>
+    <Fact>
+    Public Sub Prestiti_SalvatiRilettiEdEsportati()
+        Using Amb As New Ambiente
+            Dim Config As ConfigurazioniSoftware = Amb.Avvia()
+            Amb.AggiungiSchede(Config, 3)
+            Using Finestra As Avvio.FormPrincipale = Amb.FinestraConCatalogo(Config)
+                For Each Prestito As KeyValuePair(Of Integer, String) In New Dictionary(Of Integer, String) From {{1, "Mario"}, {2, "Luigi"}}
+                    Finestra.Scheda.Apri(Prestito.Key)
+                    Prestiti(Finestra).Table.Rows.Add(Prestito.Value, New Date(2026, 12, 1))
+                    Finestra.Scheda.Salva()
+                Next
+            End Using
+            Assert.True(IO.File.Exists(IO.Path.Combine(Amb.Cartella, "Dati", "LIBRI", "Tabelle", "T08_C1.xml")))
+
+            Using Finestra As Avvio.FormPrincipale = Amb.FinestraConCatalogo(Config)
+                Finestra.Scheda.Apri(2)
+                Assert.Equal("Luigi", Assert.Single(Prestiti(Finestra).Cast(Of DataRowView))("C1"))
+                Dim Foglio As ISheet = Leggi(SalvaDalDesigner(Amb, "prestiti.xlsx", Sub() EsportaConOK(Finestra, Nothing))).GetSheetAt(0)
+                Dim Prestati As New List(Of String)
+                For Riga As Integer = 0 To Foglio.LastRowNum
+                    If Testo(Foglio, Riga, 0) = "Prestato a" Then Prestati.Add(Testo(Foglio, Riga + 1, 0))
+                Next
+                Assert.Equal({"Luigi", "Mario"}, Prestati.OrderBy(Function(p) p))
+            End Using
+        End Using
+    End Sub
+
+    Private Shared Function Prestiti(Finestra As Avvio.FormPrincipale) As DataView
+        Return CType(Finestra.Scheda.Controls.OfType(Of MyDataGrid).Single.DataSource, DataView)
+    End Function
+
+    ''' <summary>
     ''' Runs Azione, which opens the workbook window; the workbook it shows is saved as the user
     ''' saves it, and the window closed.
     ''' </summary>

@@ -13,7 +13,7 @@ Public Class RicercaFiltriTests
     ''' <summary>
     ''' Keys as the keyboard sends them: KeyDown, KeyPress, and the character when not handled.
     ''' </summary>
-    Private Shared Sub Digita(Casella As Control, Testo As String, Optional Inserisci As Boolean = True)
+    Friend Shared Sub Digita(Casella As Control, Testo As String, Optional Inserisci As Boolean = True)
         For Each Carattere As Char In Testo
             GetType(Control).GetMethod("OnKeyDown", Tutti).Invoke(Casella, {New KeyEventArgs(CType(AscW(Char.ToUpper(Carattere)), Keys))})
             Dim Premuto As New KeyPressEventArgs(Carattere)
