@@ -39,7 +39,11 @@ Public Class FormPrincipale
         mnuPrincipale.Items.AddRange(New ToolStripItem() {mnuCatalogo, mnuEsporta, mnuUtilita, mnuRegistrazione, mnuAbout})
         AddHandler mnuCatalogo.Click, Sub() ScegliCatalogo()
         AddHandler mnuEsporta.Click, Sub() Esporta()
-        AddHandler mnuUtilita.Click, Sub() Apri(New Utilita.Utilita)
+        AddHandler mnuUtilita.Click, Sub()
+                                         Apri(New Utilita.Utilita)
+                                         ' A restore or an import may have changed the archive's files.
+                                         If CatalogoSelezionato IsNot Nothing Then CaricaCatalogo(CatalogoSelezionato.Codice)
+                                     End Sub
         AddHandler mnuRegistrazione.Click, Sub() Apri(New Registrazione.Registrazione With {.GestioneLicenza = GestioneLicenza})
         AddHandler mnuAbout.Click, Sub() Apri(New About.About)
 
@@ -57,7 +61,7 @@ Public Class FormPrincipale
                 {"PRIMO", tlbStandard.tlbBtnPrimo}, {"PRECEDENTE", tlbStandard.tlbBtnPrecedente}, {"SUCCESSIVO", tlbStandard.tlbBtnSuccessivo},
                 {"ULTIMO", tlbStandard.tlbBtnUltimo}, {"FILTRA", tlbStandard.tlbBtnTrova}, {"OPZIONI", tlbBtnOpzioni}, {"EXCEL", tlbBtnExcel}, {"HELP", tlbBtnHelp}}
             Dim Codice As String = Comando.Key
-            AddHandler Comando.Value.Click, Sub() If Ricerca IsNot Nothing Then Ricerca.FunzioniToolbar(Codice)
+            AddHandler Comando.Value.Click, Sub() FunzioniToolbar(Codice)
         Next
 
         Me.Controls.Add(tlbStandard)
@@ -67,6 +71,23 @@ Public Class FormPrincipale
         ' The clock sits at the toolbar's right end, clear of the buttons, as in the other forms.
         tlbStandard.ToolTip.Left = tlbStandard.Width - tlbStandard.ToolTip.Width
         tlbStandard.ToolTip.Anchor = AnchorStyles.Top Or AnchorStyles.Right
+    End Sub
+
+    ''' <summary>
+    ''' A toolbar command, from its button or its key: the chosen collection's search runs it; before
+    ''' a collection is chosen only Guida works.
+    ''' </summary>
+    Private Sub FunzioniToolbar(Codice As String)
+        If Ricerca IsNot Nothing Then
+            Ricerca.FunzioniToolbar(Codice)
+        ElseIf Codice = "HELP" Then
+            ConfigurazioniSoftware.Help_Avvia(Me.Text)
+        End If
+    End Sub
+
+    Private Sub FormPrincipale_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
+        If e.KeyCode = ConfigurazioniSoftware.Constants.Key.Help Then FunzioniToolbar("HELP")
+        If e.KeyCode = ConfigurazioniSoftware.Constants.Key.Ricerca Then FunzioniToolbar("FILTRA")
     End Sub
 
     ''' <summary>
@@ -162,7 +183,7 @@ Public Class FormPrincipale
             .CatalogoStruttura = CatalogoStruttura,
             .Collezione = CatalogoSelezionato.Codice,
             .GestioneFoto = CatalogoSelezionato.HasFoto,
-            .collTabelle = New Specialized.StringCollection,
+            .collTabelle = Scheda.collTabelle,
             .GestioneArchivi = GestioneArchivi,
             .frmChiamante = Scheda}
             frm.ShowDialog(Me)

@@ -29,7 +29,14 @@ Public Class UtilitaTests
             Archivio.SaveTable("LIBRI", Archivio.Gestione_List(1))
             Archivio.SaveTable("LIBRI", Archivio.Gestione_List(2))
 
-            UsaBackup(Config, 81, Copie)
+            ' The restore from the main window's menu, with the changed archive loaded: the window
+            ' shows the restored records, and a Salva after it keeps them.
+            Using Finestra As Avvio.FormPrincipale = Amb.FinestraConCatalogo(Config)
+                UsaBackup(Config, 81, Copie, Finestra)
+                Assert.Equal(60, Finestra.Ricerca.dvRicerca.Count)
+                Finestra.Scheda.Apri(7)
+                Finestra.Scheda.Salva()
+            End Using
             Dim Riletto As New Archivi With {.ConfigurazioniSoftware = Config}
             Riletto.GeneraArchivioCompleto("LIBRI")
             Assert.Equal("Libro 5", Riletto.dtGestioneGlobale.Rows.Find(5)("C1"))
@@ -192,15 +199,24 @@ Public Class UtilitaTests
         Return Finestra.Controls.OfType(Of MyButton).First(Function(b) b.Text = Testo)
     End Function
 
-    ''' <summary>Utilita's backup (43) or restore (81) button, then LIBRI from Cartella in the Backup form.</summary>
-    Private Shared Sub UsaBackup(Config As ConfigurazioniSoftware, Indice As Integer, Cartella As String)
+    ''' <summary>
+    ''' Utilita's backup (43) or restore (81) button, then LIBRI from Cartella in the Backup form;
+    ''' Utilita opened from Principale's menu when given.
+    ''' </summary>
+    Private Shared Sub UsaBackup(Config As ConfigurazioniSoftware, Indice As Integer, Cartella As String, Optional Principale As Avvio.FormPrincipale = Nothing)
         Using Scegli As Timer = AllApertura(Of Utilita.Backup)(Sub(f) ScegliLIBRI(f, Cartella)),
               Clicca As Timer = AllApertura(Of Utilita.Utilita)(Sub(u)
                                                   Bottone(u, Config.DescrizioniInLingua(Indice)).PerformClick()
                                                   u.Close()
                                               End Sub),
               Finestra As New Utilita.Utilita With {.ConfigurazioniSoftware = Config}
-            Finestra.ShowDialog()
+            If Principale Is Nothing Then
+                Finestra.ShowDialog()
+            Else
+                ' The window's Load sets its menu up (it is not shown, so as not to open Collezione).
+                GetType(Form).GetMethod("OnLoad", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).Invoke(Principale, {EventArgs.Empty})
+                Campo(Of ToolStripItem)(Principale, "mnuUtilita").PerformClick()
+            End If
         End Using
     End Sub
 
