@@ -85,10 +85,14 @@ Public Class FormPrincipale
         End If
     End Sub
 
-    Private Sub FormPrincipale_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
-        If e.KeyCode = ConfigurazioniSoftware.Constants.Key.Help Then FunzioniToolbar("HELP")
-        If e.KeyCode = ConfigurazioniSoftware.Constants.Key.Ricerca Then FunzioniToolbar("FILTRA")
-    End Sub
+    ''' <summary>
+    ''' F1 and F3 from any control of the window (Mono's grids do not hand them to KeyDown).
+    ''' </summary>
+    Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
+        If keyData = ConfigurazioniSoftware.Constants.Key.Help Then FunzioniToolbar("HELP") : Return True
+        If keyData = ConfigurazioniSoftware.Constants.Key.Ricerca Then FunzioniToolbar("FILTRA") : Return True
+        Return MyBase.ProcessCmdKey(msg, keyData)
+    End Function
 
     ''' <summary>
     ''' After the window shows: the update check, the backup reminder, then the collection picker.

@@ -124,6 +124,9 @@ Public Class SchedaArticolo
             Tabella.Columns.Add(Colonna.DataField, Tipo)
             collTitoli(Tabella.TableName & "@" & Colonna.DataField) = Sottocampo.Descrizione
         Next
+        ' A row is deleted through its button, after the grid's question (DeleteRow).
+        Griglia.AllowDelete = True
+        Griglia.Columns.Add(New MyDataGridDeleteRowColumn)
         collTabelle.Add(Tabella.TableName)
         Tabelle.Add(Griglia, Tabella)
         Return Griglia
@@ -150,6 +153,8 @@ Public Class SchedaArticolo
     Private Sub SalvaTabelle()
         For Each Griglia As MyDataGrid In Tabelle.Keys
             Griglia.EditActive = False
+            ' A value the column cannot take, told by the grid, is not written.
+            If Griglia.EditActive Then Griglia.CancelEdit()
             Griglia.BindingContext(Griglia.DataSource).EndCurrentEdit()
             Dim Righe As DataTable = DirectCast(Griglia.DataSource, DataView).Table
             Righe.AcceptChanges()
@@ -168,6 +173,8 @@ Public Class SchedaArticolo
         Dim Riga As DataRow = GestioneArchivi.dtGestioneGlobale.Rows.Find(ItemID)
         If Riga Is Nothing Then Return
         Codice = ItemID
+        ' RiempiForm leaves a control as it is when the record's field is empty.
+        ConfigurazioniSoftware.AzzeraForm(Me)
         ConfigurazioniSoftware.RiempiForm(Me, Riga)
         CaricaTabelle()
     End Sub

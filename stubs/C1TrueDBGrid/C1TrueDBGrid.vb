@@ -462,8 +462,9 @@ Namespace C1.Win.C1TrueDBGrid
             End If
         End Sub
 
-        ''' <summary>Bad input or an unknown combo value is dropped silently, without the DataGridView dialog.</summary>
+        ''' <summary>A typed value the column cannot take is told with the reason; other errors (an unknown combo value) pass silently.</summary>
         Protected Overrides Sub OnDataError(displayErrorDialogIfNoHandler As Boolean, e As DataGridViewDataErrorEventArgs)
+            If (e.Context And (DataGridViewDataErrorContexts.Parsing Or DataGridViewDataErrorContexts.Commit)) <> 0 Then MessageBox.Show(e.Exception.Message, Caption, MessageBoxButtons.OK, MessageBoxIcon.Error)
             MyBase.OnDataError(False, e)
         End Sub
 

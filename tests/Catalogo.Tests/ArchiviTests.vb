@@ -55,4 +55,33 @@ Public Class RicercaTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' An opened item with no Editore and Genere shows them empty after an item that has them, and
+    ''' Salva writes none of the other item's values into it.
+    ''' </summary>
+    <Fact>
+    Public Sub Scheda_ApertaNonTieneIValoriDellaPrecedente()
+        Using Amb As New Ambiente
+            Dim Config As ConfigurazioniSoftware = Amb.Avvia()
+            Amb.AggiungiSchede(Config, 2)
+            Dim Archivio As New Archivi With {.ConfigurazioniSoftware = Config}
+            Archivio.GeneraArchivioCompleto("LIBRI")
+            Archivio.Gestione_List(1).Rows.Find(1)("C3") = "Einaudi"
+            Archivio.Gestione_List(1).Rows.Find(1)("C4") = "Romanzo"
+            Archivio.SaveTable("LIBRI", Archivio.Gestione_List(1))
+            Using Finestra As Avvio.FormPrincipale = Amb.FinestraConCatalogo(Config)
+                Dim Combo = Function(Campo As String) Finestra.Scheda.Controls.OfType(Of MyComboBox).Single(Function(c) c.DataField = Campo)
+                Finestra.Scheda.Apri(1)
+                Assert.Equal("Einaudi", Combo("C3").Text)
+                Finestra.Scheda.Apri(2)
+                Assert.Equal(String.Empty, Combo("C3").Text)
+                Assert.Equal(String.Empty, Combo("C4").Text)
+                Finestra.Scheda.Salva()
+            End Using
+            Dim Riletto As New Archivi With {.ConfigurazioniSoftware = Config}
+            Riletto.GeneraArchivioCompleto("LIBRI")
+            Assert.Equal(String.Empty, Riletto.dtGestioneGlobale.Rows.Find(2)("C3").ToString & Riletto.dtGestioneGlobale.Rows.Find(2)("C4").ToString)
+        End Using
+    End Sub
+
 End Class

@@ -123,7 +123,46 @@ Public Class ExcelTests
                     If Testo(Foglio, Riga, 0) = "Prestato a" Then Prestati.Add(Testo(Foglio, Riga + 1, 0))
                 Next
                 Assert.Equal({"Luigi", "Mario"}, Prestati.OrderBy(Function(p) p))
+
+                ' The last loan deleted through its row's button (the question answered Yes) takes its file away.
+                Dim Griglia As MyDataGrid = Finestra.Scheda.Controls.OfType(Of MyDataGrid).Single
+                Griglia.CreateControl()
+                Dim Cella As DataGridViewCell = Griglia.Rows(0).Cells(Griglia.Columns.Count - 1)
+                GetType(DataGridView).GetMethod("OnCellClick", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Griglia, {New DataGridViewCellEventArgs(Cella.ColumnIndex, 0)})
+                Assert.Single(Amb.Messaggi)
+                Finestra.Scheda.Salva()
+                Assert.False(IO.File.Exists(IO.Path.Combine(Amb.Cartella, "Dati", "LIBRI", "Tabelle", "T08_C2.xml")))
             End Using
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A date the column cannot take, typed into a loan, is told and not written; the item's
+    ''' valid loan is, and the next item opens.
+    ''' </summary>
+    <Fact>
+    Public Sub Prestiti_DataErrataSegnalataENonSalvata()
+        Using Amb As New Ambiente
+            Dim Config As ConfigurazioniSoftware = Amb.Avvia()
+            Amb.AggiungiSchede(Config, 2)
+            Using Finestra As Avvio.FormPrincipale = Amb.FinestraConCatalogo(Config)
+                Finestra.Scheda.Apri(1)
+                Prestiti(Finestra).Table.Rows.Add("Mario", New Date(2026, 12, 1))
+                Dim Griglia As MyDataGrid = Finestra.Scheda.Controls.OfType(Of MyDataGrid).Single
+                Griglia.CreateControl()
+                Griglia.CurrentCell = Griglia.Rows(0).Cells(2)
+                Griglia.BeginEdit(True)
+                Griglia.EditingControl.Text = "45/99/2025"
+                Finestra.Scheda.Salva()
+                Finestra.Scheda.Apri(2)
+                Assert.Contains("45/99/2025", Assert.Single(Amb.Messaggi))
+            End Using
+            Dim Salvati As New DataSet
+            Salvati.ReadXml(IO.Path.Combine(Amb.Cartella, "Dati", "LIBRI", "Tabelle", "T08_C1.xml"))
+            Dim Prestito As DataRow = Assert.Single(Salvati.Tables(0).Rows.Cast(Of DataRow))
+            Assert.Equal("Mario", Prestito("C1"))
+            Assert.Equal(New Date(2026, 12, 1), Prestito("C2"))
+            Assert.True(Prestito.IsNull("C3"))
         End Using
     End Sub
 
