@@ -95,12 +95,12 @@ Public Class SoftwareUpdate
                If .CurrentOptions.LinguaUtente = "ITALIANO" Then
                   ' Italian users get the Italian page in addition to the update.php page below,
                   ' so two browser windows open.
-                  Process.Start("http://" & .Constants.Site.WebUrl & "/it/" & .Constants.Application.NomeSoftware & "-aggiornamenti.htm?&Email=" & .CurrentUser.Mail & "&Rel=" & .Constants.Application.Release & "to" & vNuovaRel)
+                  Process.Start("http://" & .Constants.Site.WebUrl & "/it/" & .Constants.Application.NomeSoftware & "-aggiornamenti.htm?&Email=" & Uri.EscapeDataString(.CurrentUser.Mail) & "&Rel=" & .Constants.Application.Release & "to" & vNuovaRel)
                End If
                Dim strBuilder As New System.Text.StringBuilder
                strBuilder.Append("http://" & .Constants.Site.WebUrl & "/update.php?")
                strBuilder.Append("p=" & .Constants.Application.NomeSoftware)
-               strBuilder.Append("&Email=" & .CurrentUser.Mail)
+               strBuilder.Append("&Email=" & Uri.EscapeDataString(.CurrentUser.Mail))
                ' Rel carries both the current and the new release, joined by "to".
                strBuilder.Append("&Rel=" & .Constants.Application.Release & "to" & vNuovaRel)
                Process.Start(strBuilder.ToString)

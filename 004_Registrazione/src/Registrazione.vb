@@ -294,7 +294,7 @@ Partial Public Class Registrazione
         ' The e-mail is appended to the support link only when the stored address is not empty.
         Dim tstrWBPage As String = "http://shop.vendor.example/help-request.php?software=" & ConfigurazioniSoftware.Constants.Application.NomeSoftware
         If ConfigurazioniSoftware.CurrentUser.Mail.Length > 0 Then
-            tstrWBPage = tstrWBPage & "&email=" & ConfigurazioniSoftware.CurrentUser.Mail
+            tstrWBPage = tstrWBPage & "&email=" & Uri.EscapeDataString(ConfigurazioniSoftware.CurrentUser.Mail)
         End If
         txtSupport.Links(0).LinkData = tstrWBPage
         Me.Controls.Add(txtSupport)

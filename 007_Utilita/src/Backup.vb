@@ -117,6 +117,7 @@ Public Class Backup
 
     Private Sub Form_Disposed(sender As Object, e As EventArgs) Handles MyBase.Disposed
         dtGrid.Dispose()
+        If BackgroundImage IsNot Nothing Then BackgroundImage.Dispose()
     End Sub
 #End Region
 

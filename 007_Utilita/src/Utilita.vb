@@ -149,6 +149,7 @@ Partial Public Class Utilita
     End Sub
 
     Private Sub Utilita_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
+        If Me.BackgroundImage IsNot Nothing Then Me.BackgroundImage.Dispose()
     End Sub
 
     Private Sub ConfiguraOggetti()
@@ -188,9 +189,9 @@ Partial Public Class Utilita
 
         lblAdminPassword.Top = CInt(btnInvioArchivio.Top + btnInvioArchivio.Height + 10 * MyGlobalScreen_Height_FattoreMoltiplicativo)
         lblAdminPassword.Left = CInt(btnBackup.Left)
-        txtAdminPassword.Top = lblAdminPassword.Top - CInt(lblAdminPassword.Height - (txtAdminPassword.Height / 2))
+        txtAdminPassword.Top = lblAdminPassword.Top + CInt((lblAdminPassword.Height - txtAdminPassword.Height) / 2)
         txtAdminPassword.Left = lblAdminPassword.Left + lblAdminPassword.Width + CInt(5 * MyGlobalScreen_Width_FattoreMoltiplicativo)
-        btnAdminCheck.Top = lblAdminPassword.Top - CInt(lblAdminPassword.Height - (btnAdminCheck.Height / 2))
+        btnAdminCheck.Top = lblAdminPassword.Top + CInt((lblAdminPassword.Height - btnAdminCheck.Height) / 2)
         btnAdminCheck.Left = txtAdminPassword.Left + txtAdminPassword.Width + CInt(5 * MyGlobalScreen_Width_FattoreMoltiplicativo)
 
         btnImport.Top = CType(txtAdminPassword.Top + txtAdminPassword.Height + 10 * MyGlobalScreen_Height_FattoreMoltiplicativo, Integer)
@@ -266,18 +267,21 @@ Partial Public Class Utilita
         Dim frm As New UnioneArchivi.Import
         frm.ConfigurazioniSoftware = ConfigurazioniSoftware
         frm.ShowDialog()
+        frm.Dispose()
     End Sub
 
     Private Sub btnImportFoto_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         Dim frm As New UnioneArchivi.ImportFoto
         frm.ConfigurazioniSoftware = ConfigurazioniSoftware
         frm.ShowDialog()
+        frm.Dispose()
     End Sub
 
     Private Sub btnImportFromXML_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
         Dim frm As New UnioneArchivi.ImportFromXML
         frm.ConfigurazioniSoftware = ConfigurazioniSoftware
         frm.ShowDialog()
+        frm.Dispose()
     End Sub
 
     Private Sub btnXlsToXml_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
@@ -340,7 +344,7 @@ Partial Public Class Utilita
             sName = "trialuser"
             sCodiceCliente = "trialuser"
         End If
-        If FunzioniWeb.ApriFtp("ftp.assistenza.example", "ftp-user", "FTP_PASSWORD", 21217) Then
+        If FunzioniWeb.ApriFtp("ftp.assistenza.example", System.Configuration.ConfigurationManager.AppSettings("FtpAssistenzaUtente"), System.Configuration.ConfigurationManager.AppSettings("FtpAssistenzaPassword"), 21217) Then
             Dim frmWaiting As New Waiting
             frmWaiting.ConfigurazioniSoftware = ConfigurazioniSoftware
             Dim tAttesa As New System.Threading.Thread(AddressOf frmWaiting.WaitingStart)

@@ -80,10 +80,14 @@ Public Class UtilitaTests
     ''' <summary>
     ''' The send job against a real FTP server (Debian's python3-pyftpdlib) on this machine, with
     ''' the code's host name pointed here; the site check goes through a proxy that answers 200.
+    ''' The server's account is the start's setting: the part's own texts do not hold it.
     ''' </summary>
     <Fact>
     Public Sub Utilita_InviaGliArchiviAlServerFtp()
         Const Host As String = "ftp.assistenza.example"
+        Dim Impostazioni As Specialized.NameValueCollection = System.Configuration.ConfigurationManager.AppSettings
+        Dim Parte As String = BitConverter.ToString(IO.File.ReadAllBytes(GetType(Utilita.Utilita).Assembly.Location))
+        Assert.DoesNotContain(BitConverter.ToString(Text.Encoding.Unicode.GetBytes(Impostazioni("FtpAssistenzaPassword"))), Parte)
         Using Amb As New Ambiente
             Dim Config As ConfigurazioniSoftware = Amb.Avvia()
             Amb.AggiungiSchede(Config, 3)
@@ -97,7 +101,7 @@ Public Class UtilitaTests
             End If
 
             Using Sito As New SitoCheRisponde,
-                  Server As Process = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p 21217 -w -u ftp-user -P FTP_PASSWORD -d " & Radice) With {.UseShellExecute = False, .RedirectStandardError = True})
+                  Server As Process = Process.Start(New ProcessStartInfo("/usr/bin/python3", "-m pyftpdlib -i 127.0.0.1 -p 21217 -w -u " & Impostazioni("FtpAssistenzaUtente") & " -P " & Impostazioni("FtpAssistenzaPassword") & " -d " & Radice) With {.UseShellExecute = False, .RedirectStandardError = True})
                 Try
                     For Tentativo As Integer = 1 To 50
                         Try
