@@ -64,6 +64,8 @@ Public Class MyBubbleBar
 
         'Timer per la gestione del toopTip
         AddHandler Timer1.Tick, AddressOf Timer1_Tick
+        ' Released with the bar, so the clock stops once its window is closed.
+        AddHandler Me.Disposed, Sub() Timer1.Dispose()
         ' The tick handler reads the label through the timer's Tag. Text before the "   -"
         ' separator is kept as a prefix.
         Timer1.Tag = ToolTip
@@ -102,6 +104,8 @@ Public Class MyBubbleBar
             .Height = MyObjDefinition.HeightStd.BubbleBar 'Altezza della toolbar
         End With
         FormAppoggio.Controls.Remove(LabelAppoggio)        'Tolgo la label al Form (serviva solo per il calcolo dell'altezza della label Codice)
+        LabelAppoggio.Dispose()
+        FormAppoggio.Dispose()
 
         ToolTip.Text = String.Empty
         Me.Controls.Add(ToolTip)    'Lo metto sulla form, perche' sino a quando non e' sulla form non e' scorrevole

@@ -72,11 +72,12 @@ Public Class MyCheckBox
 	End Sub
 
 	''' <summary>
-	''' There is no guard here: every click overwrites OldValue with "True" or "False".
+	''' There is no guard here: every click overwrites OldValue with "True" or "False". The base
+	''' control has already toggled Checked, so the state before the click is its opposite.
 	''' </summary>
 	Private Sub MyCheckBox_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Click
 		MyObjDefinition.objActiveControl.Oggetto = Me
-		MyObjDefinition.objActiveControl.OldValue = Me.Checked.ToString
+		MyObjDefinition.objActiveControl.OldValue = (Not Me.Checked).ToString
 	End Sub
 
 End Class

@@ -88,9 +88,9 @@ Public Class MyDataGrid
             Dim myCol As MyDataGridNumericColumn = DirectCast(Columns(CType(sender, MyDataGrid).Col), MyDataGridNumericColumn)
             If e.KeyCode = Keys.OemMinus OrElse e.KeyCode = Keys.Subtract Then
                 If myCol.Minimum < 0 Then
-                    ' A row being added or an empty cell has no number to negate, so the value
-                    ' starts at 0.
-                    If CType(sender, MyDataGrid).AddNewMode = AddNewModeEnum.AddNewCurrent OrElse (myCol.Value).ToString.Trim = "" Then
+                    ' A row being added, an empty cell or one holding only a separator has no
+                    ' number to negate, so the value starts at 0.
+                    If CType(sender, MyDataGrid).AddNewMode = AddNewModeEnum.AddNewCurrent OrElse (myCol.Value).ToString.Trim = "" OrElse Not IsNumeric(myCol.Text.Replace("-", String.Empty)) Then
                         myCol.Value = 0
                     Else
                         myCol.Value = -CDbl(myCol.Text.Replace("-", String.Empty))
@@ -170,7 +170,10 @@ Public Class MyDataGrid
                         e.KeyChar = String.Empty
                         Exit Sub
                     Else
+                        ' KeyDown has already made the value negative, so the minus itself is
+                        ' dropped.
                         If e.KeyChar = "-"c AndAlso myCol.Text.Length > 0 AndAlso myCol.Text.Substring(0, 1) = "-" Then
+                            e.KeyChar = String.Empty
                             Exit Sub
                         End If
                     End If
@@ -178,9 +181,9 @@ Public Class MyDataGrid
 
         ElseIf TypeOf Columns(CType(sender, MyDataGrid).Col) Is MyDataGridTextColumn Then
             Dim myCol As MyDataGridTextColumn = DirectCast(Columns(CType(sender, MyDataGrid).Col), MyDataGridTextColumn)
-            ' Once the text length reaches MaxLength, further characters are dropped. A
-            ' MaxLength of 0 means no limit.
-            If myCol.MaxLength > 0 AndAlso myCol.Text.ToString.Length = myCol.MaxLength Then
+            ' Once the text length reaches MaxLength, further characters are dropped; Backspace
+            ' and the other control keys still pass. A MaxLength of 0 means no limit.
+            If myCol.MaxLength > 0 AndAlso myCol.Text.ToString.Length = myCol.MaxLength AndAlso Not Char.IsControl(e.KeyChar) Then
                 e.KeyChar = String.Empty
                 Exit Sub
             End If
@@ -255,10 +258,12 @@ Public Class MyDataGrid
                         myFileCol.MyColFile.Text = myName
                         myFileCol.FilesPath_UserLastSelected = IO.Path.GetDirectoryName(FileDialog.FileName)
                     Catch ex As Exception
+                        MessageBox.Show(ex.Message, String.Empty, MessageBoxButtons.OK, MessageBoxIcon.Error)
                     End Try
                 End If
                 Me.Cursor = Cursors.Default
             End If
+            FileDialog.Dispose()
             FileDialog = Nothing
         ElseIf TypeOf Me.Columns(Me.Col) Is MyDataGridFileOpenColumn Then
             Dim myFileCol As MyDataGridFileOpenColumn = DirectCast(Me.Columns(Me.Col), MyDataGridFileOpenColumn)

@@ -87,11 +87,12 @@ Public Class MyDataGrid_New
             FileDialog.OpenFileDialogForm.Text = myFileCol.OpenFileDialogTitle
             ' Start folder: FilesPath when the row already names a file. Otherwise the folder
             ' last picked from, or else the drive root of FilesPath.
-            If e.Row.Cells(myFileCol.MyColFile.FieldName).Value.ToString.Trim.Length > 0 Then
+            ' The new row and an empty cell hold Nothing.
+            If Convert.ToString(e.Row.Cells(myFileCol.MyColFile.FieldName).Value).Trim.Length > 0 Then
                 FileDialog.InitialDirectory = myFileCol.FilesPath
                 FileDialog.FileName = e.Row.Cells(myFileCol.MyColFile.FieldName).Value.ToString.Trim
             Else
-                If myFileCol.FilesPath_UserLastSelected.Length > 0 Then
+                If Not String.IsNullOrEmpty(myFileCol.FilesPath_UserLastSelected) Then
                     FileDialog.InitialDirectory = myFileCol.FilesPath_UserLastSelected
                 Else
                     FileDialog.InitialDirectory = IO.Path.GetPathRoot(myFileCol.FilesPath)
@@ -117,11 +118,13 @@ Public Class MyDataGrid_New
                             ' row starts from this folder.
                             myFileCol.FilesPath_UserLastSelected = IO.Path.GetDirectoryName(FileDialog.FileName)
                         Catch ex As Exception
+                            MessageBox.Show(ex.Message, String.Empty, MessageBoxButtons.OK, MessageBoxIcon.Error)
                         End Try
                     End If
                 Next
                 Me.Cursor = Cursors.Default
             End If
+            FileDialog.Dispose()
             FileDialog = Nothing
         End If
     End Sub

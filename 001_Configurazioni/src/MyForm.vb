@@ -447,7 +447,8 @@ Public Class MyNumericBox
           End If
         End If
       Case Else
-        If Not AccettaChar Then
+        ' Only digits and Backspace pass: a digit key held with Shift gives its symbol.
+        If Not AccettaChar OrElse Not (Char.IsDigit(e.KeyChar) OrElse e.KeyChar = ControlChars.Back) Then
           e.KeyChar = String.Empty
           Return
         End If

@@ -16,6 +16,8 @@ Public Class MyToolBar
 
         'Timer per la gestione del toopTip
         AddHandler Timer1.Tick, AddressOf Timer1_Tick
+        ' Released with the bar, so the clock stops once its window is closed.
+        AddHandler Me.Disposed, Sub() Timer1.Dispose()
         ' The tick handler reads the label back through the timer's Tag, not through the field.
         Timer1.Tag = ToolTip
         Timer1.Start()
@@ -45,6 +47,8 @@ Public Class MyToolBar
             .Width = LabelAppoggio.Width + (20 * MyObjDefinition.MyGlobalScreen_Width_FattoreMoltiplicativo)
         End With
         FormAppoggio.Controls.Remove(LabelAppoggio)        'Tolgo la label al Form (serviva solo per il calcolo dell'altezza della label Codice)
+        LabelAppoggio.Dispose()
+        FormAppoggio.Dispose()
 
         ' Cleared after measuring, so the label is empty until the first tick writes the date and
         ' time.
