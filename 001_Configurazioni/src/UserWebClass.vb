@@ -18,12 +18,13 @@ Public Class UserWeb
 	End Sub
 
 	''' <summary>
-	''' Adds the five "Info" columns to the shared dtArchivio. Each request method clears them
-	''' afterwards. Calling Load twice without clearing throws, because a column name is already
-	''' present.
+	''' Adds the five "Info" columns to a new dtArchivio, so a request that failed half-way (its
+	''' columns, rows and DataSet still on the old table) does not stop the next. Each request
+	''' method clears them afterwards.
 	''' </summary>
 	Public Sub Load()
 
+		dtArchivio = New DataTable
 		With dtArchivio.Columns
 			.Add("Table", GetType(String))
 			.Add("Operation", GetType(String))
@@ -60,6 +61,9 @@ Public Class UserWeb
 		Dim NomeFile As String = (Math.Round(rnd.NextDouble, 9) * 1000000000).ToString & ".xml"
 		ds.WriteXml(Me.ConfigurazioniSoftware.PercorsoFilesWeb & NomeFile, XmlWriteMode.IgnoreSchema)
 		Dim sr As New StreamReader(Me.ConfigurazioniSoftware.PercorsoFilesWeb & NomeFile)
+		' Read and closed first, so the file is no longer in use when it is deleted.
+		Dim Richiesta As String = sr.ReadToEnd
+		sr.Close()
 
 		FunzioniFiles.File.Delete(Me.ConfigurazioniSoftware.PercorsoFilesWeb & NomeFile)
 		dtArchivio.Rows.Clear()
@@ -70,7 +74,7 @@ Public Class UserWeb
 		ds.Tables.Clear()
 		ds.Dispose()
 
-		Return sr.ReadToEnd
+		Return Richiesta
 	End Function
 	''' <summary>
 	''' Needs a "Details" table with at least one row and ExpirationDate, UserName and Password
@@ -206,6 +210,9 @@ Public Class UserWeb
 		dsSave.WriteXml(Me.ConfigurazioniSoftware.PercorsoFilesWeb & NomeFile, XmlWriteMode.IgnoreSchema)
 
 		Dim sr As New StreamReader(Me.ConfigurazioniSoftware.PercorsoFilesWeb & NomeFile)
+		' Read and closed first, so the file is no longer in use when it is deleted.
+		Dim Richiesta As String = sr.ReadToEnd
+		sr.Close()
 
 		FunzioniFiles.File.Delete(Me.ConfigurazioniSoftware.PercorsoFilesWeb & NomeFile)
 		dtArchivio.Rows.Clear()
@@ -221,7 +228,7 @@ Public Class UserWeb
 		dsSave.Tables.Clear()
 		dsSave.Dispose()
 
-		Return sr.ReadToEnd
+		Return Richiesta
 	End Function
 
 	''' <summary>
@@ -247,6 +254,9 @@ Public Class UserWeb
 		Dim NomeFile As String = (Math.Round(rnd.NextDouble, 9) * 1000000000).ToString & ".xml"
 		ds.WriteXml(Me.ConfigurazioniSoftware.PercorsoFilesWeb & NomeFile, XmlWriteMode.IgnoreSchema)
 		Dim sr As New StreamReader(Me.ConfigurazioniSoftware.PercorsoFilesWeb & NomeFile)
+		' Read and closed first, so the file is no longer in use when it is deleted.
+		Dim Richiesta As String = sr.ReadToEnd
+		sr.Close()
 
 		FunzioniFiles.File.Delete(Me.ConfigurazioniSoftware.PercorsoFilesWeb & NomeFile)
 		dtArchivio.Rows.Clear()
@@ -255,7 +265,7 @@ Public Class UserWeb
 		ds.Tables.Clear()
 		ds.Dispose()
 
-		Return sr.ReadToEnd
+		Return Richiesta
 	End Function
 
 	''' <summary>

@@ -40,9 +40,11 @@ Public Class WEBhtml
 	Private Sub WEB_POST()
 		Dim StartTicks As Integer = My.Computer.Clock.TickCount
 		Try
-			Dim cln As New Net.WebClient
-			Dim Ascii As String = cln.DownloadString(Url)
-			Html = Ascii
+			Using cln As New Net.WebClient
+				Dim Ascii As String = cln.DownloadString(Url)
+				Html = Ascii
+			End Using
+			Time = CUInt(My.Computer.Clock.TickCount - StartTicks)
 		Catch ex As Exception
 			Err = ex
 			Time = CUInt(My.Computer.Clock.TickCount - StartTicks)

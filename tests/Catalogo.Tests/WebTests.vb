@@ -27,6 +27,8 @@ Public Class WebTests
     Private WithEvents Chiusore As New Timer With {.Interval = 200}
     ''' <summary>The folder a folder dialog is answered with; without one it is cancelled.</summary>
     Private CartellaRichiesta As String
+    ''' <summary>The last download that told it was done.</summary>
+    Private Download As WEBhtml
 
     Public Sub New()
         Environment.SetEnvironmentVariable("PATH", Browser & IO.Path.PathSeparator & PathPrima)
@@ -172,6 +174,49 @@ Public Class WebTests
                 Tutti(Of ToolStrip)(Finestra).SelectMany(Function(t) t.Items.OfType(Of ToolStripButton)).Single.PerformClick()
                 Assert.Equal("https://www.catalogsoftware.example/it/software-catalogazione-libri-quadri-collezioni-ricette-monete/help/", PagineAperte(1).Single)
             End Using
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' The release that the forced update check downloads tells the time it took.
+    ''' </summary>
+    <Fact>
+    Public Sub ControlloAggiornamenti_Scaricato_DiceIlTempo()
+        AvviaSito(New ConstantsClass().Application.Release)
+        Using Amb As New Ambiente
+            Dim Aggiornamento As New SoftwareUpdate With {.ConfigurazioniSoftware = Amb.Avvia()}
+            AddHandler WEBhtml.WebHtml_Done, AddressOf Scaricato
+            Try
+                Aggiornamento.CheckForNewUpdates(True)
+                Dim Limite As Date = Now.AddSeconds(10)
+                Do Until Download IsNot Nothing OrElse Now > Limite
+                    Application.DoEvents()
+                Loop
+            Finally
+                RemoveHandler WEBhtml.WebHtml_Done, AddressOf Scaricato
+            End Try
+            Assert.Null(Download.Exception)
+            Assert.NotEqual(0UI, Download.TimeTook)
+        End Using
+    End Sub
+
+    Private Sub Scaricato(ByRef Sender As WEBhtml)
+        Download = Sender
+    End Sub
+
+    ''' <summary>
+    ''' A user request built while the web folder is missing fails; once the folder is back, the
+    ''' next request is built.
+    ''' </summary>
+    <Fact>
+    Public Sub RichiestaUtente_DopoUnErrore_SiCostruisceAncora()
+        Using Amb As New Ambiente
+            Dim Richieste As New UserWeb With {.ConfigurazioniSoftware = Amb.Avvia()}
+            Dim CartellaWeb As String = IO.Path.Combine(Amb.Cartella, "Web")
+            IO.Directory.Delete(CartellaWeb, True)
+            Assert.ThrowsAny(Of IO.IOException)(Function() Richieste.GetUserData("R", Mail))
+            IO.Directory.CreateDirectory(CartellaWeb)
+            Assert.Contains("<RegistrationEmail>" & Mail & "</RegistrationEmail>", Richieste.GetUserData("R", Mail))
         End Using
     End Sub
 
