@@ -8,7 +8,7 @@ Public Class MyDataGridFileSearchColumn_New
 
     Private _OpenFileDialogTitle As String
     Private _FilesPath As String
-    Private _FilesPath_UserLastSelected As String
+    Private _FilesPath_UserLastSelected As String = String.Empty
     Private _MyColFile As MyDataGridTextColumn_New
 
     Public Sub New()

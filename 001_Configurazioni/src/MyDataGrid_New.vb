@@ -92,7 +92,7 @@ Public Class MyDataGrid_New
                 FileDialog.InitialDirectory = myFileCol.FilesPath
                 FileDialog.FileName = e.Row.Cells(myFileCol.MyColFile.FieldName).Value.ToString.Trim
             Else
-                If Not String.IsNullOrEmpty(myFileCol.FilesPath_UserLastSelected) Then
+                If myFileCol.FilesPath_UserLastSelected.Length > 0 Then
                     FileDialog.InitialDirectory = myFileCol.FilesPath_UserLastSelected
                 Else
                     FileDialog.InitialDirectory = IO.Path.GetPathRoot(myFileCol.FilesPath)
