@@ -181,9 +181,10 @@ Public Class MyDataGrid
 
         ElseIf TypeOf Columns(CType(sender, MyDataGrid).Col) Is MyDataGridTextColumn Then
             Dim myCol As MyDataGridTextColumn = DirectCast(Columns(CType(sender, MyDataGrid).Col), MyDataGridTextColumn)
-            ' Once the text length reaches MaxLength, further characters are dropped; Backspace
-            ' and the other control keys still pass. A MaxLength of 0 means no limit.
-            If myCol.MaxLength > 0 AndAlso myCol.Text.ToString.Length = myCol.MaxLength AndAlso Not Char.IsControl(e.KeyChar) Then
+            ' Once the text length reaches MaxLength, further characters are dropped; Backspace,
+            ' the other control keys and a character typed over a selection still pass. A
+            ' MaxLength of 0 means no limit.
+            If myCol.MaxLength > 0 AndAlso myCol.Text.ToString.Length = myCol.MaxLength AndAlso Not Char.IsControl(e.KeyChar) AndAlso CType(sender, MyDataGrid).SelectionLength = 0 Then
                 e.KeyChar = String.Empty
                 Exit Sub
             End If

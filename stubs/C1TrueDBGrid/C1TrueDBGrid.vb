@@ -163,6 +163,14 @@ Namespace C1.Win.C1TrueDBGrid
             End Set
         End Property
 
+        ''' <summary>How many characters of the cell being edited are selected (0 when no cell is edited).</summary>
+        Public ReadOnly Property SelectionLength As Integer
+            Get
+                Dim box As TextBox = TryCast(EditingControl, TextBox)
+                Return If(box Is Nothing, 0, box.SelectionLength)
+            End Get
+        End Property
+
         ''' <summary>Index of the current column (0 without a current cell).</summary>
         Public ReadOnly Property Col As Integer
             Get

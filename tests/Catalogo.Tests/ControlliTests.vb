@@ -29,7 +29,8 @@ Public Class ControlliTests
     End Sub
 
     ''' <summary>
-    ''' A loan's name as long as its column allows takes Backspace, and no further letter.
+    ''' A loan's name as long as its column allows takes Backspace and a letter typed over a
+    ''' selection, and no further letter.
     ''' </summary>
     <Fact>
     Public Sub Prestiti_NomeAlMassimo_AccettaBackspace()
@@ -44,8 +45,11 @@ Public Class ControlliTests
                 Griglia.CreateControl()
                 Griglia.CurrentCell = Griglia.Rows(0).Cells(0)
                 Griglia.BeginEdit(True)
+                DirectCast(Griglia.EditingControl, TextBox).Select(5, 0)
                 Assert.True(Premi(Griglia.EditingControl, Keys.Back, ControlChars.Back))
                 Assert.False(Premi(Griglia.EditingControl, Keys.A, "a"c))
+                DirectCast(Griglia.EditingControl, TextBox).SelectAll()
+                Assert.True(Premi(Griglia.EditingControl, Keys.A, "a"c))
             End Using
         End Using
     End Sub
