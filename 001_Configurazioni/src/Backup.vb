@@ -182,6 +182,9 @@ Public Class Backup
             drSeek = dtCopie.NewRow
 
             drSeek("Archivio") = CodiceArchivio
+            ' A new row starts with a modification date, as GenerateXmlFile gives, which
+            ' HasSegnalazione reads beside the save date.
+            drSeek("UltimaModifica") = Now
 
             dtCopie.Rows.Add(drSeek)
 
@@ -248,11 +251,15 @@ Public Class Backup
 
         If SalvataggioPath.Length = 0 Then SalvataggioPath = ConfigurazioniSoftware.PercorsoFilesCopie
 
-        FunzioniFiles.Directory.Delete(ConfigurazioniSoftware.PercorsoFilesDB & NomeArchivio)
+        ' A backup without its data folder throws here, one without its files at their copy: both
+        ' before the live data folder is deleted.
+        If Not FunzioniFiles.Directory.TestaEsistenza(SalvataggioPath & NomeArchivio & "\Dati") Then Throw New DirectoryNotFoundException(SalvataggioPath & NomeArchivio & "\Dati")
 
         IO.File.Copy(SalvataggioPath & NomeArchivio & "\" & NomeArchivio & ".xml", ConfigurazioniSoftware.PercorsoFilesDB & NomeArchivio & ".xml", True)
 
         IO.File.Copy(SalvataggioPath & NomeArchivio & "\" & NomeArchivio & " DefinizioneCampi.xml", ConfigurazioniSoftware.PercorsoFilesDB & NomeArchivio & " DefinizioneCampi.xml", True)
+
+        FunzioniFiles.Directory.Delete(ConfigurazioniSoftware.PercorsoFilesDB & NomeArchivio)
 
         My.Computer.FileSystem.CopyDirectory(SalvataggioPath & NomeArchivio & "\Dati", ConfigurazioniSoftware.PercorsoFilesDB & NomeArchivio)
 

@@ -142,7 +142,7 @@ Public Class CataloghiStruttura
 
     ''' <summary>
     ''' Returns only fields with a non-blank Tipo and Descrizione, sorted by Ordine and then
-    ''' Codice. The definitions are read into a separate DataSet, apart from dtDefinizioniCampo.
+    ''' Codice. The definitions are copied into a separate DataSet, apart from dtDefinizioniCampo.
     ''' </summary>
     Function Load(CodiceCatalogo As String) As List(Of CampoClass)
 
@@ -152,9 +152,9 @@ Public Class CataloghiStruttura
         Dim dv As New DataView
         dv = New DataView(dtArchivio, String.Empty, "Ordine, Codice", DataViewRowState.CurrentRows)
 
-        Dim ds As New DataSet
-        ' This path has no underscore fallback, unlike LoadTable.
-        ds.ReadXml(Me.ConfigurazioniSoftware.PercorsoFilesDB & CodiceCatalogo & " DefinizioneCampi.xml")
+        ' A copy of the definitions LoadTable read, from the name with spaces when needed; empty for
+        ' a catalog without files.
+        Dim ds As DataSet = dsDefinizioniCampo.Copy()
 
         For Each rg As DataRowView In dv
 

@@ -443,7 +443,7 @@ Public Class ConfigurazioniSoftware
         Next
 
         'Correzione di alcuni campi rinominati
-        AllineaClassi(XmlFileName)
+        If FunzioniFiles.File.TestaEsistenza(XmlFileName) Then AllineaClassi(XmlFileName)
 
         ' By now AllineaClassi may already have rewritten the file on disk.
         Dim strTableName As String = String.Empty
@@ -539,7 +539,8 @@ Public Class ConfigurazioniSoftware
 
                                     ' Comma or point is taken as the decimal separator whatever
                                     ' the culture. "12,5" gives 12 + 5/10 = 12.5, "3.25" gives 3 +
-                                    ' 25/100 = 3.25, and empty text gives 0.
+                                    ' 25/100 = 3.25, "-12,5" gives -12 - 5/10 = -12.5, and empty
+                                    ' text gives 0.
                                     Case GetType(Double), GetType(Single)
                                         Dim strImporto As String = String.Empty
                                         Try
@@ -564,7 +565,7 @@ Public Class ConfigurazioniSoftware
                                                     objNewRow(strField) = 0
                                                 End If
                                                 If strDecimali.Length > 0 Then
-                                                    objNewRow(strField) = DirectCast(objNewRow(strField), Double) + Double.Parse(strDecimali) / Math.Pow(10, strDecimali.Length)
+                                                    objNewRow(strField) = CDbl(objNewRow(strField)) + If(strIntero.StartsWith("-"), -1, 1) * Double.Parse(strDecimali) / Math.Pow(10, strDecimali.Length)
                                                 End If
                                             End If
                                         Catch ex As Exception
@@ -1176,11 +1177,14 @@ Public Class ConfigurazioniSoftware
                 '
                 'Modifica per gestire tabcontrol all'interno di un panel
             ElseIf TypeOf objChild Is MyTabControl OrElse TypeOf objChild Is DevComponents.DotNetBar.SuperTabControlPanel Then
-                With DirectCast(objChild, MyTabControl)
-                    PositioningCollections(objChild, .PosizioneRiga, 0, collControlsPosRiga, collControlsPosColonna)
-                End With
+                ' Only a tab control has a row; a SuperTabControlPanel just lays out its children.
+                If TypeOf objChild Is MyTabControl Then
+                    With DirectCast(objChild, MyTabControl)
+                        PositioningCollections(objChild, .PosizioneRiga, 0, collControlsPosRiga, collControlsPosColonna)
+                    End With
+                End If
                 ConfigurazioneStandardSingleObj(ActiveForm, objChild, RigaDB, FormResizedPerc)
-                ConfigurazioneStandardOggettiChild(ActiveForm, DirectCast(objChild, MyTabControl), RigaDB, FormResizedPerc)
+                ConfigurazioneStandardOggettiChild(ActiveForm, objChild, RigaDB, FormResizedPerc)
 
             ElseIf TypeOf objChild Is MyTabControlPage Then
                 With DirectCast(objChild, MyTabControlPage)
@@ -1215,7 +1219,7 @@ Public Class ConfigurazioniSoftware
                         '
                         If TypeOf objCtrl Is MyDataGrid Then
                             maxH += CInt(ActiveScreen.ActiveMonitor.Bounds.Height * 0.01)
-                        ElseIf TypeOf objControl Is MyDateBox Then
+                        ElseIf TypeOf objCtrl Is MyDateBox Then
                             maxH += CInt(ActiveScreen.ActiveMonitor.Bounds.Height * 0.02)
                         End If
                     End If
@@ -1329,10 +1333,10 @@ Public Class ConfigurazioniSoftware
                 FormResized = 0.75
             Case Is > 15
                 FormResized = 0.9
-            Case Is < -15
-                FormResized = 1.1
             Case Is < -25
                 FormResized = 1.2
+            Case Is < -15
+                FormResized = 1.1
         End Select
         '
         If TypeOf objControl Is MyBubbleBar Then
@@ -2296,9 +2300,9 @@ Public Class ConfigurazioniSoftware
                 End If
                 '
                 For Each objChild As Control In ctrlTemp.Controls
-                    If TypeOf objChild Is MyPanel OrElse TypeOf objChild Is MyTabControlPage OrElse TypeOf objChild Is DevComponents.DotNetBar.SuperTabControlPanel Then
+                    If TypeOf objChild Is MyPanel OrElse TypeOf objChild Is MyTabControl OrElse TypeOf objChild Is MyTabControlPage OrElse TypeOf objChild Is DevComponents.DotNetBar.SuperTabControlPanel Then
                         For Each objChild2 As Control In objChild.Controls
-                            If TypeOf objChild2 Is MyPanel OrElse TypeOf objChild2 Is DevComponents.DotNetBar.SuperTabControlPanel Then
+                            If TypeOf objChild2 Is MyPanel OrElse TypeOf objChild2 Is MyTabControl OrElse TypeOf objChild2 Is MyTabControlPage OrElse TypeOf objChild2 Is DevComponents.DotNetBar.SuperTabControlPanel Then
                                 For Each objChild3 As Control In objChild2.Controls
                                     If TypeOf objChild3 Is MyNumericBox OrElse TypeOf objChild3 Is MyTextBox OrElse TypeOf objChild3 Is MyTextEditor_from_MyTextBox OrElse _
                                              TypeOf objChild3 Is MyComboBox OrElse TypeOf objChild3 Is MyDateBox OrElse TypeOf objChild3 Is MyCheckBox OrElse _

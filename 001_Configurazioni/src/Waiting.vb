@@ -101,13 +101,14 @@ Public Class Waiting
 			' Until then the bar creeps one unit per tick and stops 3 short of Maximum.
 			If ProgressExport.Value < ProgressExport.Maximum - 3 Then ProgressExport.Value += 1
 			If LastExecutedProcess < ActiveOperation Then
-				If LastExecutionProgress.Contains(LastExecutedProcess) = False OrElse LastExecutionProgress(LastExecutedProcess) = 0 Then
+				' The timer takes no interval under 1 ms, which a bar still at 0 would give.
+				If LastExecutionProgress.Count <= LastExecutedProcess OrElse LastExecutionProgress(LastExecutedProcess) = 0 Then
 					If LastExecutionProgress.Count > LastExecutedProcess Then
-						WaitingTimer.Interval = WaitingTimer.Interval * ProgressExport.Value / 10
+						WaitingTimer.Interval = Math.Max(1, WaitingTimer.Interval * ProgressExport.Value / 10)
 					End If
 				Else
 					If LastExecutionProgress.Count > LastExecutedProcess Then
-						WaitingTimer.Interval = (WaitingTimer.Interval * ProgressExport.Value) / LastExecutionProgress(LastExecutedProcess)
+						WaitingTimer.Interval = Math.Max(1, (WaitingTimer.Interval * ProgressExport.Value) / LastExecutionProgress(LastExecutedProcess))
 					End If
 				End If
 				LastExecutedProcess = ActiveOperation
@@ -137,8 +138,13 @@ Public Class Waiting
 		For i As Integer = ActiveExecutionProgress.Count To ActiveOperation - 1
 			ActiveExecutionProgress.Add(DateDiff(DateInterval.Second, StartingTime, Now))
 		Next
-		' These timings become the reference a later WaitingStart scales from.
+		' These timings become the reference a later WaitingStart scales from; a later run
+		' records its own from the first operation.
 		LastExecutionProgress = ActiveExecutionProgress
+		ActiveExecutionProgress = New List(Of Integer)
+		ActiveOperation = 0
+		LastExecutedProcess = 0
+		ExecutedTimesEnd = 0
 		Me.IsAlive = False
 		Me.Close()
 	End Sub

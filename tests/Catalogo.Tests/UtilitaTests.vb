@@ -78,6 +78,38 @@ Public Class UtilitaTests
     End Sub
 
     ''' <summary>
+    ''' The reminder after a backup of LIBRI when Copie.xml lists only ALTRO, saved since.
+    ''' </summary>
+    <Fact>
+    Public Sub Promemoria_DopoIlBackupDiUnArchivioNonElencato()
+        Using Amb As New Ambiente
+            Dim Config As ConfigurazioniSoftware = Amb.Avvia()
+            Dim GestioneBackup As New Configurazioni.Backup With {.ConfigurazioniSoftware = Config}
+            GestioneBackup.OpenDb()
+            GestioneBackup.dtCopie.Rows(0)("Archivio") = "ALTRO"
+            GestioneBackup.dtCopie.Rows(0)("UltimoSalvataggio") = Now
+            GestioneBackup.dsCopie.WriteXml(Config.PercorsoFilesCopie & "Copie.xml", XmlWriteMode.WriteSchema)
+            GestioneBackup.SalvataggioArchivi("LIBRI", Amb.Cartella & "/")
+            Retrodata(Config)
+            Assert.False(GestioneBackup.HasSegnalazione())
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A restore from a folder that holds no backup of LIBRI fails and leaves its records.
+    ''' </summary>
+    <Fact>
+    Public Sub Ripristino_SenzaCopiaLasciaIDati()
+        Using Amb As New Ambiente
+            Dim Config As ConfigurazioniSoftware = Amb.Avvia()
+            Amb.AggiungiSchede(Config, 3)
+            Dim GestioneBackup As New Configurazioni.Backup With {.ConfigurazioniSoftware = Config}
+            Assert.ThrowsAny(Of IO.IOException)(Sub() GestioneBackup.RipristinaArchivi("LIBRI", Amb.Cartella & "/"))
+            Assert.True(IO.File.Exists(Config.PercorsoFilesDB & "LIBRI/A0000000001.xml"))
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' The send job against a real FTP server (Debian's python3-pyftpdlib) on this machine, with
     ''' the code's host name pointed here; the site check goes through a proxy that answers 200.
     ''' The server's account is the start's setting: the part's own texts do not hold it.
