@@ -339,7 +339,15 @@ Public Class Backup
                 If TipoOperazione = "BACKUP" Then
                     objBackup.SalvataggioArchivi(pNomeArchivio, txtPercorsoSalvataggio.Text)
                 Else
-                    objBackup.RipristinaArchivi(pNomeArchivio, txtPercorsoSalvataggio.Text)
+                    ' A backup missing from the folder fails before the live data is touched: the
+                    ' reason is told and the form stays open, with no completion message.
+                    Try
+                        objBackup.RipristinaArchivi(pNomeArchivio, txtPercorsoSalvataggio.Text)
+                    Catch ex As IO.IOException
+                        Cursor = Cursors.Default
+                        MessageBox.Show(ex.Message, ConfigurazioniSoftware.DescrizioniInLingua(ConfigurazioniSoftware.Constants.Messages.Attenzione), MessageBoxButtons.OK, MessageBoxIcon.Error)
+                        Exit Sub
+                    End Try
                 End If
             End If
         Next

@@ -96,7 +96,8 @@ Public Class UtilitaTests
     End Sub
 
     ''' <summary>
-    ''' A restore from a folder that holds no backup of LIBRI fails and leaves its records.
+    ''' A restore from Utilità out of a folder that holds no backup of LIBRI tells why, with no
+    ''' completion message, and leaves its records.
     ''' </summary>
     <Fact>
     Public Sub Ripristino_SenzaCopiaLasciaIDati()
@@ -104,8 +105,11 @@ Public Class UtilitaTests
             Dim Config As ConfigurazioniSoftware = Amb.Avvia()
             Amb.AggiungiSchede(Config, 3)
             Dim GestioneBackup As New Configurazioni.Backup With {.ConfigurazioniSoftware = Config}
-            Assert.ThrowsAny(Of IO.IOException)(Sub() GestioneBackup.RipristinaArchivi("LIBRI", Amb.Cartella & "/"))
+            GestioneBackup.SalvataggioArchivi("LIBRI", Amb.Cartella & "/Copie/")
+            UsaBackup(Config, 81, Amb.Cartella & "/")
             Assert.True(IO.File.Exists(Config.PercorsoFilesDB & "LIBRI/A0000000001.xml"))
+            Assert.DoesNotContain(Amb.Messaggi, Function(m) m.Contains(Config.DescrizioniInLingua(186)))
+            Assert.Single(Amb.Messaggi)
         End Using
     End Sub
 
@@ -236,11 +240,15 @@ Public Class UtilitaTests
     End Function
 
     ''' <summary>
-    ''' Utilita's backup (43) or restore (81) button, then LIBRI from Cartella in the Backup form;
-    ''' Utilita opened from Principale's menu when given.
+    ''' Utilita's backup (43) or restore (81) button, then LIBRI from Cartella in the Backup form,
+    ''' closed if it stays open; Utilita opened from Principale's menu when given.
     ''' </summary>
     Private Shared Sub UsaBackup(Config As ConfigurazioniSoftware, Indice As Integer, Cartella As String, Optional Principale As Avvio.FormPrincipale = Nothing)
-        Using Scegli As Timer = AllApertura(Of Utilita.Backup)(Sub(f) ScegliLIBRI(f, Cartella)),
+        Using Scegli As Timer = AllApertura(Of Utilita.Backup)(Sub(f)
+                                                                   ScegliLIBRI(f, Cartella)
+                                                                   ' A failed restore leaves the form open.
+                                                                   If Not f.IsDisposed Then f.Close()
+                                                               End Sub),
               Clicca As Timer = AllApertura(Of Utilita.Utilita)(Sub(u)
                                                   Bottone(u, Config.DescrizioniInLingua(Indice)).PerformClick()
                                                   u.Close()
