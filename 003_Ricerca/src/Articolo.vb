@@ -684,11 +684,14 @@ Public Class Articolo
         ' Returns until Initialize has finished, since OriginalWidth is set at its end.
         If Me.OriginalWidth = 0 Then Return
 
+        ' The shrunk widths are not the user's: they are not saved as the column widths.
+        RemoveHandler Me.gridRicerca_NEW.ColumnWidthChanged, AddressOf gridRicerca_ColResize
         For Each col As GridViewDataColumn In Me.gridRicerca_NEW.Columns
             If col.Tag IsNot Nothing Then
                 col.Width = CInt((DirectCast(col.Tag, Integer) * (100 - FormResizedPerc)) / 100)
             End If
         Next
+        AddHandler Me.gridRicerca_NEW.ColumnWidthChanged, AddressOf gridRicerca_ColResize
 
     End Sub
 
@@ -952,8 +955,8 @@ Public Class Articolo
             If Me.cmbSort.SelectedValue IsNot Nothing Then
                 Me.dvRicerca.Sort = Me.cmbSort.SelectedValue.ToString
                 Me.Ricerca_Sorting()
-                Me.HasSortChange = True
             End If
+            Me.HasSortChange = True
         End If
 
     End Sub
@@ -1102,13 +1105,14 @@ Public Class Articolo
                         Me.bRicerca = True
                         Me.bAccettaChar = True
                         ' These key values are mapped to the character they put in the text,
-                        ' because the key's enum name would not give that character.
+                        ' because the key's enum name would not give that character. Shift puts
+                        ' none.
                         If e.KeyValue = 219 Then
                             Me.strRicerca = Me.txtRicerca.Text & "'"
                         ElseIf e.KeyValue = 32 Then
                             Me.strRicerca = Me.txtRicerca.Text & " "
                         ElseIf e.KeyValue = 16 Then
-                            Me.strRicerca = Me.txtRicerca.Text & "*"
+                            Me.strRicerca = Me.txtRicerca.Text
                         ElseIf e.KeyValue = 187 Then
                             Me.strRicerca = Me.txtRicerca.Text & "+"
                         ElseIf e.KeyValue = 189 Then
@@ -1121,10 +1125,12 @@ Public Class Articolo
                             Me.strRicerca = Me.txtRicerca.Text & (Microsoft.VisualBasic.Int(e.KeyValue) - Microsoft.VisualBasic.Int(48)).ToString.Trim
                         ElseIf e.KeyCode >= Keys.NumPad0 AndAlso e.KeyCode <= Keys.NumPad9 Then
                             Me.strRicerca = Me.txtRicerca.Text & (Microsoft.VisualBasic.Int(e.KeyValue) - Microsoft.VisualBasic.Int(96)).ToString.Trim
-                        Else
-                            ' Any other key adds the first character of its Keys name, e.g. Keys.A
-                            ' gives A.
+                        ElseIf e.KeyCode.ToString.Length = 1 Then
+                            ' A letter key adds the letter of its Keys name, e.g. Keys.A gives A.
                             Me.strRicerca = Me.txtRicerca.Text & CChar(e.KeyCode.ToString)
+                        Else
+                            ' Arrows, Delete, Tab, Ctrl and function keys add no character.
+                            Me.strRicerca = Me.txtRicerca.Text
                         End If
                 End Select
             End If
@@ -1232,7 +1238,9 @@ Public Class Articolo
         Me.collFiltri_Esatti.Clear()
         Me.collFiltri_GridCombo.Clear()
         Me.collFiltri_Parziali.Clear()
-        Me.dvRicerca.Sort = Me.cmbSort.SelectedValue.ToString
+        ' With no field chosen in cmbSort, after a header click on a column it does not list, the
+        ' view keeps its sort.
+        If Me.cmbSort.SelectedValue IsNot Nothing Then Me.dvRicerca.Sort = Me.cmbSort.SelectedValue.ToString
         ' Reuses the search-type handler to clear the typed text and reapply the now empty
         ' advanced filter.
         Me.cmbRicercaTipo_SelectedIndexChanged(Nothing, Nothing)
@@ -1377,6 +1385,7 @@ Public Class Articolo
                         Next
                     Next
                 End If
+                objFrm.Dispose()
                 objFrm = Nothing
                 Me.Visible = True
 

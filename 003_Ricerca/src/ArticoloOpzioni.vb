@@ -336,7 +336,6 @@ Partial Public Class ArticoloOpzioni
         If ConfigurazioniSoftware.CurrentOptions.FileSfondo.Length > 0 Then
             If FunzioniFiles.File.TestaEsistenza(ConfigurazioniSoftware.CurrentOptions.FileSfondo) Then
                 Me.BackgroundImage = Image.FromFile(ConfigurazioniSoftware.CurrentOptions.FileSfondo)
-                Me.BackgroundImage = Image.FromFile(ConfigurazioniSoftware.CurrentOptions.FileSfondo)
             End If
         End If
 
@@ -384,13 +383,13 @@ Partial Public Class ArticoloOpzioni
             ' back; all other columns keep their stored values.
             Cataloghi_Struttura.dtArchivio.Select(String.Format("Codice = {0}", DirectCast(rGrid.Item("Codice"), Integer)))(0)("Allineamento") = DirectCast(rGrid.Item("Allineamento"), Integer)
         Next
-        ' Alignments are saved with the structure here. The hidden-field list and the photo
-        ' percentage are only set on CatalogoSelezionato, and Cataloghi.Save persists them further
-        ' down.
+        ' Alignments are saved with the structure here. The hidden-field list, the photo
+        ' percentage and the page break are only set on CatalogoSelezionato, and Cataloghi.Save
+        ' persists them further down.
         Cataloghi_Struttura.SaveCampi(CatalogoSelezionato.Codice)
         CatalogoSelezionato.RicercaCampiNotVisible = NotVisibleList
         ' Foto
-        If txtImmaginePerc.Visible AndAlso txtImmaginePerc.Text.Length > 0 AndAlso Integer.Parse(txtImmaginePerc.Text) > 30 Then
+        If txtImmaginePerc.Visible AndAlso txtImmaginePerc.Text.Length > 0 AndAlso Integer.Parse(txtImmaginePerc.Text) >= txtImmaginePerc.Minimum Then
             ' The photo folder is cleared only when the percentage actually changes, so no photo
             ' reduced at the old percentage stays in Foto_Ricerca.
             If Not CatalogoSelezionato.RicercaFotoPerc = Integer.Parse(txtImmaginePerc.Text) Then
@@ -407,6 +406,8 @@ Partial Public Class ArticoloOpzioni
                 End If
             End If
         End If
+        ' An empty page-break box is taken as 0, no break.
+        CatalogoSelezionato.ExcelSaltoPagina = If(txtSaltoPagina.Text.Length = 0, 0, Integer.Parse(txtSaltoPagina.Text))
         Dim Cataloghi As New Configurazioni.Cataloghi With {.ConfigurazioniSoftware = Me.ConfigurazioniSoftware}
         Cataloghi.Save(CatalogoSelezionato)
 

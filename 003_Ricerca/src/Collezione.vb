@@ -172,6 +172,7 @@ Public Class Collezione
         collIntestazioni = Nothing
 
         dvRicerca.Dispose()
+        If Me.BackgroundImage IsNot Nothing Then Me.BackgroundImage.Dispose()
         Me.Dispose()
 
     End Sub
@@ -415,7 +416,8 @@ Public Class Collezione
 
     Private Sub btnOK_Click(sender As Object, e As EventArgs)
         ' oldRowSelected indexes the view in its current sort order, which is the same order the
-        ' grid shows.
+        ' grid shows. An empty list has no row to choose.
+        If dvRicerca.Count = 0 Then Return
         RowCollezione = dvRicerca(oldRowSelected).Row
         bSeleziona = True
         Me.Close()

@@ -129,6 +129,51 @@ Public Class RicercaFiltriTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' With no collection to list, OK chooses nothing.
+    ''' </summary>
+    <Fact>
+    Public Sub Collezione_OKSenzaCollezioniNonSceglie()
+        Using Amb As New Ambiente
+            Dim Config As ConfigurazioniSoftware = Amb.Avvia()
+            Dim GestioneCataloghi As New Cataloghi With {.ConfigurazioniSoftware = Config}
+            GestioneCataloghi.LoadTable()
+            GestioneCataloghi.dtArchivio.Rows.Clear()
+            GestioneCataloghi.SaveTable()
+            Config.CurrentOptions.DataTestAggiornamenti = Now
+            Dim Aperta As Boolean
+            Quando(Of Ricerca.Collezione)(
+                Sub(Collezione)
+                    Aperta = True
+                    Pulsante(Collezione, 49).PerformClick()
+                End Sub)
+            Using Finestra As New Avvio.FormPrincipale With {.ConfigurazioniSoftware = Config}
+                Finestra.Show()
+                Attendi(Function() Aperta AndAlso Not Application.OpenForms.OfType(Of Ricerca.Collezione).Any)
+                Assert.True(Aperta)
+                Assert.Null(Finestra.CatalogoSelezionato)
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' An arrow puts no character in the search box: the list stays as its text filters it.
+    ''' </summary>
+    <Fact>
+    Public Sub Articolo_FrecciaNonCambiaLaRicerca()
+        Using Amb As New Ambiente
+            Dim Config As ConfigurazioniSoftware = Amb.Avvia()
+            Amb.AggiungiSchede(Config, 20)
+            Using Finestra As Avvio.FormPrincipale = Mostra(Config)
+                Dim Casella As Control = Campo(Finestra.Ricerca, "txtRicerca")
+                Digita(Casella, "libro 1")
+                GetType(Control).GetMethod("OnKeyDown", Tutti).Invoke(Casella, {New KeyEventArgs(Keys.Left)})
+                Attendi(Function() Not Campo(Of Timer)(Finestra.Ricerca, "SearchDebounceTimer").Enabled)
+                Assert.Equal(11, Finestra.Ricerca.dvRicerca.Count)
+            End Using
+        End Using
+    End Sub
+
     <Fact>
     Public Sub Articolo_OrdinaEScorreAprendoLaScheda()
         Using Amb As New Ambiente
@@ -271,6 +316,37 @@ Public Class RicercaFiltriTests
                 Assert.False(Colonna(Finestra, "Foto").IsVisible)
                 Assert.False(Colonna(Finestra, "Foto2").IsVisible)
                 Assert.Equal({2}, New Cataloghi With {.ConfigurazioniSoftware = Config}.GetCatalogo("LIBRI").RicercaCampiNotVisible)
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A photo percentage the box takes (10 to 500) and the page break are saved; the thumbnails
+    ''' made at the old percentage are deleted.
+    ''' </summary>
+    <Fact>
+    Public Sub Opzioni_SalvaPercentualeFotoESaltoPagina()
+        Using Amb As New Ambiente
+            Dim Config As ConfigurazioniSoftware = Amb.Avvia()
+            Amb.AggiungiSchede(Config, 5)
+            Dim GestioneCataloghi As New Cataloghi With {.ConfigurazioniSoftware = Config}
+            Dim Libri As CatalogoClass = GestioneCataloghi.GetCatalogo("LIBRI")
+            Libri.HasFoto = True
+            GestioneCataloghi.Save(Libri)
+            Using Finestra As Avvio.FormPrincipale = Mostra(Config)
+                Dim Miniatura As String = IO.Path.Combine(Amb.Cartella, "Dati", "LIBRI", "Foto_Ricerca", "1.png")
+                IO.File.WriteAllText(Miniatura, String.Empty)
+                Quando(Of Ricerca.ArticoloOpzioni)(
+                    Sub(Opzioni)
+                        Campo(Of MyNumericBox)(Opzioni, "txtImmaginePerc").Text = "20"
+                        Campo(Of MyNumericBox)(Opzioni, "txtSaltoPagina").Text = "3"
+                        Pulsante(Opzioni, 49).PerformClick()
+                    End Sub)
+                Finestra.Ricerca.FunzioniToolbar("OPZIONI")
+                Libri = New Cataloghi With {.ConfigurazioniSoftware = Config}.GetCatalogo("LIBRI")
+                Assert.Equal(20, Libri.RicercaFotoPerc)
+                Assert.Equal(3, Libri.ExcelSaltoPagina)
+                Assert.False(IO.File.Exists(Miniatura))
             End Using
         End Using
     End Sub
