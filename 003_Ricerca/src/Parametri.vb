@@ -1104,7 +1104,6 @@ Public Class Parametri
 
         If ConfigurazioniSoftware.CurrentOptions.FileSfondo.Length > 0 AndAlso FunzioniFiles.File.TestaEsistenza(ConfigurazioniSoftware.CurrentOptions.FileSfondo) = True Then
             Me.BackgroundImage = Image.FromFile(ConfigurazioniSoftware.CurrentOptions.FileSfondo)
-            Me.BackgroundImage = Image.FromFile(ConfigurazioniSoftware.CurrentOptions.FileSfondo)
         End If
 
         tlbStandard.ToolTip.Left = Me.Width - tlbStandard.ToolTip.Width
@@ -1429,17 +1428,17 @@ Public Class Parametri
         If MascheraDaAprire = "EXPORT" Then
 
             Dim strSort As New System.Text.StringBuilder
-            For Each nodo As MyTreeViewNodeCheck In tvwOrdine.Nodes
-                strSort.Append("[" & nodo.Tag.ToString & "],")
+            ' The blank node that stands in for an emptied tree is a plain TreeNode without a field.
+            For Each nodo As TreeNode In tvwOrdine.Nodes
+                If nodo.Tag IsNot Nothing Then strSort.Append("[" & nodo.Tag.ToString & "],")
             Next
             ' Drops the trailing comma: two nodes give "[A],[B]," and then "[A],[B]". With no
-            ' nodes the string stays empty and the view is left unsorted.
+            ' field nodes the string stays empty and the view is left unsorted.
             If strSort.Length > 0 Then strSort.Remove(strSort.Length - 1, 1)
 
             If GestioneFoto Then
-                ' Integer.Parse needs a whole number in the box; empty text raises
-                ' FormatException.
-                ConfigurazioniSoftware.CurrentOptions.ImmagineDimensionePerc = Integer.Parse(txtImmaginePerc.Text)
+                ' An emptied box keeps the percentage as it was.
+                If txtImmaginePerc.Text.Length > 0 Then ConfigurazioniSoftware.CurrentOptions.ImmagineDimensionePerc = Integer.Parse(txtImmaginePerc.Text)
                 ConfigurazioniSoftware.CurrentOptions.HasImmagineDestra = chkImmagineDestra.Checked
             End If
             ConfigurazioniSoftware.CurrentOptions.HasBlankFields = chkStampaBlank.Checked

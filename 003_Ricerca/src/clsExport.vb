@@ -276,9 +276,9 @@ Public Class clsExport
                                     End If
                                 End If
                             ElseIf dcCatalogo.DataType Is GetType(DateTime) Then
-                                ' With HasBlankFields True the field is written whether or not it
-                                ' is in CampiToExport.
-                                If ConfigurazioniSoftware.CurrentOptions.HasBlankFields = True OrElse (dRowsCatalogo.Item(dcCatalogo.ToString) IsNot DBNull.Value AndAlso CampiToExport.Contains(dcCatalogo.ToString) = True) Then
+                                ' Only a field in CampiToExport is written; with HasBlankFields True
+                                ' also when it is empty.
+                                If CampiToExport.Contains(dcCatalogo.ToString) = True AndAlso (ConfigurazioniSoftware.CurrentOptions.HasBlankFields = True OrElse dRowsCatalogo.Item(dcCatalogo.ToString) IsNot DBNull.Value) Then
                                     ExcelFunctions.FormatCell(ws.Cells(nRiga, nColonna), Excel.ExcelEnum.tFormat.Campo)
                                     ws.Cells(nRiga, nColonna).Value = collTitoli.Item(dcCatalogo.ToString)
                                     ExcelFunctions.FormatCell(ws.Cells(nRiga, nColonna), Excel.ExcelEnum.tFormat.Scadenza)
@@ -299,7 +299,7 @@ Public Class clsExport
                                     End If
                                 End If
                             ElseIf dcCatalogo.DataType Is GetType(Boolean) Then
-                                If ConfigurazioniSoftware.CurrentOptions.HasBlankFields = True OrElse (dRowsCatalogo.Item(dcCatalogo.ToString) IsNot DBNull.Value AndAlso CampiToExport.Contains(dcCatalogo.ToString) = True) Then
+                                If CampiToExport.Contains(dcCatalogo.ToString) = True AndAlso (ConfigurazioniSoftware.CurrentOptions.HasBlankFields = True OrElse dRowsCatalogo.Item(dcCatalogo.ToString) IsNot DBNull.Value) Then
                                     If dRowsCatalogo.Item(dcCatalogo.ToString) Is DBNull.Value Then dRowsCatalogo.Item(dcCatalogo.ToString) = False
                                     ExcelFunctions.FormatCell(ws.Cells(nRiga, nColonna), Excel.ExcelEnum.tFormat.Campo)
                                     ws.Cells(nRiga, nColonna).Value = collTitoli.Item(dcCatalogo.ToString)
@@ -327,9 +327,14 @@ ContenutoCellaSuccessiva:
                 nColonna = 0
                 'Inserimento tabelle fotografiche
                 For nColonne = 0 To collTabelle.Count - 1
+                    ' After a sheet change the tables wait for the item to be written again,
+                    ' whole, on the new sheet.
+                    If RipetiArticolo = True Then Exit For
                     ' File name is the table name, "_C" and the trimmed item code. For table
                     ' Prezzi and code 12 that is Prezzi_C12.xml.
                     If FunzioniFiles.File.TestaEsistenza(ConfigurazioniSoftware.PercorsoFilesDB & Collezione & "\Tabelle\" & collTabelle(nColonne) & "_C" & dRowsCatalogo("Codice").ToString.Trim & ".xml") = True Then
+                        ' A sheet change can leave this loop before dsTabella is cleared below.
+                        dsTabella.Tables.Clear()
                         dsTabella.ReadXml(ConfigurazioniSoftware.PercorsoFilesDB & Collezione & "\Tabelle\" & collTabelle(nColonne) & "_C" & dRowsCatalogo("Codice").ToString.Trim & ".xml")
                         dtTabella = dsTabella.Tables(0)
                         ' collSort_Tabelle is read by the same index as collTabelle. Nothing means
@@ -410,8 +415,8 @@ ContenutoCellaSuccessiva:
                                 If NewRow() = True Then
                                     nArticolo -= 1
                                     ' Exit For here leaves only this table's row loop. Later
-                                    ' tables of the item still run on the new sheet before the
-                                    ' item is visited again.
+                                    ' tables of the item are skipped, and the item is visited
+                                    ' again on the new sheet.
                                     Exit For
                                 End If
                             Next dvTabella_Row
@@ -433,7 +438,7 @@ ContenutoCellaSuccessiva:
                     End If
                     'Dimensionamento immagini
                     If GestioneFoto = True Then
-                        Dim nHeight As Integer
+                        Dim nHeight As Integer = 0
                         ' Sums the heights of the rows this item used. If the total is below the
                         ' image size, the next row is raised by the difference: 300 used against
                         ' 400 gives a 100-high row.
@@ -446,8 +451,9 @@ ContenutoCellaSuccessiva:
                         If NewRow() = True Then
                             nArticolo -= 1
                             ' This Exit For leaves the item loop itself. iArticolo has not
-                            ' advanced, so the outer loop resumes with this item and
-                            ' RipetiArticolo still True.
+                            ' advanced, so the outer loop resumes with this item, written
+                            ' whole on the new sheet.
+                            RipetiArticolo = False
                             Exit For
                         End If
                     End If
@@ -498,8 +504,8 @@ ContenutoCellaSuccessiva:
         If nRiga > excelWorksheetMAXRows Then
             'Nuovo foglio
             NuovoFoglio()
-            ' Read in the item loop: while True, the fields and photos of the item are skipped and
-            ' iArticolo is not advanced.
+            ' Read in the item loop: while True, the rest of the item, tables included, is skipped
+            ' and iArticolo is not advanced.
             RipetiArticolo = True
             NewRow = True
         End If
@@ -512,7 +518,7 @@ ContenutoCellaSuccessiva:
         If nRigaOld > 0 Then
             'Elimino le righe successive all'ultimo articolo inserito
             Try
-                For i As Integer = excelWorksheetMAXRows To nRigaOld - 1 Step -1
+                For i As Integer = excelWorksheetMAXRows To nRigaOld Step -1
                     Worksheet.Cells(i, 0).EntireRow.Delete()
                 Next
             Catch ex As Exception
@@ -522,8 +528,8 @@ ContenutoCellaSuccessiva:
             'Elimino le immagini successive all'ultimo articolo inserito
             Try
                 If GestioneFoto = True Then
-                    For i As Integer = nImmagine - 1 To nLastImmagine - 1 Step -1
-                        Worksheet.Shapes(nImmagine).Delete()
+                    For i As Integer = nImmagine - 1 To nLastImmagine Step -1
+                        Worksheet.Shapes(i).Delete()
                     Next i
                 End If
             Catch ex As Exception

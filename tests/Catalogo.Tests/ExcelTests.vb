@@ -58,6 +58,10 @@ Public Class ExcelTests
                 Assert.Equal({"1", "2", "3"}, RigheDelTitolo(Foglio, "Prezzo").Keys.OrderBy(Function(t) t))
                 Dim Foto = Foglio.GetDrawingPatriarch.GetShapes.OfType(Of XSSFPicture).ToList
                 Assert.Equal({Titoli("Libro 1"), Titoli("Libro 2")}, Foto.Select(Function(f) f.ClientAnchor.Row1).OrderBy(Function(r) r))
+                ' Each item's rows are as tall as its photo, which ends above the next item.
+                For Each Immagine As XSSFPicture In Foto
+                    Assert.DoesNotContain(Titoli.Values, Function(r) r > Immagine.ClientAnchor.Row1 AndAlso r <= Immagine.ClientAnchor.Row2)
+                Next
             End Using
         End Using
     End Sub
@@ -92,6 +96,53 @@ Public Class ExcelTests
 
                 Assert.True(Config.CurrentOptions.HasBlankFields)
                 Assert.Equal({String.Empty}, RigheDelTitolo(Leggi(File).GetSheetAt(0), "Editore").Keys)
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Blank fields printed, and the date and yes/no fields not to be published: they are left out.
+    ''' </summary>
+    <Fact>
+    Public Sub StampaCampiVuoti_NonEsportaICampiNonPubblicati()
+        Using Amb As New Ambiente
+            Dim Config As ConfigurazioniSoftware = Amb.Avvia()
+            Amb.AggiungiSchede(Config, 1)
+            Using Finestra As Avvio.FormPrincipale = Amb.FinestraConCatalogo(Config)
+                Dim File As String = SalvaDalDesigner(Amb, "nonpubblicati.xlsx", Sub() EsportaConOK(Finestra, True,
+                    Sub(Parametri)
+                        For Each Riga As DataRow In Campo(Of DataTable)(Parametri, "dtWebCampi").Select("Codice IN ('C6', 'C7')")
+                            Riga("Pubblica") = False
+                        Next
+                    End Sub))
+
+                Dim Foglio As ISheet = Leggi(File).GetSheetAt(0)
+                Assert.Equal({"Libro 1"}, RigheDelTitolo(Foglio, "Titolo").Keys)
+                Assert.Empty(RigheDelTitolo(Foglio, "Data acquisto"))
+                Assert.Empty(RigheDelTitolo(Foglio, "Letto"))
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A field moved into the sort order and back leaves the order's blank node; the export runs.
+    ''' </summary>
+    <Fact>
+    Public Sub EsportaCollezione_OrdinamentoSvuotatoEsporta()
+        Using Amb As New Ambiente
+            Dim Config As ConfigurazioniSoftware = Amb.Avvia()
+            Amb.AggiungiSchede(Config, 2)
+            Using Finestra As Avvio.FormPrincipale = Amb.FinestraConCatalogo(Config)
+                Dim File As String = SalvaDalDesigner(Amb, "ordine.xlsx", Sub() EsportaConOK(Finestra, Nothing,
+                    Sub(Parametri)
+                        Dim Campi As TreeView = Campo(Parametri, "tvwCampi"), Ordine As TreeView = Campo(Parametri, "tvwOrdine")
+                        Campi.SelectedNode = Campi.Nodes(0)
+                        Campo(Of MyButton)(Parametri, "btnOrdineAggiungi").PerformClick()
+                        Ordine.SelectedNode = Ordine.Nodes(0)
+                        Campo(Of MyButton)(Parametri, "btnOrdineRimuovi").PerformClick()
+                    End Sub))
+
+                Assert.Equal({"Libro 1", "Libro 2"}, RigheDelTitolo(Leggi(File).GetSheetAt(0), "Titolo").Keys.OrderBy(Function(t) t))
             End Using
         End Using
     End Sub
@@ -166,6 +217,97 @@ Public Class ExcelTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' With photos, the photo percentage box emptied: the export runs at the percentage kept.
+    ''' </summary>
+    <Fact>
+    Public Sub EsportaCollezione_PercentualeFotoVuotaEsporta()
+        Using Amb As New Ambiente
+            Dim Config As ConfigurazioniSoftware = Amb.Avvia()
+            Amb.AggiungiSchede(Config, 1)
+            Dim Cataloghi As New Cataloghi With {.ConfigurazioniSoftware = Config}
+            Dim Catalogo As CatalogoClass = Cataloghi.GetCatalogo("LIBRI")
+            Catalogo.HasFoto = True
+            Cataloghi.Save(Catalogo)
+            Using Finestra As Avvio.FormPrincipale = Amb.FinestraConCatalogo(Config)
+                Dim File As String = SalvaDalDesigner(Amb, "percentuale.xlsx", Sub() EsportaConOK(Finestra, Nothing, Sub(Parametri) Campo(Of MyNumericBox)(Parametri, "txtImmaginePerc").Text = String.Empty))
+
+                Assert.Equal({"Libro 1"}, RigheDelTitolo(Leggi(File).GetSheetAt(0), "Titolo").Keys)
+                Assert.Equal(100, Config.CurrentOptions.ImmagineDimensionePerc)
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A sheet holds rows 0 to 65535. Record 1 lends so often that the sheet ends in record 2's
+    ''' fields (65525 loans) or where its loans start (65524): record 2 moves whole to sheet 2, its
+    ''' loan once, and record 1 keeps its last loan (row 5 + Quanti).
+    ''' </summary>
+    <Theory>
+    <InlineData(65525)>
+    <InlineData(65524)>
+    Public Sub EsportaCollezione_NuovoFoglioDentroUnaScheda(Quanti As Integer)
+        Using Amb As New Ambiente
+            Dim Config As ConfigurazioniSoftware = Amb.Avvia()
+            Amb.AggiungiSchede(Config, 2)
+            Using Finestra As Avvio.FormPrincipale = Amb.FinestraConCatalogo(Config)
+                Dim Libro As SpreadsheetGear.IWorkbook = EsportaConPrestiti(Amb, Finestra, Quanti, Nothing)
+                Assert.Equal("Prestito " & Quanti, Libro.Worksheets(0).Cells(5 + Quanti, 0).Value)
+                Dim Foglio2 As SpreadsheetGear.IWorksheet = Libro.Worksheets(1)
+                Assert.Equal("Libro 2", Foglio2.Cells(0, 1).Value)
+                Assert.Equal(1, Enumerable.Range(0, 20).Count(Function(r) "Luigi".Equals(Foglio2.Cells(r, 0).Value)))
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' With photos, each record ends with a row that makes room for its photo. When that row of
+    ''' record 2 is past the sheet's end, record 2 moves whole to sheet 2, and record 3 follows once.
+    ''' </summary>
+    <Fact>
+    Public Sub EsportaCollezione_NuovoFoglioAllaRigaDelleFoto()
+        Using Amb As New Ambiente
+            Dim Config As ConfigurazioniSoftware = Amb.Avvia()
+            Amb.AggiungiSchede(Config, 3)
+            Dim Cataloghi As New Cataloghi With {.ConfigurazioniSoftware = Config}
+            Dim Catalogo As CatalogoClass = Cataloghi.GetCatalogo("LIBRI")
+            Catalogo.HasFoto = True
+            Cataloghi.Save(Catalogo)
+            Using Finestra As Avvio.FormPrincipale = Amb.FinestraConCatalogo(Config)
+                ' Record 1's rows end with its photo row at 65526, record 2's at 65535, the sheet's last.
+                Dim Libro As SpreadsheetGear.IWorkbook = EsportaConPrestiti(Amb, Finestra, 65520, Sub(Parametri) Campo(Of MyCheckBox)(Parametri, "chkImmagineDestra").Checked = True)
+                Dim Foglio2 As SpreadsheetGear.IWorksheet = Libro.Worksheets(1)
+                Dim Titoli As List(Of Object) = Enumerable.Range(0, 20).Select(Function(r) Foglio2.Cells(r, 2).Value).Where(Function(v) v IsNot Nothing AndAlso v.ToString.StartsWith("Libro")).ToList
+                Assert.Equal({"Libro 2", "Libro 3"}, Titoli)
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Record 2 lends to Luigi and record 1 has Quanti loans; the collection is exported without
+    ''' blank fields and the workbook shown is returned. Record 1 fills 4 field rows, a blank row,
+    ''' the titles and its loans; record 2, saved with the form's date, 5 field rows, then its loan.
+    ''' </summary>
+    Private Shared Function EsportaConPrestiti(Amb As Ambiente, Finestra As Avvio.FormPrincipale, Quanti As Integer, Prima As Action(Of Ricerca.Parametri)) As SpreadsheetGear.IWorkbook
+        Finestra.Scheda.Apri(2)
+        Prestiti(Finestra).Table.Rows.Add("Luigi", New Date(2026, 12, 1))
+        Finestra.Scheda.Salva()
+        Dim Molti As DataTable = Prestiti(Finestra).Table.Clone
+        For n As Integer = 1 To Quanti
+            Molti.Rows.Add("Prestito " & n)
+        Next
+        Molti.WriteXml(IO.Path.Combine(Amb.Cartella, "Dati", "LIBRI", "Tabelle", Molti.TableName & "_C1.xml"), XmlWriteMode.WriteSchema)
+        Dim Libro As SpreadsheetGear.IWorkbook = Nothing
+        Using Orologio As Timer = AlComparire(Of SpreadsheetGear.Windows.Forms.WorkbookDesigner)(
+                Sub(Designer)
+                    Libro = Designer.Workbook
+                    Designer.Close()
+                End Sub)
+            EsportaConOK(Finestra, False, Prima)
+        End Using
+        Return Libro
+    End Function
+
     Private Shared Function Prestiti(Finestra As Avvio.FormPrincipale) As DataView
         Return CType(Finestra.Scheda.Controls.OfType(Of MyDataGrid).Single.DataSource, DataView)
     End Function
@@ -189,13 +331,19 @@ Public Class ExcelTests
 
     ''' <summary>
     ''' The main window's "Esporta in Excel": the EXPORT form confirmed with OK, its "print blank
-    ''' fields" box set first unless StampaBlank is Nothing.
+    ''' fields" box set first unless StampaBlank is Nothing, and Prima run first when given. The
+    ''' form is closed if it is still open after OK.
     ''' </summary>
-    Private Shared Sub EsportaConOK(Finestra As Avvio.FormPrincipale, StampaBlank As Boolean?)
+    Private Shared Sub EsportaConOK(Finestra As Avvio.FormPrincipale, StampaBlank As Boolean?, Optional Prima As Action(Of Ricerca.Parametri) = Nothing)
         Using Orologio As Timer = AlComparire(Of Ricerca.Parametri)(
                 Sub(Parametri)
-                    If StampaBlank.HasValue Then Campo(Of MyCheckBox)(Parametri, "chkStampaBlank").Checked = StampaBlank.Value
-                    Campo(Of MyButton)(Parametri, "btnOK").PerformClick()
+                    Try
+                        If StampaBlank.HasValue Then Campo(Of MyCheckBox)(Parametri, "chkStampaBlank").Checked = StampaBlank.Value
+                        If Prima IsNot Nothing Then Prima(Parametri)
+                        Campo(Of MyButton)(Parametri, "btnOK").PerformClick()
+                    Finally
+                        If Not Parametri.IsDisposed Then Parametri.Close()
+                    End Try
                 End Sub)
             Finestra.Esporta()
         End Using
