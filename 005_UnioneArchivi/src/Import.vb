@@ -192,10 +192,10 @@ Public Class Import
         Height = btnAnnulla.Top + btnAnnulla.Height + 45 * MyGlobalScreen_Height_FattoreMoltiplicativo
 
         If ConfigurazioniSoftware.CurrentOptions.FileSfondo.Length > 0 AndAlso FunzioniFiles.File.TestaEsistenza(ConfigurazioniSoftware.CurrentOptions.FileSfondo) Then
-            ' Image.FromFile keeps the file open while the image is in use. The form and the panel
-            ' each load their own copy.
-            BackgroundImage = Image.FromFile(ConfigurazioniSoftware.CurrentOptions.FileSfondo)
-            panelChiavi.BackgroundImage = Image.FromFile(ConfigurazioniSoftware.CurrentOptions.FileSfondo)
+            ' The images are read from the file's bytes, so the file is not kept open. The form
+            ' and the panel each load their own copy.
+            BackgroundImage = Image.FromStream(New MemoryStream(File.ReadAllBytes(ConfigurazioniSoftware.CurrentOptions.FileSfondo)))
+            panelChiavi.BackgroundImage = Image.FromStream(New MemoryStream(File.ReadAllBytes(ConfigurazioniSoftware.CurrentOptions.FileSfondo)))
         End If
 
         CenterToActiveScreen()
@@ -218,8 +218,10 @@ Public Class Import
                 tvwCampi.Nodes.Clear()
                 tvwChiavi.Nodes.Clear()
                 ' The field list is rebuilt from scratch so fields from a previously chosen main
-                ' archive never mix with the new one.
+                ' archive never mix with the new one, and the secondary archive, checked against
+                ' the old list, has to be chosen again.
                 collStrutturaCampi.Clear()
+                txtArchivioSecondario.Text = String.Empty
                 Dim strNomeDB As String = .SelectedPath
                 ' The archive definition is a file beside the chosen folder, named after it:
                 ' "D:\Arch\Clienti" gives "D:\Arch\Clienti.xml". If that file is absent, the name
@@ -283,14 +285,19 @@ Public Class Import
                 SourceTable = SourceSet.Tables(0)
                 For Each Row As System.Data.DataRow In SourceTable.Rows
                     ' Every typed field of the secondary archive must exist in the main archive
-                    ' with the same Tipo. Main fields missing from the secondary are not checked.
-                    ' On a mismatch the path is cleared, which makes Import do nothing.
+                    ' with the same Tipo, and below the two must hold as many, so no main field is
+                    ' missing from the secondary. On a mismatch the path is cleared, which makes
+                    ' Import do nothing.
                     If Row.Item("Tipo") IsNot DBNull.Value AndAlso Row.Item("Tipo").ToString.Trim.Length > 0 AndAlso (Not collStrutturaCampi.ContainsKey("C" & Row.Item("Codice").ToString.Trim) OrElse Not collStrutturaCampi("C" & Row.Item("Codice").ToString.Trim) = Row.Item("Tipo").ToString.Trim) Then
                         txtArchivioSecondario.Text = String.Empty
                         MessageBox.Show(ConfigurazioniSoftware.DescrizioniInLingua(174), ConfigurazioniSoftware.DescrizioniInLingua(ConfigurazioniSoftware.Constants.Messages.Attenzione), MessageBoxButtons.OK, MessageBoxIcon.Warning)
                         Exit For
                     End If
                 Next
+                If txtArchivioSecondario.Text.Length > 0 AndAlso SourceTable.Rows.Cast(Of DataRow).Count(Function(r) r("Tipo").ToString.Trim.Length > 0) <> collStrutturaCampi.Count Then
+                    txtArchivioSecondario.Text = String.Empty
+                    MessageBox.Show(ConfigurazioniSoftware.DescrizioniInLingua(174), ConfigurazioniSoftware.DescrizioniInLingua(ConfigurazioniSoftware.Constants.Messages.Attenzione), MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                End If
                 SourceSet.Dispose()
                 SourceTable.Dispose()
             End If
@@ -298,7 +305,8 @@ Public Class Import
     End Sub
 
     Private Sub btnChiaveAggiungi_Click(sender As Object, e As EventArgs)
-        If tvwCampi.SelectedNode Is Nothing Then Exit Sub
+        ' The blank entry that stands in for an empty list is a plain node and is not moved.
+        If TypeOf tvwCampi.SelectedNode IsNot MyTreeViewNodeCheck Then Exit Sub
         ' A clone is added because the original node is removed from its tree just below.
         tvwChiavi.Nodes.Add(CType(tvwCampi.SelectedNode.Clone, MyTreeViewNodeCheck))
         ' If the moved node is the last one in the fields tree, a blank node is added there.
@@ -315,7 +323,7 @@ Public Class Import
     End Sub
 
     Private Sub btnChiaveRimuovi_Click(sender As Object, e As EventArgs)
-        If tvwChiavi.SelectedNode Is Nothing Then Exit Sub
+        If TypeOf tvwChiavi.SelectedNode IsNot MyTreeViewNodeCheck Then Exit Sub
         tvwCampi.Nodes.Add(CType(tvwChiavi.SelectedNode.Clone, MyTreeViewNodeCheck))
         ' This mirrors the add handler. The keys tree gets a blank node when it would become
         ' empty, and a blank node at the top of the fields tree is dropped.

@@ -165,7 +165,7 @@ Public Class ImportFoto
 
         'Configuro lo SFONDO
         If Me.ConfigurazioniSoftware.CurrentOptions.FileSfondo.Length > 0 AndAlso Me.FunzioniFiles.File.TestaEsistenza(Me.ConfigurazioniSoftware.CurrentOptions.FileSfondo) Then
-            Me.BackgroundImage = Image.FromFile(Me.ConfigurazioniSoftware.CurrentOptions.FileSfondo)
+            Me.BackgroundImage = Image.FromStream(New IO.MemoryStream(IO.File.ReadAllBytes(Me.ConfigurazioniSoftware.CurrentOptions.FileSfondo)))
         End If
 
         Me.CenterToActiveScreen()
