@@ -389,9 +389,9 @@ Public Class ImportFromXML
             End If
         End If
 
-        If ConfigurazioniSoftware.CurrentOptions.FileSfondo.Length > 0 Then
-            BackgroundImage = Image.FromFile(ConfigurazioniSoftware.CurrentOptions.FileSfondo)
-            panelChiavi.BackgroundImage = Image.FromFile(ConfigurazioniSoftware.CurrentOptions.FileSfondo)
+        If ConfigurazioniSoftware.CurrentOptions.FileSfondo.Length > 0 AndAlso FunzioniFiles.File.TestaEsistenza(ConfigurazioniSoftware.CurrentOptions.FileSfondo) Then
+            BackgroundImage = Image.FromStream(New IO.MemoryStream(IO.File.ReadAllBytes(ConfigurazioniSoftware.CurrentOptions.FileSfondo)))
+            panelChiavi.BackgroundImage = Image.FromStream(New IO.MemoryStream(IO.File.ReadAllBytes(ConfigurazioniSoftware.CurrentOptions.FileSfondo)))
         End If
 
         CenterToActiveScreen()
@@ -545,8 +545,9 @@ Public Class ImportFromXML
         ' Moves the selected field from the candidate list to the key list. A node with empty text
         ' stands in for a list that would otherwise be empty. It is added to tvwCampi when the
         ' last field leaves it, and it is removed from the head of tvwChiavi once a real key
-        ' arrives while tvwCampi still holds other fields.
-        If tvwCampi.SelectedNode IsNot Nothing Then
+        ' arrives while tvwCampi still holds other fields. That node is a plain TreeNode, so it is
+        ' never moved, and the loops over the keys pass it by.
+        If TypeOf tvwCampi.SelectedNode Is MyTreeViewNodeCheck Then
             tvwChiavi.Nodes.Add(CType(tvwCampi.SelectedNode.Clone, MyTreeViewNodeCheck))
 
             If tvwCampi.Nodes.Count = 1 Then
@@ -565,7 +566,7 @@ Public Class ImportFromXML
     Private Sub btnChiaveRimuovi_Click(sender As Object, e As EventArgs) Handles btnChiaveRimuovi.Click
 
         ' Mirrors btnChiaveAggiungi_Click with the two lists swapped.
-        If tvwChiavi.SelectedNode IsNot Nothing Then
+        If TypeOf tvwChiavi.SelectedNode Is MyTreeViewNodeCheck Then
             tvwCampi.Nodes.Add(CType(tvwChiavi.SelectedNode.Clone, MyTreeViewNodeCheck))
 
             If tvwChiavi.Nodes.Count = 1 Then
@@ -824,7 +825,7 @@ Public Class ImportFromXML
         dtChiavi.TableName = "Keys"
         With dtChiavi
             .Columns.Add("CampoChiave", GetType(String))
-            For Each oNode As MyTreeViewNodeCheck In tvwChiavi.Nodes
+            For Each oNode As MyTreeViewNodeCheck In tvwChiavi.Nodes.OfType(Of MyTreeViewNodeCheck)
                 Dim dr As DataRow = .Rows.Add()
                 dr("CampoChiave") = "C" & oNode.Tag.ToString
             Next
@@ -839,8 +840,8 @@ Public Class ImportFromXML
     End Sub
 
     ''' <summary>
-    ''' Renumbers Codice from 1, in the current order of the full archive, and rewrites the records
-    ''' into chunk tables of RecordMAX rows each.
+    ''' Renumbers Codice from 1, in the current order of the full archive, with the files named by
+    ''' the code, and rewrites the records into chunk tables of RecordMAX rows each.
     ''' </summary>
     Private Sub btnRiallineaIndici_Click(sender As Object, e As EventArgs) Handles btnRiallineaIndici.Click
         Cursor = Cursors.WaitCursor
@@ -878,6 +879,16 @@ Public Class ImportFromXML
         oArchivi.Gestione_List(IndiceTabella).Rows.Clear()
 
         For Each oDataRow As DataRow In MyDt.Rows
+            ' The record's detail tables (Tabelle\T08_C7.xml) and photo list (Foto\7.xml) are
+            ' named by its code, so they take the new code too. A file already under the new code
+            ' belongs to no record left in the archive.
+            Dim Vecchio As String = oDataRow("Codice").ToString & ".xml"
+            For Each StrFile In If(FunzioniFiles.Directory.TestaEsistenza(Percorso & "\Tabelle"), IO.Directory.GetFiles(Percorso & "\Tabelle", "*_C" & Vecchio), New String() {}).Append(Percorso & "\Foto\" & Vecchio)
+                If Vecchio <> Indice & ".xml" AndAlso IO.File.Exists(StrFile) Then
+                    FunzioniFiles.File.Delete(StrFile.Substring(0, StrFile.Length - Vecchio.Length) & Indice & ".xml")
+                    IO.File.Move(StrFile, StrFile.Substring(0, StrFile.Length - Vecchio.Length) & Indice & ".xml")
+                End If
+            Next
             oDataRow("Codice") = Indice
 
             ' With RecordMAX = 1000, the 1001st row gets Indice 1001, and Ceiling(1.001) = 2 is
@@ -904,6 +915,25 @@ Public Class ImportFromXML
         Next
 
         Cursor = Cursors.Default
+    End Sub
+
+    ''' <summary>
+    ''' Copies into Righe, an empty clone of one table of the feed, that table's rows nearest to
+    ''' the feed's Product row Prodotto: the Product itself, its own Title and not its Series'
+    ''' Title, the Price inside its SupplyDetail.
+    ''' </summary>
+    Private Sub RigheDelProdotto(Prodotto As DataRow, Righe As DataTable)
+        Dim Livello As New List(Of DataRow) From {Prodotto}
+        Do While Livello.Count > 0 AndAlso Righe.Rows.Count = 0
+            Dim Sotto As New List(Of DataRow)
+            For Each Riga As DataRow In Livello
+                If Riga.Table.TableName = Righe.TableName Then Righe.ImportRow(Riga)
+                For Each Relazione As DataRelation In Riga.Table.ChildRelations
+                    Sotto.AddRange(Riga.GetChildRows(Relazione))
+                Next
+            Next
+            Livello = Sotto
+        Loop
     End Sub
 
     ''' <summary>
@@ -968,7 +998,7 @@ Public Class ImportFromXML
         If tvwChiavi.Nodes.Count > 0 Then
             For Each oDataRow As DataRow In oArchivi.dtGestioneGlobale.Rows
                 strChiave = ""
-                For Each Nodo As MyTreeViewNodeCheck In tvwChiavi.Nodes
+                For Each Nodo As MyTreeViewNodeCheck In tvwChiavi.Nodes.OfType(Of MyTreeViewNodeCheck)
                     If oDataRow("C" & Nodo.Tag.ToString).ToString.Trim.Length > 0 Then
                         strChiave &= oDataRow("C" & Nodo.Tag.ToString).ToString & "' #@# "
                     End If
@@ -1021,8 +1051,8 @@ Public Class ImportFromXML
                                             Dim Filtro As String = String.Empty
 
                                             ' Only the XML table named in the tag feeds this
-                                            ' column, and only its rows of this Product. A "#"
-                                            ' part in the tag is added to the DataView filter,
+                                            ' column, and only its rows nearest to this Product.
+                                            ' A "#" part in the tag becomes the DataView filter,
                                             ' for example ProductIDType = '15' for idvalue.
                                             If StrCampoXml.Split("§")(0) = DataTab.TableName Then
                                                 StrCampoTabella = StrCampoXml.Split("§")(1)
@@ -1033,7 +1063,9 @@ Public Class ImportFromXML
                                                     Filtro = String.Empty
                                                 End If
 
-                                                Dim dv As New DataView(DataTab, String.Join(" AND ", {Filtro, If(DataTab.Columns.Contains("Product_Id"), "Product_Id = " & row("Product_Id").ToString, "")}.Where(Function(f) f.Length > 0)), String.Empty, DataViewRowState.CurrentRows)
+                                                Dim RigheProdotto As DataTable = DataTab.Clone
+                                                RigheDelProdotto(row, RigheProdotto)
+                                                Dim dv As New DataView(RigheProdotto, Filtro, String.Empty, DataViewRowState.CurrentRows)
 
                                                 For Each Col As DataColumn In DataTab.Columns
                                                     If Col.ColumnName = StrCampoTabella Then
@@ -1053,7 +1085,7 @@ Public Class ImportFromXML
 
                                                                         oRow(dt.Columns(iCampi).ColumnName) = StrComp
                                                                     Case Else
-                                                                        oRow(dt.Columns(iCampi).ColumnName) = dv.Item(0)(Col.ColumnName)
+                                                                        If dv.Count > 0 Then oRow(dt.Columns(iCampi).ColumnName) = dv.Item(0)(Col.ColumnName)
                                                                 End Select
                                                             Case "subject"
                                                                 Select Case Col.ColumnName.ToLower
@@ -1067,7 +1099,7 @@ Public Class ImportFromXML
 
                                                                         oRow(dt.Columns(iCampi).ColumnName) = StrComp
                                                                     Case Else
-                                                                        oRow(dt.Columns(iCampi).ColumnName) = dv.Item(0)(Col.ColumnName)
+                                                                        If dv.Count > 0 Then oRow(dt.Columns(iCampi).ColumnName) = dv.Item(0)(Col.ColumnName)
                                                                 End Select
 
                                                             Case Else
@@ -1094,7 +1126,7 @@ Public Class ImportFromXML
                         If optAggiungi.Checked Then
                             Dim AddRec As Boolean = True
                             strChiave = ""
-                            For Each Nodo As MyTreeViewNodeCheck In tvwChiavi.Nodes
+                            For Each Nodo As MyTreeViewNodeCheck In tvwChiavi.Nodes.OfType(Of MyTreeViewNodeCheck)
                                 If oRow("C" & Nodo.Tag.ToString).ToString.Trim.Length > 0 Then
                                     strChiave &= oRow("C" & Nodo.Tag.ToString).ToString & "' #@# "
                                 End If
@@ -1110,7 +1142,7 @@ Public Class ImportFromXML
                             ' In overwrite mode every key field is passed to DeleteRows, including
                             ' blank ones, before the new row is added.
                             Dim KeyValues As New Dictionary(Of String, String)
-                            For Each Nodo As MyTreeViewNodeCheck In tvwChiavi.Nodes
+                            For Each Nodo As MyTreeViewNodeCheck In tvwChiavi.Nodes.OfType(Of MyTreeViewNodeCheck)
                                 KeyValues.Add("C" & Nodo.Tag.ToString, oRow("C" & Nodo.Tag.ToString).ToString)
                             Next
                             oArchivi.DeleteRows(StrArchivio, KeyValues)
@@ -1181,7 +1213,7 @@ Public Class ImportFromXML
                             ' keyed record. Otherwise every row is added.
                             If collChiavi.Count > 0 Then
                                 strChiave = ""
-                                For Each Nodo As MyTreeViewNodeCheck In tvwChiavi.Nodes
+                                For Each Nodo As MyTreeViewNodeCheck In tvwChiavi.Nodes.OfType(Of MyTreeViewNodeCheck)
                                     If oRow("C" & Nodo.Tag.ToString).ToString.Trim.Length > 0 Then
                                         strChiave &= oRow("C" & Nodo.Tag.ToString).ToString & "' #@# "
                                     End If
@@ -1205,7 +1237,7 @@ Public Class ImportFromXML
 
                             If collChiavi.Count > 0 Then
                                 strChiave = ""
-                                For Each Nodo As MyTreeViewNodeCheck In tvwChiavi.Nodes
+                                For Each Nodo As MyTreeViewNodeCheck In tvwChiavi.Nodes.OfType(Of MyTreeViewNodeCheck)
                                     If oRow("C" & Nodo.Tag.ToString).ToString.Trim.Length > 0 Then
                                         strChiave &= oRow("C" & Nodo.Tag.ToString).ToString & "' #@# "
                                     End If

@@ -62,6 +62,59 @@ Public Class ImportTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Import: a secondary archive chosen against one main archive is to be chosen again when
+    ''' another main archive is chosen, and Importa meanwhile writes nothing.
+    ''' </summary>
+    <Fact>
+    Public Sub Import_AltroPrincipaleRichiedeDiNuovoIlSecondario()
+        Using Amb As New Ambiente
+            Dim Config As ConfigurazioniSoftware = Amb.Avvia()
+            Dim Secondario As String = AltroArchivio(Config, IO.Path.Combine(Amb.Cartella, "Altra"))
+            Dim SenzaAutore As String = AltroArchivio(Config, IO.Path.Combine(Amb.Cartella, "Terza"), 2)
+
+            Using Dialoghi As Timer = RispondiOKAiDialoghi(), Finestra As New UnioneArchivi.Import With {.ConfigurazioniSoftware = Config}
+                Finestra.Show()
+                Scegli(Finestra, "Principale", IO.Path.Combine(Amb.Cartella, "Dati", "LIBRI"))
+                Scegli(Finestra, "Secondario", Secondario)
+                Assert.Equal(Secondario & "\", Campo(Of Control)(Finestra, "txtArchivioSecondario").Text)
+                Scegli(Finestra, "Principale", SenzaAutore)
+                Assert.Empty(Campo(Of Control)(Finestra, "txtArchivioSecondario").Text)
+                Esegui(Finestra, "btnImport_Click")
+            End Using
+            Using Letto As New DataSet
+                Letto.ReadXml(IO.Path.Combine(SenzaAutore, "A0000000001.xml"))
+                Assert.Equal(2, Letto.Tables(0).Rows.Count)
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Import: a secondary archive that lacks a field of the main archive is refused when chosen,
+    ''' and Importa then leaves the main archive as it was.
+    ''' </summary>
+    <Fact>
+    Public Sub Import_SecondarioSenzaUnCampoDelPrincipaleRifiutato()
+        Using Amb As New Ambiente
+            Dim Config As ConfigurazioniSoftware = Amb.Avvia()
+            Amb.AggiungiSchede(Config, 3)
+            Dim Principale As String = IO.Path.Combine(Amb.Cartella, "Dati", "LIBRI")
+
+            Using Dialoghi As Timer = RispondiOKAiDialoghi(), Finestra As New UnioneArchivi.Import With {.ConfigurazioniSoftware = Config}
+                Finestra.Show()
+                Scegli(Finestra, "Principale", Principale)
+                Scegli(Finestra, "Secondario", AltroArchivio(Config, IO.Path.Combine(Amb.Cartella, "Altra"), 2))
+                Assert.Contains(Config.DescrizioniInLingua(174), Assert.Single(Amb.Messaggi))
+                Assert.Empty(Campo(Of Control)(Finestra, "txtArchivioSecondario").Text)
+                Esegui(Finestra, "btnImport_Click")
+            End Using
+            Dim Riletto As New Archivi With {.ConfigurazioniSoftware = Config}
+            Riletto.GeneraArchivioCompleto("LIBRI")
+            Assert.Equal(3, Riletto.dtGestioneGlobale.Rows.Count)
+            Assert.False(IO.File.Exists(IO.Path.Combine(Principale, "SchemaImport.xsd")))
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ImportFoto_CopiaLeFotoESegnaLeSchedeCheLeNominano()
         Using Amb As New Ambiente
@@ -187,6 +240,8 @@ Public Class ImportTests
                              <Title><TitleType>01</TitleType><TitleText><%= "Onix " & N %></TitleText></Title>
                              <Contributor><ContributorRole>B06</ContributorRole><PersonName><%= "Traduttore " & N %></PersonName></Contributor>
                              <Contributor><ContributorRole>A01</ContributorRole><PersonName><%= "Scrittore " & N %></PersonName></Contributor>
+                             <%= If(N < 55, <Subject><SubjectCode><%= "Genere " & N %></SubjectCode></Subject>, Nothing) %>
+                             <SupplyDetail><Price><PriceAmount><%= N %></PriceAmount></Price></SupplyDetail>
                          </Product> %>
                  </ONIXMessage>.Save(IO.Path.Combine(Cartella, "onix.xml"))
 
@@ -196,6 +251,8 @@ Public Class ImportTests
                 Esegui(Finestra, "GenerateTreeXml")
                 Mappa(Finestra, 1, "Title§TitleText")
                 Mappa(Finestra, 2, "Contributor§PersonName#contributorrole = 'A01'")
+                Mappa(Finestra, 4, "Subject§SubjectCode")
+                Mappa(Finestra, 5, "Price§PriceAmount")
                 Esegui(Finestra, "btnImport_Click")
             End Using
 
@@ -205,7 +262,50 @@ Public Class ImportTests
                 Assert.Equal("Onix 1", Schede.Rows.Find(21)("C1"))
                 Assert.Equal("Onix 55", Schede.Rows.Find(75)("C1"))
                 Assert.Equal("Scrittore 55", Schede.Rows.Find(75)("C2"))
+                Assert.Equal("Genere 54", Schede.Rows.Find(74)("C4"))
+                Assert.Equal(DBNull.Value, Schede.Rows.Find(75)("C4"))
+                Assert.Equal(55.0, Schede.Rows.Find(75)("C5"))
             End Using
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' ImportFromXML: a key added and removed again leaves a blank entry in the keys list, which
+    ''' cannot be moved; the mapping is saved without keys and Importa adds every row.
+    ''' </summary>
+    <Fact>
+    Public Sub ImportFromXML_ChiaveAggiuntaERimossa()
+        Using Amb As New Ambiente
+            Dim Config As ConfigurazioniSoftware = Amb.Avvia()
+            Amb.AggiungiSchede(Config, 3)
+            Dim Cartella As String = IO.Path.Combine(Amb.Cartella, "Xml")
+            IO.Directory.CreateDirectory(Cartella)
+            Call <Libri><Libro><Titolo>Libro 2</Titolo></Libro><Libro><Titolo>Nuovo A</Titolo></Libro></Libri>.Save(IO.Path.Combine(Cartella, "libri.xml"))
+
+            Using Finestra As New UnioneArchivi.ImportFromXML With {.ConfigurazioniSoftware = Config}
+                Finestra.Show()
+                Campo(Of Control)(Finestra, "txtArchivioSecondario").Text = Cartella & "\"
+                Esegui(Finestra, "GenerateTreeXml")
+                Mappa(Finestra, 1, "Libro§Titolo")
+                Dim Campi As TreeView = Campo(Of TreeView)(Finestra, "tvwCampi")
+                Dim Chiavi As TreeView = Campo(Of TreeView)(Finestra, "tvwChiavi")
+                Campi.SelectedNode = Campi.Nodes.Cast(Of TreeNode).First(Function(n) n.Tag.ToString = "1")
+                Esegui(Finestra, "btnChiaveAggiungi_Click")
+                For Volta As Integer = 1 To 2
+                    Chiavi.SelectedNode = Chiavi.Nodes(0)
+                    Esegui(Finestra, "btnChiaveRimuovi_Click")
+                Next
+                Assert.Equal(String.Empty, Assert.Single(Chiavi.Nodes.Cast(Of TreeNode)).Text)
+                Esegui(Finestra, "btnImportSave_Click")
+                Esegui(Finestra, "btnImport_Click")
+            End Using
+            Using Mappatura As New DataSet
+                Mappatura.ReadXml(Config.PercorsoFilesDB & "LIBRI Import.xml")
+                Assert.Empty(Mappatura.Tables("Keys").Rows)
+            End Using
+            Dim Riletto As New Archivi With {.ConfigurazioniSoftware = Config}
+            Riletto.GeneraArchivioCompleto("LIBRI")
+            Assert.Equal(5, Riletto.dtGestioneGlobale.Rows.Count)
         End Using
     End Sub
 
@@ -220,11 +320,19 @@ Public Class ImportTests
                 Archivio.Gestione_List(1).Rows.Find(Codice).Delete()
             Next
             Archivio.SaveTable("LIBRI", Archivio.Gestione_List(1))
+            ' Libro 6's loans and photo list, and a leftover loans file of the removed Libro 1.
+            Dim Percorso As String = IO.Path.Combine(Amb.Cartella, "Dati", "LIBRI")
+            For Each Nome As String In {"Tabelle/T08_C6.xml", "Foto/6.xml", "Tabelle/T08_C1.xml"}
+                IO.File.WriteAllText(IO.Path.Combine(Percorso, Nome), Nome)
+            Next
 
             Dim Riletto As Archivi = Rinumera(Config)
             Assert.Equal(55, Riletto.dtGestioneGlobale.Rows.Count)
             Assert.Equal("Libro 6", Riletto.dtGestioneGlobale.Rows.Find(1)("C1"))
             Assert.Equal("Libro 60", Riletto.dtGestioneGlobale.Rows.Find(55)("C1"))
+            Assert.Equal("Tabelle/T08_C6.xml", IO.File.ReadAllText(IO.Path.Combine(Percorso, "Tabelle/T08_C1.xml")))
+            Assert.Equal("Foto/6.xml", IO.File.ReadAllText(IO.Path.Combine(Percorso, "Foto/1.xml")))
+            Assert.False(IO.File.Exists(IO.Path.Combine(Percorso, "Tabelle/T08_C6.xml")))
         End Using
     End Sub
 
@@ -237,6 +345,40 @@ Public Class ImportTests
             Dim Riletto As Archivi = Rinumera(Config)
             Assert.Equal(50, Riletto.dtGestioneGlobale.Rows.Count)
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' Another installation's Dati\LIBRI under Cartella, with its Tabelle and Foto folders: the
+    ''' definition, where field Manca (if given) has no Tipo, and two records without its column.
+    ''' </summary>
+    Private Shared Function AltroArchivio(Config As ConfigurazioniSoftware, Cartella As String, Optional Manca As Integer = 0) As String
+        Dim Archivio As String = IO.Path.Combine(Cartella, "Dati", "LIBRI")
+        IO.Directory.CreateDirectory(IO.Path.Combine(Archivio, "Tabelle"))
+        IO.Directory.CreateDirectory(IO.Path.Combine(Archivio, "Foto"))
+        Using Definizione As New DataSet
+            Definizione.ReadXml(Config.PercorsoFilesDB & "LIBRI.xml")
+            For Each Riga As DataRow In Definizione.Tables(0).Select("Codice = " & Manca)
+                Riga("Tipo") = String.Empty
+            Next
+            Definizione.WriteXml(Archivio & ".xml", XmlWriteMode.WriteSchema)
+        End Using
+        Dim Schede As DataTable = New Archivi With {.ConfigurazioniSoftware = Config}.GeneraStrutturaTabella("LIBRI")
+        If Manca > 0 Then Schede.Columns.Remove("C" & Manca)
+        Schede.Rows.Add(1, "Altro 1")
+        Schede.Rows.Add(2, "Altro 2")
+        Using ds As New DataSet
+            ds.Tables.Add(Schede)
+            ds.WriteXml(IO.Path.Combine(Archivio, "A0000000001.xml"), XmlWriteMode.WriteSchema)
+        End Using
+        Return Archivio
+    End Function
+
+    ''' <summary>
+    ''' Chooses Import's main or secondary archive folder, as its button and the dialog do.
+    ''' </summary>
+    Private Shared Sub Scegli(Finestra As Form, Quale As String, Cartella As String)
+        Campo(Of Control)(Finestra, "txtArchivio" & Quale).Text = Cartella
+        Esegui(Finestra, "btnArchivio" & Quale & "_Click")
     End Sub
 
     ''' <summary>
