@@ -58,6 +58,16 @@ Public Class Ambiente
     End Sub
 
     ''' <summary>
+    ''' LIBRI saved as a collection that keeps photos.
+    ''' </summary>
+    Public Sub LIBRIConFoto(Config As ConfigurazioniSoftware)
+        Dim GestioneCataloghi As New Cataloghi With {.ConfigurazioniSoftware = Config}
+        Dim Libri As CatalogoClass = GestioneCataloghi.GetCatalogo("LIBRI")
+        Libri.HasFoto = True
+        GestioneCataloghi.Save(Libri)
+    End Sub
+
+    ''' <summary>
     ''' The main window with LIBRI loaded, as choosing it in Collezione does.
     ''' </summary>
     Public Function FinestraConCatalogo(Config As ConfigurazioniSoftware) As Avvio.FormPrincipale

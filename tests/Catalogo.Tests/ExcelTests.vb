@@ -33,10 +33,7 @@ Public Class ExcelTests
             Dim Config As ConfigurazioniSoftware = Amb.Avvia()
             Amb.AggiungiSchede(Config, 3)
             ' The collection keeps photos; records 1 and 2 have theirs in Dati\LIBRI\Foto\.
-            Dim Cataloghi As New Cataloghi With {.ConfigurazioniSoftware = Config}
-            Dim Catalogo As CatalogoClass = Cataloghi.GetCatalogo("LIBRI")
-            Catalogo.HasFoto = True
-            Cataloghi.Save(Catalogo)
+            Amb.LIBRIConFoto(Config)
             Dim Archivio As New Archivi With {.ConfigurazioniSoftware = Config}
             Archivio.GeneraArchivioCompleto("LIBRI")
             IO.Directory.CreateDirectory(IO.Path.Combine(Amb.Cartella, "Dati", "LIBRI", "Foto"))
@@ -225,10 +222,7 @@ Public Class ExcelTests
         Using Amb As New Ambiente
             Dim Config As ConfigurazioniSoftware = Amb.Avvia()
             Amb.AggiungiSchede(Config, 1)
-            Dim Cataloghi As New Cataloghi With {.ConfigurazioniSoftware = Config}
-            Dim Catalogo As CatalogoClass = Cataloghi.GetCatalogo("LIBRI")
-            Catalogo.HasFoto = True
-            Cataloghi.Save(Catalogo)
+            Amb.LIBRIConFoto(Config)
             Using Finestra As Avvio.FormPrincipale = Amb.FinestraConCatalogo(Config)
                 Dim File As String = SalvaDalDesigner(Amb, "percentuale.xlsx", Sub() EsportaConOK(Finestra, Nothing, Sub(Parametri) Campo(Of MyNumericBox)(Parametri, "txtImmaginePerc").Text = String.Empty))
 
@@ -269,10 +263,7 @@ Public Class ExcelTests
         Using Amb As New Ambiente
             Dim Config As ConfigurazioniSoftware = Amb.Avvia()
             Amb.AggiungiSchede(Config, 3)
-            Dim Cataloghi As New Cataloghi With {.ConfigurazioniSoftware = Config}
-            Dim Catalogo As CatalogoClass = Cataloghi.GetCatalogo("LIBRI")
-            Catalogo.HasFoto = True
-            Cataloghi.Save(Catalogo)
+            Amb.LIBRIConFoto(Config)
             Using Finestra As Avvio.FormPrincipale = Amb.FinestraConCatalogo(Config)
                 ' Record 1's rows end with its photo row at 65526, record 2's at 65535, the sheet's last.
                 Dim Libro As SpreadsheetGear.IWorkbook = EsportaConPrestiti(Amb, Finestra, 65520, Sub(Parametri) Campo(Of MyCheckBox)(Parametri, "chkImmagineDestra").Checked = True)

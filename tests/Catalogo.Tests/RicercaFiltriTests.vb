@@ -298,10 +298,7 @@ Public Class RicercaFiltriTests
         Using Amb As New Ambiente
             Dim Config As ConfigurazioniSoftware = Amb.Avvia()
             Amb.AggiungiSchede(Config, 5)
-            Dim GestioneCataloghi As New Cataloghi With {.ConfigurazioniSoftware = Config}
-            Dim Libri As CatalogoClass = GestioneCataloghi.GetCatalogo("LIBRI")
-            Libri.HasFoto = True
-            GestioneCataloghi.Save(Libri)
+            Amb.LIBRIConFoto(Config)
             Using Finestra As Avvio.FormPrincipale = Mostra(Config)
                 Quando(Of Ricerca.ArticoloOpzioni)(
                     Sub(Opzioni)
@@ -329,10 +326,7 @@ Public Class RicercaFiltriTests
         Using Amb As New Ambiente
             Dim Config As ConfigurazioniSoftware = Amb.Avvia()
             Amb.AggiungiSchede(Config, 5)
-            Dim GestioneCataloghi As New Cataloghi With {.ConfigurazioniSoftware = Config}
-            Dim Libri As CatalogoClass = GestioneCataloghi.GetCatalogo("LIBRI")
-            Libri.HasFoto = True
-            GestioneCataloghi.Save(Libri)
+            Amb.LIBRIConFoto(Config)
             Using Finestra As Avvio.FormPrincipale = Mostra(Config)
                 Dim Miniatura As String = IO.Path.Combine(Amb.Cartella, "Dati", "LIBRI", "Foto_Ricerca", "1.png")
                 IO.File.WriteAllText(Miniatura, String.Empty)
@@ -343,7 +337,7 @@ Public Class RicercaFiltriTests
                         Pulsante(Opzioni, 49).PerformClick()
                     End Sub)
                 Finestra.Ricerca.FunzioniToolbar("OPZIONI")
-                Libri = New Cataloghi With {.ConfigurazioniSoftware = Config}.GetCatalogo("LIBRI")
+                Dim Libri As CatalogoClass = New Cataloghi With {.ConfigurazioniSoftware = Config}.GetCatalogo("LIBRI")
                 Assert.Equal(20, Libri.RicercaFotoPerc)
                 Assert.Equal(3, Libri.ExcelSaltoPagina)
                 Assert.False(IO.File.Exists(Miniatura))
