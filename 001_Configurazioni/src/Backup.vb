@@ -251,9 +251,9 @@ Public Class Backup
 
         If SalvataggioPath.Length = 0 Then SalvataggioPath = ConfigurazioniSoftware.PercorsoFilesCopie
 
-        ' A backup without its data folder throws here, one without its files at their copy: both
-        ' before the live data folder is deleted.
-        If Not FunzioniFiles.Directory.TestaEsistenza(SalvataggioPath & NomeArchivio & "\Dati") Then Throw New DirectoryNotFoundException(SalvataggioPath & NomeArchivio & "\Dati")
+        ' A backup without its data folder throws here, one without its files at their copy (both
+        ' with the framework's wording), before the live data folder is deleted.
+        If Not FunzioniFiles.Directory.TestaEsistenza(SalvataggioPath & NomeArchivio & "\Dati") Then Throw New DirectoryNotFoundException("Could not find a part of the path '" & SalvataggioPath & NomeArchivio & "\Dati'.")
 
         IO.File.Copy(SalvataggioPath & NomeArchivio & "\" & NomeArchivio & ".xml", ConfigurazioniSoftware.PercorsoFilesDB & NomeArchivio & ".xml", True)
 
