@@ -127,6 +127,11 @@ Public Class Import
         ConfiguraOggetti()
     End Sub
 
+    Private Sub Import_Disposed(sender As Object, e As EventArgs) Handles MyBase.Disposed
+        If BackgroundImage IsNot Nothing Then BackgroundImage.Dispose()
+        If panelChiavi.BackgroundImage IsNot Nothing Then panelChiavi.BackgroundImage.Dispose()
+    End Sub
+
     Private Sub btnAnnulla_Click(sender As Object, e As EventArgs)
         Close()
     End Sub

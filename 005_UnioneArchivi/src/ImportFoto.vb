@@ -141,6 +141,10 @@ Public Class ImportFoto
         Me.ConfiguraOggetti()
     End Sub
 
+    Private Sub Import_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed
+        If Me.BackgroundImage IsNot Nothing Then Me.BackgroundImage.Dispose()
+    End Sub
+
     Private Sub btnAnnulla_Click(sender As Object, e As EventArgs)
         Me.Close()
     End Sub
