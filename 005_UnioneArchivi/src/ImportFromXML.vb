@@ -885,13 +885,14 @@ Public Class ImportFromXML
 
         For Each oDataRow As DataRow In MyDt.Rows
             ' The record's detail tables (Tabelle\T08_C7.xml) and photo list (Foto\7.xml) are
-            ' named by its code, so they take the new code too. A file already under the new code
-            ' belongs to no record left in the archive.
+            ' named by its code, so they take the new code too. The rows come in Codice order, so a
+            ' file already under the new, lower code belongs to a record moved before or to none.
             Dim Vecchio As String = oDataRow("Codice").ToString & ".xml"
             For Each StrFile In If(FunzioniFiles.Directory.TestaEsistenza(Percorso & "\Tabelle"), IO.Directory.GetFiles(Percorso & "\Tabelle", "*_C" & Vecchio), New String() {}).Append(Percorso & "\Foto\" & Vecchio)
-                If Vecchio <> Indice & ".xml" AndAlso IO.File.Exists(StrFile) Then
-                    FunzioniFiles.File.Delete(StrFile.Substring(0, StrFile.Length - Vecchio.Length) & Indice & ".xml")
-                    IO.File.Move(StrFile, StrFile.Substring(0, StrFile.Length - Vecchio.Length) & Indice & ".xml")
+                Dim Nuovo As String = StrFile.Substring(0, StrFile.Length - Vecchio.Length) & Indice & ".xml"
+                If StrFile <> Nuovo AndAlso IO.File.Exists(StrFile) Then
+                    FunzioniFiles.File.Delete(Nuovo)
+                    IO.File.Move(StrFile, Nuovo)
                 End If
             Next
             oDataRow("Codice") = Indice
