@@ -92,20 +92,20 @@ Namespace Telerik.WinControls.UI
 
         Public Property TextAlignment As ContentAlignment
             Get
-                Return CType(CInt(GridColumn.DefaultCellStyle.Alignment), ContentAlignment)
+                Return CType(GridColumn.DefaultCellStyle.Alignment, ContentAlignment)
             End Get
             Set(value As ContentAlignment)
                 ' ContentAlignment and DataGridViewContentAlignment share their values.
-                GridColumn.DefaultCellStyle.Alignment = CType(CInt(value), DataGridViewContentAlignment)
+                GridColumn.DefaultCellStyle.Alignment = CType(value, DataGridViewContentAlignment)
             End Set
         End Property
 
         Public Property HeaderTextAlignment As ContentAlignment
             Get
-                Return CType(CInt(GridColumn.HeaderCell.Style.Alignment), ContentAlignment)
+                Return CType(GridColumn.HeaderCell.Style.Alignment, ContentAlignment)
             End Get
             Set(value As ContentAlignment)
-                GridColumn.HeaderCell.Style.Alignment = CType(CInt(value), DataGridViewContentAlignment)
+                GridColumn.HeaderCell.Style.Alignment = CType(value, DataGridViewContentAlignment)
             End Set
         End Property
     End Class
