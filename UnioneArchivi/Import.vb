@@ -413,7 +413,7 @@ Public Class Import
                             ' column is copied by name from the secondary row, so each of those
                             ' names must also exist in the secondary table or Item throws.
                             If dt_Principale.Columns(i).ColumnName.ToUpper = "CODICE" Then
-                                row_principale.Item(dt_Principale.Columns(i).ColumnName) = CInt(Ultimo_Codice)
+                                row_principale.Item(dt_Principale.Columns(i).ColumnName) = Ultimo_Codice
                             Else
                                 row_principale.Item(dt_Principale.Columns(i).ColumnName) = row_secondario.Item(dt_Principale.Columns(i).ColumnName)
                             End If

@@ -29,7 +29,7 @@ Public Class ImportFoto
     Private ReadOnly btnImport As New Configurazioni.MyButton(1.0)
     Private ReadOnly btnAnnulla As New Configurazioni.MyButton(1.0)
 
-    Private Sub Import_Load(sender As Object, e As EventArgs) Handles Me.Load
+    Private Sub ImportFoto_Load(sender As Object, e As EventArgs) Handles Me.Load
         AddHandler Me.btnFotoPath.Click, AddressOf Me.btnFotoPath_Click
         ' The handler is attached before the archive list is bound below, so setting SelectedIndex
         ' there already fills cmbCampoNome.
@@ -141,7 +141,7 @@ Public Class ImportFoto
         Me.ConfiguraOggetti()
     End Sub
 
-    Private Sub Import_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed
+    Private Sub ImportFoto_Disposed(sender As Object, e As EventArgs) Handles Me.Disposed
         If Me.BackgroundImage IsNot Nothing Then Me.BackgroundImage.Dispose()
     End Sub
 

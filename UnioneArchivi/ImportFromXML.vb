@@ -52,7 +52,7 @@ Public Class ImportFromXML
     ''' </summary>
     Private RiduzioneAlberi As Integer = 0
 
-    Private Sub Import_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub ImportFromXML_Load(sender As Object, e As EventArgs) Handles MyBase.Load
 
         Visible = False 'Così evita movimenti strani...
 
@@ -237,7 +237,7 @@ Public Class ImportFromXML
         ConfiguraOggetti()
     End Sub
 
-    Private Sub Import_Disposed(sender As Object, e As EventArgs) Handles MyBase.Disposed
+    Private Sub ImportFromXML_Disposed(sender As Object, e As EventArgs) Handles MyBase.Disposed
         If BackgroundImage IsNot Nothing Then BackgroundImage.Dispose()
         If panelChiavi.BackgroundImage IsNot Nothing Then panelChiavi.BackgroundImage.Dispose()
     End Sub
@@ -853,16 +853,16 @@ Public Class ImportFromXML
 
         Dim StrArchivio As String = cmbArchivioPrincipale.SelectedValue.ToString
         Dim Percorso As String = GestioneCataloghi.GetPath(StrArchivio)
-        Dim FirstFile As String
+        Dim NomeFile As String
         Dim LastFile As String = String.Empty
 
         For Each StrFile In IO.Directory.GetFiles(Percorso)
-            FirstFile = IO.Path.GetFileNameWithoutExtension(StrFile)
-            If Mid(FirstFile, 1, 1).ToUpper = "A" Then
+            NomeFile = IO.Path.GetFileNameWithoutExtension(StrFile)
+            If Mid(NomeFile, 1, 1).ToUpper = "A" Then
                 ' Archive data files are named "A" followed by a number. Long.Parse throws if a
                 ' file starting with A has anything else after the letter.
-                If LastFile.Length = 0 OrElse Long.Parse(Mid(FirstFile, 2)) > Long.Parse(Mid(LastFile, 2)) Then
-                    LastFile = FirstFile
+                If LastFile.Length = 0 OrElse Long.Parse(Mid(NomeFile, 2)) > Long.Parse(Mid(LastFile, 2)) Then
+                    LastFile = NomeFile
                 End If
             End If
         Next
@@ -912,9 +912,9 @@ Public Class ImportFromXML
         oArchivi.SaveTable(StrArchivio, oArchivi.Gestione_List(IndiceTabella))
 
         For Each StrFile In IO.Directory.GetFiles(Percorso)
-            FirstFile = IO.Path.GetFileNameWithoutExtension(StrFile)
-            If Mid(FirstFile, 1, 1).ToUpper = "A" Then
-                If LastFile.Length = 0 OrElse Long.Parse(Mid(FirstFile, 2)) > IndiceTabella Then
+            NomeFile = IO.Path.GetFileNameWithoutExtension(StrFile)
+            If Mid(NomeFile, 1, 1).ToUpper = "A" Then
+                If LastFile.Length = 0 OrElse Long.Parse(Mid(NomeFile, 2)) > IndiceTabella Then
                     IO.File.Delete(StrFile)
                 End If
             End If
@@ -955,14 +955,14 @@ Public Class ImportFromXML
         Dim StrArchivio As String = cmbArchivioPrincipale.SelectedValue.ToString
         Dim Percorso As String = GestioneCataloghi.GetPath(StrArchivio)
         Dim PercorsoArchivioSecondario As String = txtArchivioSecondario.Text.Trim
-        Dim FirstFile As String
+        Dim NomeFile As String
         Dim LastFile As String = String.Empty
 
         For Each StrFile In IO.Directory.GetFiles(Percorso)
-            FirstFile = IO.Path.GetFileNameWithoutExtension(StrFile)
-            If Mid(FirstFile, 1, 1).ToUpper = "A" Then
-                If LastFile.Length = 0 OrElse Long.Parse(Mid(FirstFile, 2)) > Long.Parse(Mid(LastFile, 2)) Then
-                    LastFile = FirstFile
+            NomeFile = IO.Path.GetFileNameWithoutExtension(StrFile)
+            If Mid(NomeFile, 1, 1).ToUpper = "A" Then
+                If LastFile.Length = 0 OrElse Long.Parse(Mid(NomeFile, 2)) > Long.Parse(Mid(LastFile, 2)) Then
+                    LastFile = NomeFile
                 End If
             End If
         Next
