@@ -131,14 +131,14 @@ Public Class Backup
 
         ' The two date columns need at least 150 units, scaled to the screen. The grid widens by
         ' any shortfall. With a factor of 1 and a column 120 wide, the grid grows by 30.
-        Dim wDiferenza As Integer = 150 * Configurazioni.MyObjDefinition.MyGlobalScreen_Width_FattoreMoltiplicativo
-        If gridCopie_colUltimoSalvataggio.Width < wDiferenza Then
-            gridCopie.Width += wDiferenza - gridCopie_colUltimoSalvataggio.Width
-            gridCopie.Splits(0).DisplayColumns(gridCopie_colUltimoSalvataggio).Width = wDiferenza
+        Dim LarghezzaMinima As Integer = 150 * Configurazioni.MyObjDefinition.MyGlobalScreen_Width_FattoreMoltiplicativo
+        If gridCopie_colUltimoSalvataggio.Width < LarghezzaMinima Then
+            gridCopie.Width += LarghezzaMinima - gridCopie_colUltimoSalvataggio.Width
+            gridCopie.Splits(0).DisplayColumns(gridCopie_colUltimoSalvataggio).Width = LarghezzaMinima
         End If
-        If gridCopie_colUltimaModifica.Width < wDiferenza Then
-            gridCopie.Width += wDiferenza - gridCopie_colUltimaModifica.Width
-            gridCopie.Splits(0).DisplayColumns(gridCopie_colUltimaModifica).Width = wDiferenza
+        If gridCopie_colUltimaModifica.Width < LarghezzaMinima Then
+            gridCopie.Width += LarghezzaMinima - gridCopie_colUltimaModifica.Width
+            gridCopie.Splits(0).DisplayColumns(gridCopie_colUltimaModifica).Width = LarghezzaMinima
         End If
 
         ' Buttons and the path box align to the grid's right edge, so this must run after the grid
@@ -236,19 +236,19 @@ Public Class Backup
         End With
         Controls.Add(gridCopie)
 
-        Dim itValori As New C1.Win.C1TrueDBGrid.ValueItem
+        Dim itValoriTrue As New C1.Win.C1TrueDBGrid.ValueItem
         Dim itValoriFalse As New C1.Win.C1TrueDBGrid.ValueItem
 
         ' The values are the Boolean's text form, "True" and "False", so they match the Seleziona
         ' column. Each one is drawn as the ON or OFF image.
-        itValori.Value = True.ToString
-        itValori.DisplayValue = ConfigurazioniSoftware.imlCheck.Images("ON")
+        itValoriTrue.Value = True.ToString
+        itValoriTrue.DisplayValue = ConfigurazioniSoftware.imlCheck.Images("ON")
         itValoriFalse.Value = False.ToString
         itValoriFalse.DisplayValue = ConfigurazioniSoftware.imlCheck.Images("OFF")
         With gridCopie_colSeleziona
             .IndiceDescrizione = 85
             .DataField = "Seleziona"
-            .ValueItems.Values.Add(itValori)
+            .ValueItems.Values.Add(itValoriTrue)
             .ValueItems.Values.Add(itValoriFalse)
         End With
 

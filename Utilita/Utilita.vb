@@ -188,7 +188,7 @@ Partial Public Class Utilita
         btnInvioArchivio.Left = btnBackup.Left
 
         lblAdminPassword.Top = CInt(btnInvioArchivio.Top + btnInvioArchivio.Height + 10 * MyGlobalScreen_Height_FattoreMoltiplicativo)
-        lblAdminPassword.Left = CInt(btnBackup.Left)
+        lblAdminPassword.Left = btnBackup.Left
         txtAdminPassword.Top = lblAdminPassword.Top + CInt((lblAdminPassword.Height - txtAdminPassword.Height) / 2)
         txtAdminPassword.Left = lblAdminPassword.Left + lblAdminPassword.Width + CInt(5 * MyGlobalScreen_Width_FattoreMoltiplicativo)
         btnAdminCheck.Top = lblAdminPassword.Top + CInt((lblAdminPassword.Height - btnAdminCheck.Height) / 2)
@@ -301,9 +301,9 @@ Partial Public Class Utilita
             If (sEstensione = ".xls" OrElse sEstensione = ".xlsx") Then
                 Dim ConnessioneExcel As OleDbExcel.OleDbConnection
                 If (sEstensione = ".xlsx") Then
-                    ConnessioneExcel = New OleDbExcel.OleDbConnection("Provider=Microsoft.ACE.OLEDB.12.0;Data Source='" & CStr(sPercorsoFiles & sNomeFile & sEstensione) & "'; Extended Properties=Excel 12.0;")
+                    ConnessioneExcel = New OleDbExcel.OleDbConnection("Provider=Microsoft.ACE.OLEDB.12.0;Data Source='" & sPercorsoFiles & sNomeFile & sEstensione & "'; Extended Properties=Excel 12.0;")
                 Else
-                    ConnessioneExcel = New OleDbExcel.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source='" & CStr(sPercorsoFiles & sNomeFile & sEstensione) & "'; Extended Properties=Excel 8.0;")
+                    ConnessioneExcel = New OleDbExcel.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source='" & sPercorsoFiles & sNomeFile & sEstensione & "'; Extended Properties=Excel 8.0;")
                 End If
                 Try
                     Dim FillDataAdapter As New OleDbExcel.OleDbDataAdapter("select * from [Foglio1$]", ConnessioneExcel)
@@ -311,7 +311,7 @@ Partial Public Class Utilita
                     Dim dataExcel As New DataSet
                     FillDataAdapter.Fill(dataExcel)
                     ConnessioneExcel.Close()
-                    dataExcel.WriteXml(CStr(sPercorsoFiles & sNomeFile & ".xml"), XmlWriteMode.WriteSchema)
+                    dataExcel.WriteXml(sPercorsoFiles & sNomeFile & ".xml", XmlWriteMode.WriteSchema)
                 Catch ex As Exception
                     MsgBox(ex.ToString)
                 End Try
