@@ -80,13 +80,11 @@ Partial Public Class Registrazione
         ' The form stays hidden while its controls are built and laid out, and is shown again only
         ' after ConfiguraOggetti.
         Me.Visible = False
-        Dim mycfg As Configurazioni.ConfigurazioniSoftware = ConfigurazioniSoftware
-        mycfg.DefinizioneObjStd(Me, "")
+        ConfigurazioniSoftware.DefinizioneObjStd(Me, "")
 
         ' The title is description 66 followed, in parentheses, by description 1 and the
         ' application version.
-        Me.Text = mycfg.DescrizioniInLingua(66) & " (" & mycfg.DescrizioniInLingua(1) & " " & mycfg.Constants.Application.Versione & ")"
-        mycfg = Nothing
+        Me.Text = ConfigurazioniSoftware.DescrizioniInLingua(66) & " (" & ConfigurazioniSoftware.DescrizioniInLingua(1) & " " & ConfigurazioniSoftware.Constants.Application.Versione & ")"
 
         '-------------MENU---------------------
         tlbBtnHelp.ToolTipText = ConfigurazioniSoftware.DescrizioniInLingua(3) & " (" & ConfigurazioniSoftware.Constants.Key.Help.ToString & ")"
