@@ -50,8 +50,8 @@ Public Class FormPrincipale
         With ConfigurazioniSoftware
             tlbStandard.CreateMovingButtons(ConfigurazioniSoftware)
             tlbBtnOpzioni.ToolTipText = .DescrizioniInLingua(64)
-            tlbBtnExcel.ToolTipText = .DescrizioniInLingua(757)
-            tlbBtnHelp.ToolTipText = .DescrizioniInLingua(3) & " (" & .Constants.Key.Help.ToString & ")"
+            tlbBtnExcel.ToolTipText = .DescrizioniInLingua(.Constants.StandardDescriptions.ExportExcelForm)
+            tlbBtnHelp.ToolTipText = .DescrizioniInLingua(.Constants.StandardDescriptions.Help) & " (" & .Constants.Key.Help.ToString & ")"
             tlbBtnHelp.Image = .ToolbarImageList("HELP")
         End With
         tlbStandard.MenuBarTab.Items.Add(tlbBtnOpzioni)

@@ -82,12 +82,12 @@ Partial Public Class Registrazione
         Me.Visible = False
         ConfigurazioniSoftware.DefinizioneObjStd(Me, "")
 
-        ' The title is description 66 followed, in parentheses, by description 1 and the
+        ' The title is description 66 followed, in parentheses, by the Versione description and the
         ' application version.
-        Me.Text = ConfigurazioniSoftware.DescrizioniInLingua(66) & " (" & ConfigurazioniSoftware.DescrizioniInLingua(1) & " " & ConfigurazioniSoftware.Constants.Application.Versione & ")"
+        Me.Text = ConfigurazioniSoftware.DescrizioniInLingua(66) & " (" & ConfigurazioniSoftware.DescrizioniInLingua(ConfigurazioniSoftware.Constants.StandardDescriptions.Versione) & " " & ConfigurazioniSoftware.Constants.Application.Versione & ")"
 
         '-------------MENU---------------------
-        tlbBtnHelp.ToolTipText = ConfigurazioniSoftware.DescrizioniInLingua(3) & " (" & ConfigurazioniSoftware.Constants.Key.Help.ToString & ")"
+        tlbBtnHelp.ToolTipText = ConfigurazioniSoftware.DescrizioniInLingua(ConfigurazioniSoftware.Constants.StandardDescriptions.Help) & " (" & ConfigurazioniSoftware.Constants.Key.Help.ToString & ")"
         tlbBtnHelp.Image = ConfigurazioniSoftware.ToolbarImageList("HELP")
         tlbStandard.MenuBarTab.Items.Add(tlbBtnHelp)
         AddHandler tlbBtnHelp.Click, AddressOf tlbBtnHelp_Click
