@@ -125,7 +125,7 @@ Public Class About
         End With
 
         With Me.txtRelease
-            Dim strTipoSoftware As String
+            Dim strPercorsoEseguibile As String
             Dim FileNfo As IO.FileInfo
             Dim strData As String
             Dim datData As Date
@@ -138,11 +138,11 @@ Public Class About
             ' GetEntryAssembly can return Nothing. Application.ExecutablePath is then used to find
             ' the file whose date is shown.
             If System.Reflection.Assembly.GetEntryAssembly IsNot Nothing Then
-                strTipoSoftware = System.Reflection.Assembly.GetEntryAssembly.Location
+                strPercorsoEseguibile = System.Reflection.Assembly.GetEntryAssembly.Location
             Else
-                strTipoSoftware = Application.ExecutablePath
+                strPercorsoEseguibile = Application.ExecutablePath
             End If
-            FileNfo = New System.IO.FileInfo(strTipoSoftware)
+            FileNfo = New System.IO.FileInfo(strPercorsoEseguibile)
 
             ' The release date is the executable's last write time. If the file is not found,
             ' today's date is shown instead.
