@@ -757,8 +757,8 @@ Public Class ConfigurazioniSoftware
                 End With
                 ConfigurazioneStandardSingleObj(ActiveForm, objControl, RigaDB)
 
-            ElseIf TypeOf objControl Is MyTextEditor_from_MyTextBox Then
-                With DirectCast(objControl, MyTextEditor_from_MyTextBox)
+            ElseIf TypeOf objControl Is MyTextEditor Then
+                With DirectCast(objControl, MyTextEditor)
                     PositioningCollections(objControl, .PosizioneRiga, .PosizioneColonna, collControlsPosRiga, collControlsPosColonna)
                 End With
                 ConfigurazioneStandardSingleObj(ActiveForm, objControl, RigaDB)
@@ -1083,8 +1083,8 @@ Public Class ConfigurazioniSoftware
                 End With
                 ConfigurazioneStandardSingleObj(ActiveForm, objChild, RigaDB, FormResizedPerc)
 
-            ElseIf TypeOf objChild Is MyTextEditor_from_MyTextBox Then
-                With DirectCast(objChild, MyTextEditor_from_MyTextBox)
+            ElseIf TypeOf objChild Is MyTextEditor Then
+                With DirectCast(objChild, MyTextEditor)
                     PositioningCollections(objChild, .PosizioneRiga, .PosizioneColonna, collControlsPosRiga, collControlsPosColonna)
                 End With
                 ConfigurazioneStandardSingleObj(ActiveForm, objChild, RigaDB, FormResizedPerc)
@@ -1528,8 +1528,8 @@ Public Class ConfigurazioniSoftware
                 End If
             End With
 
-        ElseIf TypeOf objControl Is MyTextEditor_from_MyTextBox Then
-            With DirectCast(objControl, MyTextEditor_from_MyTextBox)
+        ElseIf TypeOf objControl Is MyTextEditor Then
+            With DirectCast(objControl, MyTextEditor)
                 If RigaDB IsNot Nothing Then
                     If .DataField IsNot Nothing AndAlso .DataField.Length > 0 Then
                         .Text = RigaDB.Item(.DataField).ToString
@@ -1925,7 +1925,7 @@ Public Class ConfigurazioniSoftware
     ''' </summary>
     Sub AzzeraForm(ActiveForm As Control)
         For Each objControl As Control In ActiveForm.Controls
-            If TypeOf objControl Is MyNumericBox OrElse TypeOf objControl Is MyTextBox OrElse TypeOf objControl Is MyTextEditor_from_MyTextBox OrElse _
+            If TypeOf objControl Is MyNumericBox OrElse TypeOf objControl Is MyTextBox OrElse TypeOf objControl Is MyTextEditor OrElse _
                     TypeOf objControl Is MyComboBox OrElse TypeOf objControl Is MyDateBox OrElse TypeOf objControl Is MyCheckBox OrElse _
                     TypeOf objControl Is MyTreeViewCheck Then
                 AzzeraFormObj(objControl)
@@ -1945,20 +1945,20 @@ Public Class ConfigurazioniSoftware
                             If TypeOf objChild2 Is MyPanel OrElse TypeOf objChild2 Is MyPanelScrollable OrElse TypeOf objChild2 Is MyTabControl OrElse TypeOf objChild2 Is MyTabControlPage OrElse TypeOf objChild2 Is DevComponents.DotNetBar.SuperTabControlPanel Then
 
                                 For Each objChild3 As Control In objChild2.Controls
-                                    If TypeOf objChild3 Is MyNumericBox OrElse TypeOf objChild3 Is MyTextBox OrElse TypeOf objChild3 Is MyTextEditor_from_MyTextBox OrElse _
+                                    If TypeOf objChild3 Is MyNumericBox OrElse TypeOf objChild3 Is MyTextBox OrElse TypeOf objChild3 Is MyTextEditor OrElse _
                                             TypeOf objChild3 Is MyComboBox OrElse TypeOf objChild3 Is MyDateBox OrElse TypeOf objChild3 Is MyCheckBox OrElse _
                                             TypeOf objChild3 Is MyTreeViewCheck Then
                                         AzzeraFormObj(objChild3)
                                     End If
                                 Next
 
-                            ElseIf TypeOf objChild2 Is MyNumericBox OrElse TypeOf objChild2 Is MyTextBox OrElse TypeOf objChild2 Is MyTextEditor_from_MyTextBox OrElse _
+                            ElseIf TypeOf objChild2 Is MyNumericBox OrElse TypeOf objChild2 Is MyTextBox OrElse TypeOf objChild2 Is MyTextEditor OrElse _
                                    TypeOf objChild2 Is MyComboBox OrElse TypeOf objChild2 Is MyDateBox OrElse TypeOf objChild2 Is MyCheckBox OrElse TypeOf objChild2 Is MyTreeViewCheck Then
                                 AzzeraFormObj(objChild2)
                             End If
                         Next
 
-                    ElseIf TypeOf objChild Is MyNumericBox OrElse TypeOf objChild Is MyTextBox OrElse TypeOf objChild Is MyTextEditor_from_MyTextBox OrElse TypeOf objChild Is MyComboBox OrElse _
+                    ElseIf TypeOf objChild Is MyNumericBox OrElse TypeOf objChild Is MyTextBox OrElse TypeOf objChild Is MyTextEditor OrElse TypeOf objChild Is MyComboBox OrElse _
                            TypeOf objChild Is MyDateBox OrElse TypeOf objChild Is MyCheckBox OrElse TypeOf objChild Is MyTreeViewCheck Then
                         AzzeraFormObj(objChild)
                     End If
@@ -1978,8 +1978,8 @@ Public Class ConfigurazioniSoftware
         ElseIf TypeOf objControl Is MyTextBox Then
             DirectCast(objControl, MyTextBox).Text = Nothing
 
-        ElseIf TypeOf objControl Is MyTextEditor_from_MyTextBox Then
-            DirectCast(objControl, MyTextEditor_from_MyTextBox).Text = Nothing
+        ElseIf TypeOf objControl Is MyTextEditor Then
+            DirectCast(objControl, MyTextEditor).Text = Nothing
 
         ElseIf TypeOf objControl Is MyComboBox Then
             With DirectCast(objControl, MyComboBox)
@@ -2024,7 +2024,7 @@ Public Class ConfigurazioniSoftware
     ''' </summary>
     Sub RiempiForm(ActiveForm As Control, dataRowAttivo As Object)
         For Each objControl As Control In ActiveForm.Controls
-            If TypeOf objControl Is MyNumericBox OrElse TypeOf objControl Is MyTextBox OrElse TypeOf objControl Is MyTextEditor_from_MyTextBox OrElse _
+            If TypeOf objControl Is MyNumericBox OrElse TypeOf objControl Is MyTextBox OrElse TypeOf objControl Is MyTextEditor OrElse _
                     TypeOf objControl Is MyComboBox OrElse TypeOf objControl Is MyDateBox OrElse TypeOf objControl Is MyCheckBox OrElse _
                     TypeOf objControl Is MyTreeViewCheck Then
                 RiempiFormObj(objControl, dataRowAttivo)
@@ -2046,26 +2046,26 @@ Public Class ConfigurazioniSoftware
                                     If TypeOf objChild3 Is MyPanel OrElse TypeOf objChild3 Is MyTabControl OrElse TypeOf objChild3 Is MyTabControlPage OrElse TypeOf objChild3 Is DevComponents.DotNetBar.SuperTabControlPanel Then
 
                                         For Each objChild4 As Control In objChild3.Controls
-                                            If TypeOf objChild4 Is MyNumericBox OrElse TypeOf objChild4 Is MyTextBox OrElse TypeOf objChild4 Is MyTextEditor_from_MyTextBox OrElse _
+                                            If TypeOf objChild4 Is MyNumericBox OrElse TypeOf objChild4 Is MyTextBox OrElse TypeOf objChild4 Is MyTextEditor OrElse _
                                                     TypeOf objChild4 Is MyComboBox OrElse TypeOf objChild4 Is MyDateBox OrElse TypeOf objChild4 Is MyCheckBox OrElse _
                                                     TypeOf objChild4 Is MyTreeViewCheck Then
                                                 RiempiFormObj(objChild4, dataRowAttivo)
                                             End If
                                         Next
 
-                                    ElseIf TypeOf objChild3 Is MyNumericBox OrElse TypeOf objChild3 Is MyTextBox OrElse TypeOf objChild3 Is MyTextEditor_from_MyTextBox OrElse _
+                                    ElseIf TypeOf objChild3 Is MyNumericBox OrElse TypeOf objChild3 Is MyTextBox OrElse TypeOf objChild3 Is MyTextEditor OrElse _
                                             TypeOf objChild3 Is MyComboBox OrElse TypeOf objChild3 Is MyDateBox OrElse TypeOf objChild3 Is MyCheckBox OrElse _
                                             TypeOf objChild3 Is MyTreeViewCheck Then
                                         RiempiFormObj(objChild3, dataRowAttivo)
                                     End If
                                 Next
-                            ElseIf TypeOf objChild2 Is MyNumericBox OrElse TypeOf objChild2 Is MyTextBox OrElse TypeOf objChild2 Is MyTextEditor_from_MyTextBox OrElse _
+                            ElseIf TypeOf objChild2 Is MyNumericBox OrElse TypeOf objChild2 Is MyTextBox OrElse TypeOf objChild2 Is MyTextEditor OrElse _
                                    TypeOf objChild2 Is MyComboBox OrElse TypeOf objChild2 Is MyDateBox OrElse TypeOf objChild2 Is MyCheckBox OrElse TypeOf objChild2 Is MyTreeViewCheck Then
                                 RiempiFormObj(objChild2, dataRowAttivo)
                             End If
                         Next
 
-                    ElseIf TypeOf objChild Is MyNumericBox OrElse TypeOf objChild Is MyTextBox OrElse TypeOf objChild Is MyTextEditor_from_MyTextBox OrElse _
+                    ElseIf TypeOf objChild Is MyNumericBox OrElse TypeOf objChild Is MyTextBox OrElse TypeOf objChild Is MyTextEditor OrElse _
                            TypeOf objChild Is MyComboBox OrElse TypeOf objChild Is MyDateBox OrElse TypeOf objChild Is MyCheckBox OrElse TypeOf objChild Is MyTreeViewCheck Then
                         RiempiFormObj(objChild, dataRowAttivo)
                     End If
@@ -2096,11 +2096,11 @@ Public Class ConfigurazioniSoftware
                 End If
             End With
 
-        ElseIf TypeOf objControl Is MyTextEditor_from_MyTextBox Then
-            With DirectCast(objControl, MyTextEditor_from_MyTextBox)
+        ElseIf TypeOf objControl Is MyTextEditor Then
+            With DirectCast(objControl, MyTextEditor)
                 If .DataField IsNot Nothing AndAlso .DataField.Length > 0 AndAlso drAttivo.Table.Columns.Contains(.DataField) Then
                     If drAttivo.Item(.DataField).ToString IsNot DBNull.Value Then
-                        DirectCast(objControl, MyTextEditor_from_MyTextBox).Text = drAttivo.Item(.DataField).ToString
+                        DirectCast(objControl, MyTextEditor).Text = drAttivo.Item(.DataField).ToString
                     End If
                 End If
             End With
@@ -2192,7 +2192,7 @@ Public Class ConfigurazioniSoftware
         Dim dtNewTable As New DataTable
 
         For Each objControl As Control In ActiveForm.Controls
-            If TypeOf objControl Is MyNumericBox OrElse TypeOf objControl Is MyTextBox OrElse TypeOf objControl Is MyTextEditor_from_MyTextBox OrElse _
+            If TypeOf objControl Is MyNumericBox OrElse TypeOf objControl Is MyTextBox OrElse TypeOf objControl Is MyTextEditor OrElse _
                     TypeOf objControl Is MyComboBox OrElse TypeOf objControl Is MyDateBox OrElse TypeOf objControl Is MyCheckBox OrElse _
                     TypeOf objControl Is MyTreeViewCheck Then
                 CreateTableObj(objControl, dtNewTable)
@@ -2205,7 +2205,7 @@ Public Class ConfigurazioniSoftware
                 End If
                 '
                 For Each objChild As Control In ctrlTemp.Controls
-                    If TypeOf objChild Is MyNumericBox OrElse TypeOf objChild Is MyTextBox OrElse TypeOf objChild Is MyTextEditor_from_MyTextBox OrElse _
+                    If TypeOf objChild Is MyNumericBox OrElse TypeOf objChild Is MyTextBox OrElse TypeOf objChild Is MyTextEditor OrElse _
                            TypeOf objChild Is MyComboBox OrElse TypeOf objChild Is MyDateBox OrElse TypeOf objChild Is MyCheckBox OrElse TypeOf objChild Is MyTreeViewCheck Then
                         CreateTableObj(objChild, dtNewTable)
                     End If
@@ -2242,8 +2242,8 @@ Public Class ConfigurazioniSoftware
                 End If
             End With
 
-        ElseIf TypeOf objControl Is MyTextEditor_from_MyTextBox Then
-            With DirectCast(objControl, MyTextEditor_from_MyTextBox)
+        ElseIf TypeOf objControl Is MyTextEditor Then
+            With DirectCast(objControl, MyTextEditor)
                 If .DataField IsNot Nothing AndAlso .DataField.Length > 0 Then
                     dtNew.Columns.Add(.DataField, GetType(String))
                 End If
@@ -2286,7 +2286,7 @@ Public Class ConfigurazioniSoftware
     ''' </summary>
     Function SalvataggioDati(ActiveForm As Control, Optional RigaDB As Object = Nothing) As Boolean
         For Each objControl As Control In ActiveForm.Controls
-            If TypeOf objControl Is MyNumericBox OrElse TypeOf objControl Is MyTextBox OrElse TypeOf objControl Is MyTextEditor_from_MyTextBox OrElse _
+            If TypeOf objControl Is MyNumericBox OrElse TypeOf objControl Is MyTextBox OrElse TypeOf objControl Is MyTextEditor OrElse _
                     TypeOf objControl Is MyComboBox OrElse TypeOf objControl Is MyDateBox OrElse TypeOf objControl Is MyCheckBox OrElse _
                     TypeOf objControl Is MyTreeViewCheck Then
                 If Not SalvataggioDatiObj(objControl, RigaDB) Then
@@ -2304,7 +2304,7 @@ Public Class ConfigurazioniSoftware
                         For Each objChild2 As Control In objChild.Controls
                             If TypeOf objChild2 Is MyPanel OrElse TypeOf objChild2 Is MyTabControl OrElse TypeOf objChild2 Is MyTabControlPage OrElse TypeOf objChild2 Is DevComponents.DotNetBar.SuperTabControlPanel Then
                                 For Each objChild3 As Control In objChild2.Controls
-                                    If TypeOf objChild3 Is MyNumericBox OrElse TypeOf objChild3 Is MyTextBox OrElse TypeOf objChild3 Is MyTextEditor_from_MyTextBox OrElse _
+                                    If TypeOf objChild3 Is MyNumericBox OrElse TypeOf objChild3 Is MyTextBox OrElse TypeOf objChild3 Is MyTextEditor OrElse _
                                              TypeOf objChild3 Is MyComboBox OrElse TypeOf objChild3 Is MyDateBox OrElse TypeOf objChild3 Is MyCheckBox OrElse _
                                              TypeOf objChild3 Is MyTreeViewCheck Then
                                         If Not SalvataggioDatiObj(objChild3, RigaDB) Then
@@ -2312,7 +2312,7 @@ Public Class ConfigurazioniSoftware
                                         End If
                                     End If
                                 Next
-                            ElseIf TypeOf objChild2 Is MyNumericBox OrElse TypeOf objChild2 Is MyTextBox OrElse TypeOf objChild2 Is MyTextEditor_from_MyTextBox OrElse _
+                            ElseIf TypeOf objChild2 Is MyNumericBox OrElse TypeOf objChild2 Is MyTextBox OrElse TypeOf objChild2 Is MyTextEditor OrElse _
                                    TypeOf objChild2 Is MyComboBox OrElse TypeOf objChild2 Is MyDateBox OrElse TypeOf objChild2 Is MyCheckBox OrElse TypeOf objChild2 Is MyTreeViewCheck Then
                                 If Not SalvataggioDatiObj(objChild2, RigaDB) Then
                                     Return False
@@ -2320,7 +2320,7 @@ Public Class ConfigurazioniSoftware
                                 '
                             End If
                         Next
-                    ElseIf TypeOf objChild Is MyNumericBox OrElse TypeOf objChild Is MyTextBox OrElse TypeOf objChild Is MyTextEditor_from_MyTextBox OrElse _
+                    ElseIf TypeOf objChild Is MyNumericBox OrElse TypeOf objChild Is MyTextBox OrElse TypeOf objChild Is MyTextEditor OrElse _
                            TypeOf objChild Is MyComboBox OrElse TypeOf objChild Is MyDateBox OrElse TypeOf objChild Is MyCheckBox OrElse TypeOf objChild Is MyTreeViewCheck Then
                         If Not SalvataggioDatiObj(objChild, RigaDB) Then
                             Return False
@@ -2369,11 +2369,11 @@ Public Class ConfigurazioniSoftware
             End With
 
             '
-        ElseIf TypeOf objControl Is MyTextEditor_from_MyTextBox Then
-            With DirectCast(objControl, MyTextEditor_from_MyTextBox)
+        ElseIf TypeOf objControl Is MyTextEditor Then
+            With DirectCast(objControl, MyTextEditor)
                 If .IndiceMsg > 0 AndAlso .Text.Trim.Length = 0 Then
                     MessageBox.Show(DescrizioniInLingua.Item(.IndiceMsg), DescrizioniInLingua.Item(Constants.Messages.Attenzione), MessageBoxButtons.OK, MessageBoxIcon.Warning)
-                    DirectCast(objControl, MyTextEditor_from_MyTextBox).Focus()
+                    DirectCast(objControl, MyTextEditor).Focus()
                     Return False
                 End If
                 '

@@ -3,7 +3,7 @@ Option Strict On
 ''' <summary>
 ''' Adds nothing to MyTextBox, so it behaves exactly like the base control.
 ''' </summary>
-Public Class MyTextEditor_from_MyTextBox
+Public Class MyTextEditor
     Inherits MyTextBox
 
     Public Sub New()
