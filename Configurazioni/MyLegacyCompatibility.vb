@@ -84,7 +84,7 @@ End Module
 	End Property
 	Public Shared ReadOnly vTheme As ControlTheme = MyLegacyCompatibility.GetControlTheme()
 	Public Shared ReadOnly vRoundedCornersRadius As Integer = MyLegacyCompatibility.GetRoundedCornersRadius()
-	Public Shared ReadOnly ChechedStandardColor As System.Drawing.Color = MyLegacyCompatibility.GetCheckedStandardColor()
+	Public Shared ReadOnly CheckedStandardColor As System.Drawing.Color = MyLegacyCompatibility.GetCheckedStandardColor()
 
 	Public Shared ReadOnly Property Constants() As ConstantsClass
 		Get

@@ -47,7 +47,7 @@ Imports VIBlend.Utilities
 	''' </summary>
 	Public ReadOnly vTheme As ControlTheme = MyLegacyGlobalApi.vTheme
 	Public ReadOnly vRoundedCornersRadius As Integer = MyLegacyGlobalApi.vRoundedCornersRadius
-	Public ReadOnly ChechedStandardColor As System.Drawing.Color = MyLegacyGlobalApi.ChechedStandardColor
+	Public ReadOnly CheckedStandardColor As System.Drawing.Color = MyLegacyGlobalApi.CheckedStandardColor
 
     Public ReadOnly Property Constants() As ConstantsClass
         Get

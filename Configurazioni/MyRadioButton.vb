@@ -58,7 +58,7 @@ Imports VIBlend.WinForms.Controls
         ' The theme check-mark colours are turned off so that the shared checked colour set below
         ' is used.
         UseThemeCheckMarkColors = False
-        CheckMarkColor = MyObjDefinition.ChechedStandardColor
+        CheckMarkColor = MyObjDefinition.CheckedStandardColor
 
     End Sub
 

@@ -50,6 +50,6 @@ Public Module MyThemeFacade
     End Function
 
     Public Function GetCheckedStandardColor() As System.Drawing.Color
-        Return MyUiHelpers.uiChechedStandardColor
+        Return MyUiHelpers.uiCheckedStandardColor
     End Function
 End Module

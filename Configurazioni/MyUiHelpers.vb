@@ -26,7 +26,7 @@ Public Module MyUiHelpers
 	''' </summary>
 	Public ReadOnly uiTheme As ControlTheme = ControlTheme.GetDefaultTheme(VIBlend.Utilities.VIBLEND_THEME.METROBLUE)
 	Public ReadOnly uiRoundedCornersRadius As Integer = 6
-	Public ReadOnly uiChechedStandardColor As Color = Color.Green
+	Public ReadOnly uiCheckedStandardColor As Color = Color.Green
 
 	''' <summary>
 	''' Applica lo sfondo personalizzato (qualora configurato) al controllo indicato
