@@ -5,10 +5,10 @@ Imports DevComponents.DotNetBar.Rendering
 Imports VIBlend.Utilities
 
 ''' <summary>
-''' Each function reads the current value from MyThemeState, MyThemeFacade or MyThemeMetrics on
+''' Each function reads the current value from MyThemeState, MyTheme or MyThemeMetrics on
 ''' every call; nothing is cached here.
 ''' </summary>
-<CLSCompliant(False)> Public Module MyLegacyCompatibility
+<CLSCompliant(False)> Public Module MyThemeReader
 
 	Public Function GetGlobalScreenWidthScale() As Double
 		Return MyThemeState.screenScaleWidth
@@ -19,11 +19,11 @@ Imports VIBlend.Utilities
 	End Function
 
 	Public Function GetRendererStyle() As Office2007Renderer
-		Return MyThemeFacade.GetRendererStyle()
+		Return MyTheme.GetRendererStyle()
 	End Function
 
 	Public Function GetDefaultBackColor() As System.Drawing.Color
-		Return MyThemeFacade.GetDefaultBackColor()
+		Return MyTheme.GetDefaultBackColor()
 	End Function
 
 	Public Function GetFontStd() As tFont
@@ -35,29 +35,29 @@ Imports VIBlend.Utilities
 	End Function
 
 	Public Function GetActiveControl() As clsActiveControl
-		Return MyThemeFacade.GetActiveControl()
+		Return MyTheme.GetActiveControl()
 	End Function
 
 	Public Function GetControlTheme() As ControlTheme
-		Return MyThemeFacade.GetControlTheme()
+		Return MyTheme.GetControlTheme()
 	End Function
 
 	Public Function GetRoundedCornersRadius() As Integer
-		Return MyThemeFacade.GetRoundedCornersRadius()
+		Return MyTheme.GetRoundedCornersRadius()
 	End Function
 
 	Public Function GetCheckedStandardColor() As System.Drawing.Color
-		Return MyThemeFacade.GetCheckedStandardColor()
+		Return MyTheme.GetCheckedStandardColor()
 	End Function
 
 End Module
 
-<CLSCompliant(False)> Public Class MyLegacyGlobalApi
+<CLSCompliant(False)> Public Class MyGlobalApi
 	''' <summary>
 	''' Shared ReadOnly fields are read once, when the class is first used. Later changes behind
 	''' GetActiveControl, GetControlTheme and the others are not seen by these fields.
 	''' </summary>
-	Public Shared ReadOnly objActiveControl As clsActiveControl = MyLegacyCompatibility.GetActiveControl()
+	Public Shared ReadOnly objActiveControl As clsActiveControl = MyThemeReader.GetActiveControl()
 	''' <summary>
 	''' The factor is not stored here. Reads and writes go to MyUiScale, and only controls that
 	''' compute their width after a change pick it up.
@@ -82,9 +82,9 @@ End Module
 		End Set
 
 	End Property
-	Public Shared ReadOnly vTheme As ControlTheme = MyLegacyCompatibility.GetControlTheme()
-	Public Shared ReadOnly vRoundedCornersRadius As Integer = MyLegacyCompatibility.GetRoundedCornersRadius()
-	Public Shared ReadOnly CheckedStandardColor As System.Drawing.Color = MyLegacyCompatibility.GetCheckedStandardColor()
+	Public Shared ReadOnly vTheme As ControlTheme = MyThemeReader.GetControlTheme()
+	Public Shared ReadOnly vRoundedCornersRadius As Integer = MyThemeReader.GetRoundedCornersRadius()
+	Public Shared ReadOnly CheckedStandardColor As System.Drawing.Color = MyThemeReader.GetCheckedStandardColor()
 
 	Public Shared ReadOnly Property Constants() As ConstantsClass
 		Get
@@ -94,16 +94,16 @@ End Module
 
 
 	''' <summary>
-	''' Unlike the fields above, these properties query the facade again on every access.
+	''' Unlike the fields above, these properties ask MyThemeReader again on every access.
 	''' </summary>
 	Public Shared ReadOnly Property RendererStyle() As Office2007Renderer
 		Get
-			Return MyLegacyCompatibility.GetRendererStyle()
+			Return MyThemeReader.GetRendererStyle()
 		End Get
 	End Property
 	Public Shared ReadOnly Property DefaultBackColor() As System.Drawing.Color
 		Get
-			Return MyLegacyCompatibility.GetDefaultBackColor()
+			Return MyThemeReader.GetDefaultBackColor()
 		End Get
 	End Property
 	''' <summary>
@@ -111,7 +111,7 @@ End Module
 	''' </summary>
 	Public Shared Property FontStd() As tFont
 		Get
-			Return MyLegacyCompatibility.GetFontStd()
+			Return MyThemeReader.GetFontStd()
 		End Get
 		Set(ByVal value As tFont)
 
@@ -119,7 +119,7 @@ End Module
 	End Property
 	Public Shared Property HeightStd() As tHeight
 		Get
-			Return MyLegacyCompatibility.GetHeightStd()
+			Return MyThemeReader.GetHeightStd()
 		End Get
 		Set(ByVal value As tHeight)
 

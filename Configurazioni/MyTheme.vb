@@ -4,7 +4,7 @@ Imports DevComponents.DotNetBar.Rendering
 ''' Entry pubblica per recuperare dati di massima del tema
 ''' </summary>
 <CLSCompliant(False)>
-Public Module MyThemeFacade
+Public Module MyTheme
     ''' <summary>
     ''' Restituisce la percentuale del parametro di scala AUTOMATICO di ingrandimento/ridimensionamento nella orizzontale
     ''' </summary>
