@@ -17,7 +17,7 @@ Public Class MyButtonNew
 
         ' Custom mode makes the button paint with the shared Renderer assigned below.
         Me.RenderMode = eRenderMode.Custom
-        Me.Renderer = CType(MyObjDefinition.RendererStyle, DevComponents.DotNetBar.Rendering.BaseRenderer)
+        Me.Renderer = MyObjDefinition.RendererStyle
 
     End Sub
 

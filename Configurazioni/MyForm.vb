@@ -31,7 +31,7 @@ Public Class MyForm : Inherits Telerik.WinControls.UI.RadForm
     Me.BackColor = Color.FromArgb(241, 245, 249)
     Me.Padding = New Padding(10)
     Me.FormElement.TitleBar.Font = MyObjDefinition.FontStd.Form
-    CType(Me.FormElement.TitleBar.TitlePrimitive, RadElement).Alignment = ContentAlignment.MiddleCenter
+    Me.FormElement.TitleBar.TitlePrimitive.Alignment = ContentAlignment.MiddleCenter
     Me.ShowIcon = False
     Me.MaximizeBox = False
     Me.MinimizeBox = True

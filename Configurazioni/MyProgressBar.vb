@@ -14,7 +14,7 @@ Public Class MyProgressBar
         Me.Height = MyObjDefinition.HeightStd.Button
 
         Me.RenderMode = DevComponents.DotNetBar.eRenderMode.Custom
-        Me.Renderer = CType(MyObjDefinition.RendererStyle, DevComponents.DotNetBar.Rendering.BaseRenderer)
+        Me.Renderer = MyObjDefinition.RendererStyle
 
     End Sub
 End Class

@@ -51,16 +51,15 @@ Public Module MyUiHelpers
 				' picture.
 				If TypeOf objControl Is MyForm Then
 					'Impostazione del BackgroundImage
-					Dim objTemp As Control = CType(objControl, MyForm)
-					objTemp.BackgroundImage = imgSfondo
-					objTemp.BackgroundImageLayout = ImageLayout.Stretch
+					.BackgroundImage = imgSfondo
+					.BackgroundImageLayout = ImageLayout.Stretch
 				ElseIf TypeOf objControl Is MyLabel Then
 					'Impostazione del BackgroundImage
-					Dim objTemp = CType(objControl, MyLabel)
+					Dim objLabel = CType(objControl, MyLabel)
 					' On a MyLabel the picture is set through BackgroundStyle, not through the
 					' control's own BackgroundImage.
-					objTemp.BackgroundStyle.BackgroundImage = imgSfondo
-					objTemp.BackgroundImageLayout = ImageLayout.Stretch
+					objLabel.BackgroundStyle.BackgroundImage = imgSfondo
+					objLabel.BackgroundImageLayout = ImageLayout.Stretch
 				ElseIf TypeOf objControl Is PictureBox OrElse TypeOf objControl Is MyTextBox Then
 				Else
 					'Impostazione del BackgroundImage
@@ -73,8 +72,7 @@ Public Module MyUiHelpers
 				If TypeOf objControl Is MyPanel Then
 					'Impostare trasparente lo sfondo del pannello
 					Dim objPanel = CType(objControl, MyPanel)
-					Dim objTempControl = objControl.Parent
-					objPanel.BackColor = objTempControl.BackColor
+					objPanel.BackColor = objControl.Parent.BackColor
 					' The frame is shown when Tag is Nothing or does not start with "NOBORDER".
 					' The comparison is case-sensitive.
 					If objPanel.Tag Is Nothing OrElse Not objPanel.Tag.ToString.StartsWith("NOBORDER") Then
