@@ -21,7 +21,7 @@ Public Class MyPanel
             '##### Content Area Bg #####
             .Content.BackColor = Color.FromArgb(255, 255, 255)
 
-            '##### Improved Border #####
+            '##### Border #####
             .Content.Border.ForeColor = Color.FromArgb(148, 163, 184)
             .Content.Border.Width = 1.0F
             .Content.Border.Visibility = Telerik.WinControls.ElementVisibility.Visible
@@ -32,7 +32,7 @@ Public Class MyPanel
             '#### To avoid switch from Office2007Silver theme to .NET 4.x
             .BorderBoxStyle = Telerik.WinControls.BorderBoxStyle.SingleBorder
 
-            '##### Improved Header #####
+            '##### Header #####
             .HeaderTextAlignment = ContentAlignment.TopLeft
             .Shape = New Telerik.WinControls.RoundRectShape(14)
         End With
