@@ -1107,24 +1107,24 @@ Public Class Articolo
                         ' These key values are mapped to the character they put in the text,
                         ' because the key's enum name would not give that character. Shift puts
                         ' none.
-                        If e.KeyValue = 219 Then
+                        If e.KeyValue = Keys.Oem4 Then
                             Me.strRicerca = Me.txtRicerca.Text & "'"
-                        ElseIf e.KeyValue = 32 Then
+                        ElseIf e.KeyValue = Keys.Space Then
                             Me.strRicerca = Me.txtRicerca.Text & " "
-                        ElseIf e.KeyValue = 16 Then
+                        ElseIf e.KeyValue = Keys.ShiftKey Then
                             Me.strRicerca = Me.txtRicerca.Text
-                        ElseIf e.KeyValue = 187 Then
+                        ElseIf e.KeyValue = Keys.Oemplus Then
                             Me.strRicerca = Me.txtRicerca.Text & "+"
-                        ElseIf e.KeyValue = 189 Then
+                        ElseIf e.KeyValue = Keys.OemMinus Then
                             Me.strRicerca = Me.txtRicerca.Text & "-"
-                        ElseIf e.KeyValue = 190 Then
+                        ElseIf e.KeyValue = Keys.OemPeriod Then
                             Me.strRicerca = Me.txtRicerca.Text & "."
                         ElseIf e.KeyCode >= Keys.D0 AndAlso e.KeyCode <= Keys.D9 Then
                             ' Top-row digits start at key value 48 and keypad digits at 96. For
                             ' example, D7 is 55 and NumPad7 is 103, and both give 7.
-                            Me.strRicerca = Me.txtRicerca.Text & (Microsoft.VisualBasic.Int(e.KeyValue) - Microsoft.VisualBasic.Int(48)).ToString.Trim
+                            Me.strRicerca = Me.txtRicerca.Text & (e.KeyValue - Keys.D0).ToString.Trim
                         ElseIf e.KeyCode >= Keys.NumPad0 AndAlso e.KeyCode <= Keys.NumPad9 Then
-                            Me.strRicerca = Me.txtRicerca.Text & (Microsoft.VisualBasic.Int(e.KeyValue) - Microsoft.VisualBasic.Int(96)).ToString.Trim
+                            Me.strRicerca = Me.txtRicerca.Text & (e.KeyValue - Keys.NumPad0).ToString.Trim
                         ElseIf e.KeyCode.ToString.Length = 1 Then
                             ' A letter key adds the letter of its Keys name, e.g. Keys.A gives A.
                             Me.strRicerca = Me.txtRicerca.Text & CChar(e.KeyCode.ToString)
