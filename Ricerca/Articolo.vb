@@ -1035,10 +1035,10 @@ Public Class Articolo
         ' Only a trailing " DESC" is recognised. For example, "[C12] DESC" gives field C12 with
         ' direction DESC, and "C12" gives C12 with no direction.
         If Me.dvRicerca.Sort.Length > 5 AndAlso Me.FunzioniStringhe.Stringa_Destra(Me.dvRicerca.Sort, 5).ToUpper = " DESC" Then
-            FieldForSorting = Me.dvRicerca.Sort.ToString.Substring(0, Me.dvRicerca.Sort.ToString.Length - 5)
+            FieldForSorting = Me.dvRicerca.Sort.Substring(0, Me.dvRicerca.Sort.Length - 5)
             ListinoSortDirection = "DESC"
         Else
-            FieldForSorting = Me.dvRicerca.Sort.ToString
+            FieldForSorting = Me.dvRicerca.Sort
         End If
         ' A leading bracket is assumed to be matched by a closing one at the end, so both are
         ' dropped.
@@ -1172,7 +1172,7 @@ Public Class Articolo
                     ' Typed apostrophes are doubled so they stay inside the DataView string
                     ' literal, e.g. O'Br becomes LIKE 'O''Br%'. The advanced filters are ANDed in
                     ' front, so a typed search never widens them.
-                    InitialFilters = String.Concat(InitialFilters, "(", CampoRicerca.ToString, " LIKE '", Me.strRicerca.Replace("'", "''"), "%')")
+                    InitialFilters = String.Concat(InitialFilters, "(", CampoRicerca, " LIKE '", Me.strRicerca.Replace("'", "''"), "%')")
                     Me.dvRicerca.RowFilter = String.Empty
                     Me.dvRicerca.RowFilter = InitialFilters
                 Case RicercaTipoEnum.Contiene
@@ -1180,7 +1180,7 @@ Public Class Articolo
                     If Me.AdvancedFiltersString.Length > 0 Then
                         ContainsFilters = String.Concat(Me.AdvancedFiltersString, " AND ")
                     End If
-                    ContainsFilters = String.Concat(ContainsFilters, "(", CampoRicerca.ToString, " LIKE '%", Me.strRicerca.Replace("'", "''"), "%')")
+                    ContainsFilters = String.Concat(ContainsFilters, "(", CampoRicerca, " LIKE '%", Me.strRicerca.Replace("'", "''"), "%')")
                     Me.dvRicerca.RowFilter = String.Empty
                     Me.dvRicerca.RowFilter = ContainsFilters
             End Select
@@ -1427,7 +1427,7 @@ Public Class Articolo
                     ' The filter that GetFilters puts on the new view becomes the advanced filter
                     ' every typed search is ANDed with.
                     Me.AdvancedFiltersString = Me.dvRicerca.RowFilter
-                    Me.dvRicerca.Sort = strSort.ToString
+                    Me.dvRicerca.Sort = strSort
                     Me.gridRicerca_NEW.DataSource = Me.dvRicerca
                 End If
                 Parametri.Dispose()

@@ -246,9 +246,9 @@ Public Class Collezione
             If FunzioniStringhe.Stringa_Destra(dvRicerca.Sort, 5).ToUpper = " DESC" Then
                 ' The sort string may end in " DESC" and wrap the column in brackets, so
                 ' "[Descrizione] DESC" is reduced to "Descrizione" before it is used as a key.
-                Campo = dvRicerca.Sort.ToString.Substring(0, dvRicerca.Sort.ToString.Length - 5)
+                Campo = dvRicerca.Sort.Substring(0, dvRicerca.Sort.Length - 5)
             Else
-                Campo = dvRicerca.Sort.ToString
+                Campo = dvRicerca.Sort
             End If
 
             If Campo.Substring(0, 1) = "[" Then          'primo carattere

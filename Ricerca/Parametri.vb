@@ -382,7 +382,7 @@ Public Class Parametri
                             Dim filterDesc As New Telerik.WinControls.Data.FilterDescriptor
                             filterDesc.PropertyName = .DisplayMember
                             filterDesc.Operator = Telerik.WinControls.Data.FilterOperator.Contains
-                            DirectCast(.EditorControl.MasterTemplate, Telerik.WinControls.UI.GridViewTemplate).FilterDescriptors.Add(filterDesc)
+                            .EditorControl.MasterTemplate.FilterDescriptors.Add(filterDesc)
                         End If
                         .Width = intWidth
                         .DataField = strDataField
@@ -1353,9 +1353,9 @@ Public Class Parametri
                                     ' Single quotes are doubled so the value stays inside the
                                     ' quoted literal of the filter expression. The dictionary
                                     ' entry below keeps the trimmed text with its quotes single.
-                                    strOptions.Append("[" & chk.DataField & "] = '" & chk.ObjTipoRicerca.ObjCombo.Text.ToString.Trim.Replace("'", "''") & "'")
+                                    strOptions.Append("[" & chk.DataField & "] = '" & chk.ObjTipoRicerca.ObjCombo.Text.Trim.Replace("'", "''") & "'")
                                     strOptions.Append(" AND ")
-                                    collFiltri_Esatti.Add(chk.DataField, chk.ObjTipoRicerca.ObjCombo.Text.ToString.Trim)
+                                    collFiltri_Esatti.Add(chk.DataField, chk.ObjTipoRicerca.ObjCombo.Text.Trim)
                                 End If
                             Case 1  ' Coincidenza Parziale 
                                 If chk.ObjTipoRicerca.ObjTextBox.Text.Trim.Length > 0 Then
