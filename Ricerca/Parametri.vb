@@ -246,9 +246,9 @@ Public Class Parametri
 
         ' Controls are visited in the order of the caller's collection. IndiceRiga numbers the
         ' filter rows in that same order across all control types.
-        For Each currCheck As Control In frmChiamante.Controls()
-            If TypeOf (currCheck) Is MyCheckBox Then
-                Dim chk As MyCheckBox = currCheck
+        For Each currControl As Control In frmChiamante.Controls()
+            If TypeOf (currControl) Is MyCheckBox Then
+                Dim chk As MyCheckBox = currControl
                 IndiceRiga += 1
 
                 Dim chkFiltro As New MyCheck_Filtro
@@ -288,21 +288,21 @@ Public Class Parametri
                 newDR("Descrizione") = collTitoli.Item(chk.DataField)
                 newDR("Pubblica") = True
 
-            ElseIf TypeOf (currCheck) Is MyComboBox OrElse TypeOf (currCheck) Is MyComboBoxPartialSearch Then
+            ElseIf TypeOf (currControl) Is MyComboBox OrElse TypeOf (currControl) Is MyComboBoxPartialSearch Then
                 Dim strDataField As String = String.Empty
                 Dim intWidth As Integer
                 Dim strValueMember As String
                 Dim strDisplayMember As String
                 Dim objDataSource As Object = Nothing
-                If TypeOf (currCheck) Is MyComboBox Then
-                    Dim cmb As MyComboBox = currCheck
+                If TypeOf (currControl) Is MyComboBox Then
+                    Dim cmb As MyComboBox = currControl
                     strDataField = cmb.DataField
                     intWidth = cmb.Width
                     strValueMember = cmb.DisplayMember
                     strDisplayMember = cmb.DisplayMember
                     objDataSource = cmb.DataSource
-                ElseIf TypeOf (currCheck) Is MyComboBoxPartialSearch Then
-                    Dim cmb As MyComboBoxPartialSearch = currCheck
+                ElseIf TypeOf (currControl) Is MyComboBoxPartialSearch Then
+                    Dim cmb As MyComboBoxPartialSearch = currControl
                     strDataField = cmb.DataField
                     intWidth = cmb.Width
                     strValueMember = cmb.ValueMember
@@ -429,8 +429,8 @@ Public Class Parametri
                     newDR("Pubblica") = True
                 End If
 
-            ElseIf TypeOf (currCheck) Is MyTextBox Then
-                Dim txt As MyTextBox = currCheck
+            ElseIf TypeOf (currControl) Is MyTextBox Then
+                Dim txt As MyTextBox = currControl
                 ' The comparison is upper-cased, so CODICE, FOTO and FOTO2 are skipped in any
                 ' letter case. Those fields get no filter, no export node and no web row.
                 If txt.DataField IsNot Nothing AndAlso txt.DataField.ToUpper <> "CODICE" AndAlso txt.DataField.ToUpper <> "FOTO" AndAlso txt.DataField.ToUpper <> "FOTO2" Then
@@ -513,8 +513,8 @@ Public Class Parametri
                     newDR("Pubblica") = True
                 End If
 
-            ElseIf TypeOf (currCheck) Is MyDateBox Then
-                Dim txt As MyDateBox = currCheck
+            ElseIf TypeOf (currControl) Is MyDateBox Then
+                Dim txt As MyDateBox = currControl
                 If txt.DataField IsNot Nothing AndAlso collTitoli.ContainsKey(txt.DataField) Then
                     IndiceRiga += 1
                     Dim chkFiltro As New MyCheck_Filtro
@@ -611,9 +611,9 @@ Public Class Parametri
                 newDR("Pubblica") = True
 
                 ' GRIDDA 
-            ElseIf TypeOf (currCheck) Is MyDataGrid Then
+            ElseIf TypeOf (currControl) Is MyDataGrid Then
 
-                Dim myGrid As MyDataGrid = currCheck
+                Dim myGrid As MyDataGrid = currControl
 
                 For Each myColumn As C1.Win.C1TrueDBGrid.C1DataColumn In myGrid.Columns
                     ' Only columns shown as combo boxes become filters; other grid columns are
@@ -688,16 +688,15 @@ Public Class Parametri
                     End If
                 Next
 
-                Dim myTXT As MyDataGrid = currCheck
                 Dim newDR As DataRow = dtWebCampi.Rows.Add()
                 ' Grid rows take the fixed Ordine 36, so in dvWebCampi they follow the rows with a
                 ' smaller Ordine.
                 newDR("Ordine") = 36
                 ' Codice is the grid's Tag, the same value used before @ in the grid-combo filter
                 ' fields.
-                newDR("Codice") = myTXT.Tag
-                If myTXT.Tag IsNot Nothing AndAlso collTitoli.ContainsKey(myTXT.Tag.ToString) Then
-                    newDR("Descrizione") = collTitoli.Item(myTXT.Tag.ToString)
+                newDR("Codice") = myGrid.Tag
+                If myGrid.Tag IsNot Nothing AndAlso collTitoli.ContainsKey(myGrid.Tag.ToString) Then
+                    newDR("Descrizione") = collTitoli.Item(myGrid.Tag.ToString)
                 End If
                 newDR("Pubblica") = True
 
