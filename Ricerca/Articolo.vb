@@ -746,19 +746,19 @@ Public Class Articolo
             End With
 
             If Me.ConfigurazioniSoftware.CurrentOptions.HasDifferentPathForEachItem Then
-                Dim gridArchivio_colFotoPath_NEW As New MyDataGridTextColumn_New
-                Dim gridArchivio_colFotoPath2_NEW As New MyDataGridTextColumn_New
+                Dim gridRicerca_colFotoPath_NEW As New MyDataGridTextColumn_New
+                Dim gridRicerca_colFotoPath2_NEW As New MyDataGridTextColumn_New
 
-                With gridArchivio_colFotoPath_NEW
+                With gridRicerca_colFotoPath_NEW
                     .FieldName = "Foto_Path"
                     .IsVisible = False
-                    Me.gridRicerca_NEW.Columns.Add(gridArchivio_colFotoPath_NEW)
+                    Me.gridRicerca_NEW.Columns.Add(gridRicerca_colFotoPath_NEW)
                 End With
 
-                With gridArchivio_colFotoPath2_NEW
+                With gridRicerca_colFotoPath2_NEW
                     .FieldName = "Foto_Path2"
                     .IsVisible = False
-                    Me.gridRicerca_NEW.Columns.Add(gridArchivio_colFotoPath2_NEW)
+                    Me.gridRicerca_NEW.Columns.Add(gridRicerca_colFotoPath2_NEW)
                 End With
             End If
 
@@ -1031,12 +1031,12 @@ Public Class Articolo
         If Me.gridRicerca_NEW.DataSource Is Nothing OrElse Me.dvRicerca.Sort.Length = 0 OrElse Me.dvRicerca.Sort.ToLower.StartsWith("[foto]") OrElse Me.dvRicerca.Sort.ToLower.StartsWith("[foto2]") Then Exit Sub
 
         Dim FieldForSorting As String
-        Dim ListinoSortDirection As String = String.Empty
+        Dim DirectionForSorting As String = String.Empty
         ' Only a trailing " DESC" is recognised. For example, "[C12] DESC" gives field C12 with
         ' direction DESC, and "C12" gives C12 with no direction.
         If Me.dvRicerca.Sort.Length > 5 AndAlso Me.FunzioniStringhe.Stringa_Destra(Me.dvRicerca.Sort, 5).ToUpper = " DESC" Then
             FieldForSorting = Me.dvRicerca.Sort.Substring(0, Me.dvRicerca.Sort.Length - 5)
-            ListinoSortDirection = "DESC"
+            DirectionForSorting = "DESC"
         Else
             FieldForSorting = Me.dvRicerca.Sort
         End If
@@ -1050,9 +1050,9 @@ Public Class Articolo
         ' cleared, the view falls back to the advanced filters, and the field becomes the new
         ' search field. LastSort is saved without the direction, so a descending sort comes back
         ' ascending on the next load.
-        If Me.LastSortingField <> FieldForSorting OrElse Me.LastSortingDirection <> ListinoSortDirection Then
+        If Me.LastSortingField <> FieldForSorting OrElse Me.LastSortingDirection <> DirectionForSorting Then
             Me.LastSortingField = FieldForSorting
-            Me.LastSortingDirection = ListinoSortDirection
+            Me.LastSortingDirection = DirectionForSorting
             Me.dvRicerca.RowFilter = Me.AdvancedFiltersString
             Me.CampoRicerca = FieldForSorting
             Me.txtRecord.Text = Me.dvRicerca.Count.ToString.Trim
