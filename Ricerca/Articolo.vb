@@ -746,19 +746,19 @@ Public Class Articolo
             End With
 
             If Me.ConfigurazioniSoftware.CurrentOptions.HasDifferentPathForEachItem Then
-                Dim gridArchivio_colFotoPath_NEW As New MyDataGridTextColumn_New
-                Dim gridArchivio_colFotoPath2_NEW As New MyDataGridTextColumn_New
+                Dim gridRicerca_colFotoPath_NEW As New MyDataGridTextColumn_New
+                Dim gridRicerca_colFotoPath2_NEW As New MyDataGridTextColumn_New
 
-                With gridArchivio_colFotoPath_NEW
+                With gridRicerca_colFotoPath_NEW
                     .FieldName = "Foto_Path"
                     .IsVisible = False
-                    Me.gridRicerca_NEW.Columns.Add(gridArchivio_colFotoPath_NEW)
+                    Me.gridRicerca_NEW.Columns.Add(gridRicerca_colFotoPath_NEW)
                 End With
 
-                With gridArchivio_colFotoPath2_NEW
+                With gridRicerca_colFotoPath2_NEW
                     .FieldName = "Foto_Path2"
                     .IsVisible = False
-                    Me.gridRicerca_NEW.Columns.Add(gridArchivio_colFotoPath2_NEW)
+                    Me.gridRicerca_NEW.Columns.Add(gridRicerca_colFotoPath2_NEW)
                 End With
             End If
 
@@ -1031,14 +1031,14 @@ Public Class Articolo
         If Me.gridRicerca_NEW.DataSource Is Nothing OrElse Me.dvRicerca.Sort.Length = 0 OrElse Me.dvRicerca.Sort.ToLower.StartsWith("[foto]") OrElse Me.dvRicerca.Sort.ToLower.StartsWith("[foto2]") Then Exit Sub
 
         Dim FieldForSorting As String
-        Dim ListinoSortDirection As String = String.Empty
+        Dim DirectionForSorting As String = String.Empty
         ' Only a trailing " DESC" is recognised. For example, "[C12] DESC" gives field C12 with
         ' direction DESC, and "C12" gives C12 with no direction.
         If Me.dvRicerca.Sort.Length > 5 AndAlso Me.FunzioniStringhe.Stringa_Destra(Me.dvRicerca.Sort, 5).ToUpper = " DESC" Then
-            FieldForSorting = Me.dvRicerca.Sort.ToString.Substring(0, Me.dvRicerca.Sort.ToString.Length - 5)
-            ListinoSortDirection = "DESC"
+            FieldForSorting = Me.dvRicerca.Sort.Substring(0, Me.dvRicerca.Sort.Length - 5)
+            DirectionForSorting = "DESC"
         Else
-            FieldForSorting = Me.dvRicerca.Sort.ToString
+            FieldForSorting = Me.dvRicerca.Sort
         End If
         ' A leading bracket is assumed to be matched by a closing one at the end, so both are
         ' dropped.
@@ -1050,9 +1050,9 @@ Public Class Articolo
         ' cleared, the view falls back to the advanced filters, and the field becomes the new
         ' search field. LastSort is saved without the direction, so a descending sort comes back
         ' ascending on the next load.
-        If Me.LastSortingField <> FieldForSorting OrElse Me.LastSortingDirection <> ListinoSortDirection Then
+        If Me.LastSortingField <> FieldForSorting OrElse Me.LastSortingDirection <> DirectionForSorting Then
             Me.LastSortingField = FieldForSorting
-            Me.LastSortingDirection = ListinoSortDirection
+            Me.LastSortingDirection = DirectionForSorting
             Me.dvRicerca.RowFilter = Me.AdvancedFiltersString
             Me.CampoRicerca = FieldForSorting
             Me.txtRecord.Text = Me.dvRicerca.Count.ToString.Trim
@@ -1107,24 +1107,24 @@ Public Class Articolo
                         ' These key values are mapped to the character they put in the text,
                         ' because the key's enum name would not give that character. Shift puts
                         ' none.
-                        If e.KeyValue = 219 Then
+                        If e.KeyValue = Keys.Oem4 Then
                             Me.strRicerca = Me.txtRicerca.Text & "'"
-                        ElseIf e.KeyValue = 32 Then
+                        ElseIf e.KeyValue = Keys.Space Then
                             Me.strRicerca = Me.txtRicerca.Text & " "
-                        ElseIf e.KeyValue = 16 Then
+                        ElseIf e.KeyValue = Keys.ShiftKey Then
                             Me.strRicerca = Me.txtRicerca.Text
-                        ElseIf e.KeyValue = 187 Then
+                        ElseIf e.KeyValue = Keys.Oemplus Then
                             Me.strRicerca = Me.txtRicerca.Text & "+"
-                        ElseIf e.KeyValue = 189 Then
+                        ElseIf e.KeyValue = Keys.OemMinus Then
                             Me.strRicerca = Me.txtRicerca.Text & "-"
-                        ElseIf e.KeyValue = 190 Then
+                        ElseIf e.KeyValue = Keys.OemPeriod Then
                             Me.strRicerca = Me.txtRicerca.Text & "."
                         ElseIf e.KeyCode >= Keys.D0 AndAlso e.KeyCode <= Keys.D9 Then
                             ' Top-row digits start at key value 48 and keypad digits at 96. For
                             ' example, D7 is 55 and NumPad7 is 103, and both give 7.
-                            Me.strRicerca = Me.txtRicerca.Text & (Microsoft.VisualBasic.Int(e.KeyValue) - Microsoft.VisualBasic.Int(48)).ToString.Trim
+                            Me.strRicerca = Me.txtRicerca.Text & (e.KeyValue - Keys.D0).ToString.Trim
                         ElseIf e.KeyCode >= Keys.NumPad0 AndAlso e.KeyCode <= Keys.NumPad9 Then
-                            Me.strRicerca = Me.txtRicerca.Text & (Microsoft.VisualBasic.Int(e.KeyValue) - Microsoft.VisualBasic.Int(96)).ToString.Trim
+                            Me.strRicerca = Me.txtRicerca.Text & (e.KeyValue - Keys.NumPad0).ToString.Trim
                         ElseIf e.KeyCode.ToString.Length = 1 Then
                             ' A letter key adds the letter of its Keys name, e.g. Keys.A gives A.
                             Me.strRicerca = Me.txtRicerca.Text & CChar(e.KeyCode.ToString)
@@ -1172,7 +1172,7 @@ Public Class Articolo
                     ' Typed apostrophes are doubled so they stay inside the DataView string
                     ' literal, e.g. O'Br becomes LIKE 'O''Br%'. The advanced filters are ANDed in
                     ' front, so a typed search never widens them.
-                    InitialFilters = String.Concat(InitialFilters, "(", CampoRicerca.ToString, " LIKE '", Me.strRicerca.Replace("'", "''"), "%')")
+                    InitialFilters = String.Concat(InitialFilters, "(", CampoRicerca, " LIKE '", Me.strRicerca.Replace("'", "''"), "%')")
                     Me.dvRicerca.RowFilter = String.Empty
                     Me.dvRicerca.RowFilter = InitialFilters
                 Case RicercaTipoEnum.Contiene
@@ -1180,7 +1180,7 @@ Public Class Articolo
                     If Me.AdvancedFiltersString.Length > 0 Then
                         ContainsFilters = String.Concat(Me.AdvancedFiltersString, " AND ")
                     End If
-                    ContainsFilters = String.Concat(ContainsFilters, "(", CampoRicerca.ToString, " LIKE '%", Me.strRicerca.Replace("'", "''"), "%')")
+                    ContainsFilters = String.Concat(ContainsFilters, "(", CampoRicerca, " LIKE '%", Me.strRicerca.Replace("'", "''"), "%')")
                     Me.dvRicerca.RowFilter = String.Empty
                     Me.dvRicerca.RowFilter = ContainsFilters
             End Select
@@ -1427,7 +1427,7 @@ Public Class Articolo
                     ' The filter that GetFilters puts on the new view becomes the advanced filter
                     ' every typed search is ANDed with.
                     Me.AdvancedFiltersString = Me.dvRicerca.RowFilter
-                    Me.dvRicerca.Sort = strSort.ToString
+                    Me.dvRicerca.Sort = strSort
                     Me.gridRicerca_NEW.DataSource = Me.dvRicerca
                 End If
                 Parametri.Dispose()
