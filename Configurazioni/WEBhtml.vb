@@ -41,8 +41,7 @@ Public Class WEBhtml
 		Dim StartTicks As Integer = My.Computer.Clock.TickCount
 		Try
 			Using cln As New Net.WebClient
-				Dim Ascii As String = cln.DownloadString(Url)
-				Html = Ascii
+				Html = cln.DownloadString(Url)
 			End Using
 			Time = CUInt(My.Computer.Clock.TickCount - StartTicks)
 		Catch ex As Exception
