@@ -69,14 +69,12 @@ Public Class Opzioni
                ' layout is skipped and the default of 31 days ago stays.
                Case "DATA TEST AGGIORNAMENTI" : Try 'gg-mm-yyyy
                      Dim tmp As String = vRowP("Valore").ToString
-                     Dim d As New DateTime(Integer.Parse(tmp.Substring(6)), Integer.Parse(tmp.Substring(3, 2)), Integer.Parse(tmp.Substring(0, 2)), New System.Globalization.GregorianCalendar)
-                     DataTestAggiornamenti = d
+                     DataTestAggiornamenti = New DateTime(Integer.Parse(tmp.Substring(6)), Integer.Parse(tmp.Substring(3, 2)), Integer.Parse(tmp.Substring(0, 2)), New System.Globalization.GregorianCalendar)
                   Catch ex As Exception
                   End Try
                Case "DATA TEST PROMOZIONI" : Try
                      Dim tmp As String = vRowP("Valore").ToString
-                     Dim d As New DateTime(Integer.Parse(tmp.Substring(6)), Integer.Parse(tmp.Substring(3, 2)), Integer.Parse(tmp.Substring(0, 2)), New System.Globalization.GregorianCalendar)
-                     DataTestPromozioni = d
+                     DataTestPromozioni = New DateTime(Integer.Parse(tmp.Substring(6)), Integer.Parse(tmp.Substring(3, 2)), Integer.Parse(tmp.Substring(0, 2)), New System.Globalization.GregorianCalendar)
                   Catch ex As Exception
                   End Try
                Case "DATA TEST RINNOVO WEB" : Try
