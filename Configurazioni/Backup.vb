@@ -264,7 +264,7 @@ Public Class Backup
         My.Computer.FileSystem.CopyDirectory(SalvataggioPath & NomeArchivio & "\Dati", ConfigurazioniSoftware.PercorsoFilesDB & NomeArchivio)
 
         Dim dsRipristino As New DataSet
-        Dim dtUltimaModifica As New DataTable
+        Dim dtUltimaModifica As DataTable
         dsRipristino.ReadXml(ConfigurazioniSoftware.PercorsoFilesCopie & "Copie.xml")
 
         dtUltimaModifica = dsRipristino.Tables(0)

@@ -149,8 +149,7 @@ Public Class CataloghiStruttura
         LoadTable(CodiceCatalogo)
 
         Load = New List(Of CampoClass)
-        Dim dv As New DataView
-        dv = New DataView(dtArchivio, String.Empty, "Ordine, Codice", DataViewRowState.CurrentRows)
+        Dim dv As New DataView(dtArchivio, String.Empty, "Ordine, Codice", DataViewRowState.CurrentRows)
 
         ' A copy of the definitions LoadTable read, from the name with spaces when needed; empty for
         ' a catalog without files.

@@ -126,7 +126,7 @@ Public Class UserWeb
 			dt.Dispose()
 		End If
 
-		Dim dtLanguages As New DataTable
+		Dim dtLanguages As DataTable
 		Dim CampoLingua As String
 		' Prefers the Language_Text column of a "Language" table, else a Language column of
 		' "User". If neither table exists, Lingue stays empty.
