@@ -160,7 +160,7 @@ Public Class Cataloghi
         Dim NuovoPercorso As String = ConfigurazioniSoftware.PercorsoFilesDB & CodiceCatalogo.Replace(" ", "_")
 
         'Verifico se esiste il percorso con gli spazi
-        If FunzioniFiles.Directory.TestaEsistenza(ConfigurazioniSoftware.PercorsoFilesDB & CodiceCatalogo) AndAlso FunzioniFiles.Directory.TestaEsistenza(NuovoPercorso) = False AndAlso CodiceCatalogo.ToString.Contains(" ") Then
+        If FunzioniFiles.Directory.TestaEsistenza(ConfigurazioniSoftware.PercorsoFilesDB & CodiceCatalogo) AndAlso FunzioniFiles.Directory.TestaEsistenza(NuovoPercorso) = False AndAlso CodiceCatalogo.Contains(" ") Then
             ' The folder is copied only when the spaced folder exists, the underscore one does
             ' not, and the code has a space. The spaced folder is left in place, and the copy
             ' happens once because the new folder then exists.
