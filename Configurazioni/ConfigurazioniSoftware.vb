@@ -1193,7 +1193,7 @@ Public Class ConfigurazioniSoftware
                     PositioningCollections(objChild, 0, 0, collControlsPosRiga, collControlsPosColonna)
                 End With
                 ConfigurazioneStandardSingleObj(ActiveForm, objChild, RigaDB, FormResizedPerc)
-                ConfigurazioneStandardOggettiChild(ActiveForm, DirectCast(objChild, MyTabControlPage), RigaDB, FormResizedPerc)
+                ConfigurazioneStandardOggettiChild(ActiveForm, objChild, RigaDB, FormResizedPerc)
 
             End If
         Next
@@ -1576,12 +1576,12 @@ Public Class ConfigurazioniSoftware
                 If .Width > 0 Then
                     TempWidth = .Width
                 End If
-                For Each Riga As MyTreeViewNodeCheck In DirectCast(objControl, MyTreeViewCheck).Nodes
+                For Each Riga As MyTreeViewNodeCheck In .Nodes
                     If Riga.IndiceDescrizione > 0 Then
                         Riga.Text = DescrizioniInLingua.Item(Riga.IndiceDescrizione)
                     End If
                     '
-                    If DirectCast(objControl, MyTreeViewCheck).Width = 0 AndAlso Riga.Text.Length * 8 * ActiveScreen.Width_FattoreMoltiplicativo > TempWidth Then
+                    If .Width = 0 AndAlso Riga.Text.Length * 8 * ActiveScreen.Width_FattoreMoltiplicativo > TempWidth Then
                         ' Automatic width allows 8 px per character times the factor. For example,
                         ' 8 characters at factor 1 gives 64 px, which the clamp below raises to
                         ' 110.
@@ -1617,14 +1617,14 @@ Public Class ConfigurazioniSoftware
                     ' must hold at least one image for fewer than 15 rows, even with no nodes.
                     ' Example at factor 1: 5 nodes with 16 px images give 105 px, and 10 give 240.
                     Case Is < 8
-                        Select Case DirectCast(objControl, MyTreeViewCheck).ImageList.Images(0).Height
+                        Select Case .ImageList.Images(0).Height
                             Case 16
                                 .Height = CInt(conta * 21 * ActiveScreen.Height_FattoreMoltiplicativo)
                             Case Else
                                 .Height = CInt(conta * 25 * ActiveScreen.Height_FattoreMoltiplicativo)
                         End Select
                     Case Is < 15
-                        Select Case DirectCast(objControl, MyTreeViewCheck).ImageList.Images(0).Height
+                        Select Case .ImageList.Images(0).Height
                             Case 16
                                 .Height = CInt(conta * 24 * ActiveScreen.Height_FattoreMoltiplicativo)
                             Case Else
@@ -1863,8 +1863,8 @@ Public Class ConfigurazioniSoftware
                 ' Two menu levels are handled. Every drop-down item of a submenu must be a
                 ' MyMenuItem.
                 For i = 0 To .Items.Count - 1
-                    If TypeOf DirectCast(objControl, MyMenu).Items(i) Is MyMenuSubMenu Then
-                        With DirectCast(DirectCast(objControl, MyMenu).Items(i), MyMenuSubMenu)
+                    If TypeOf .Items(i) Is MyMenuSubMenu Then
+                        With DirectCast(.Items(i), MyMenuSubMenu)
                             If .IndiceDescrizione > 0 Then
                                 .Text = DescrizioniInLingua.Item(.IndiceDescrizione)
                             End If
@@ -1873,7 +1873,7 @@ Public Class ConfigurazioniSoftware
                             .AutoSize = True
                             .Width += CInt(5 * ActiveScreen.Width_FattoreMoltiplicativo)
                             '
-                            For Each vcMenuItem As MyMenuItem In DirectCast(DirectCast(objControl, MyMenu).Items(i), MyMenuSubMenu).DropDownItems
+                            For Each vcMenuItem As MyMenuItem In .DropDownItems
                                 If vcMenuItem.IndiceDescrizione > 0 Then
                                     vcMenuItem.Text = DescrizioniInLingua.Item(vcMenuItem.IndiceDescrizione)
                                 End If
@@ -1881,8 +1881,8 @@ Public Class ConfigurazioniSoftware
                                 vcMenuItem.Width += CInt(5 * ActiveScreen.Width_FattoreMoltiplicativo)
                             Next
                         End With
-                    ElseIf TypeOf DirectCast(objControl, MyMenu).Items(i) Is MyMenuItem Then
-                        With DirectCast(DirectCast(objControl, MyMenu).Items(i), MyMenuItem)
+                    ElseIf TypeOf .Items(i) Is MyMenuItem Then
+                        With DirectCast(.Items(i), MyMenuItem)
                             If .IndiceDescrizione > 0 Then
                                 .Text = DescrizioniInLingua.Item(.IndiceDescrizione)
                             End If
@@ -1986,15 +1986,15 @@ Public Class ConfigurazioniSoftware
                 ' One specific NomeSoftware value always clears the text and, when a DisplayMember
                 ' is set, clears the selection as well.
                 If Constants.Application.NomeSoftware.ToLower = "obnodex4cell" Then
-                    DirectCast(objControl, MyComboBox).Text = Nothing
+                    .Text = Nothing
                     'il testo perde il selezione poiche il metodo .text di telerik combo agisce prima su ListelementText che su selindex provocando il reset del selindex(lista singoli valori combo)
                     If .DisplayMember IsNot Nothing AndAlso .DisplayMember.Length > 0 Then
-                        DirectCast(objControl, MyComboBox).SelectedIndex = -1
+                        .SelectedIndex = -1
                     End If
                 ' Other combos clear their text only when unbound. Bound combos keep their
                 ' selection until DefaultValue is applied.
                 ElseIf .DisplayMember Is Nothing OrElse .DisplayMember.Length = 0 Then
-                    DirectCast(objControl, MyComboBox).Text = Nothing
+                    .Text = Nothing
                 End If
                 ' DefaultValue must not be Nothing, because its length is read.
                 If .DefaultValue.Length > 0 Then
@@ -2081,7 +2081,7 @@ Public Class ConfigurazioniSoftware
                 ' data from the previous row.
                 If .DataField IsNot Nothing AndAlso .DataField.Length > 0 AndAlso drAttivo.Table.Columns.Contains(.DataField) Then
                     If drAttivo.Item(.DataField).ToString IsNot DBNull.Value Then
-                        DirectCast(objControl, MyNumericBox).Text = drAttivo.Item(.DataField).ToString
+                        .Text = drAttivo.Item(.DataField).ToString
                     End If
 
                 End If
@@ -2091,7 +2091,7 @@ Public Class ConfigurazioniSoftware
             With DirectCast(objControl, MyTextBox)
                 If .DataField IsNot Nothing AndAlso .DataField.Length > 0 AndAlso drAttivo.Table.Columns.Contains(.DataField) Then
                     If drAttivo.Item(.DataField).ToString IsNot DBNull.Value Then
-                        DirectCast(objControl, MyTextBox).Text = drAttivo.Item(.DataField).ToString
+                        .Text = drAttivo.Item(.DataField).ToString
                     End If
                 End If
             End With
@@ -2100,7 +2100,7 @@ Public Class ConfigurazioniSoftware
             With DirectCast(objControl, MyTextEditor_from_MyTextBox)
                 If .DataField IsNot Nothing AndAlso .DataField.Length > 0 AndAlso drAttivo.Table.Columns.Contains(.DataField) Then
                     If drAttivo.Item(.DataField).ToString IsNot DBNull.Value Then
-                        DirectCast(objControl, MyTextEditor_from_MyTextBox).Text = drAttivo.Item(.DataField).ToString
+                        .Text = drAttivo.Item(.DataField).ToString
                     End If
                 End If
             End With
@@ -2124,13 +2124,13 @@ Public Class ConfigurazioniSoftware
                                 ' A bound combo with an Integer field selects by value and stops
                                 ' there. Any other value type is shown as text.
                                 If drAttivo.Item(.DataField).GetType Is GetType(Integer) Then
-                                    DirectCast(objControl, MyComboBox).SelectedValue = Integer.Parse(CStr(drAttivo.Item(.DataField)))
+                                    .SelectedValue = Integer.Parse(CStr(drAttivo.Item(.DataField)))
                                     Exit Sub
                                 End If
                             End If
                             '
                             If drAttivo.Item(.DataField) IsNot DBNull.Value Then
-                                DirectCast(objControl, MyComboBox).Text = drAttivo.Item(.DataField).ToString
+                                .Text = drAttivo.Item(.DataField).ToString
                             End If
                         End If
                     End If
@@ -2143,7 +2143,7 @@ Public Class ConfigurazioniSoftware
                     ' Only dates after the cutoff in this condition are shown. Null or earlier
                     ' values leave the picker as it was.
                     If drAttivo.Item(.DataField) IsNot DBNull.Value AndAlso drAttivo.Item(.DataField) <> CDate(Nothing) AndAlso DirectCast(drAttivo.Item(.DataField), Date) > New Date(1900, 1, 1) Then
-                        DirectCast(objControl, MyDateBox).Value = DirectCast(drAttivo.Item(.DataField), Date)
+                        .Value = DirectCast(drAttivo.Item(.DataField), Date)
                     End If
                 End If
             End With
@@ -2152,9 +2152,9 @@ Public Class ConfigurazioniSoftware
             With DirectCast(objControl, MyCheckBox)
                 ' Unlike the other controls, a missing column or null value unchecks the box.
                 If .DataField IsNot Nothing AndAlso .DataField.Length > 0 AndAlso drAttivo.Table.Columns.Contains(.DataField) AndAlso drAttivo.Item(.DataField) IsNot DBNull.Value Then
-                    DirectCast(objControl, MyCheckBox).Checked = CBool(drAttivo.Item(.DataField))
+                    .Checked = CBool(drAttivo.Item(.DataField))
                 Else
-                    DirectCast(objControl, MyCheckBox).Checked = False
+                    .Checked = False
                 End If
             End With
 
@@ -2169,7 +2169,7 @@ Public Class ConfigurazioniSoftware
                             ' written on save leaves an empty last item.
                             Dim chkFields As String() = drAttivo.Item(.DataField).ToString.Split(CChar(","))
                             For Each chkDesc In chkFields
-                                For Each objNode As MyTreeViewNodeCheck In DirectCast(objControl, MyTreeViewCheck).Nodes
+                                For Each objNode As MyTreeViewNodeCheck In .Nodes
                                     If objNode.Tag.ToString = chkDesc Then
                                         objNode.ImageKey = "ON"
                                         objNode.SelectedImageKey = "ON"
@@ -2359,7 +2359,7 @@ Public Class ConfigurazioniSoftware
             With DirectCast(objControl, MyTextBox)
                 If .IndiceMsg > 0 AndAlso .Text.Trim.Length = 0 Then
                     MessageBox.Show(DescrizioniInLingua.Item(.IndiceMsg), DescrizioniInLingua.Item(Constants.Messages.Attenzione), MessageBoxButtons.OK, MessageBoxIcon.Warning)
-                    DirectCast(objControl, MyTextBox).Focus()
+                    .Focus()
                     Return False
                 End If
                 '
@@ -2373,7 +2373,7 @@ Public Class ConfigurazioniSoftware
             With DirectCast(objControl, MyTextEditor_from_MyTextBox)
                 If .IndiceMsg > 0 AndAlso .Text.Trim.Length = 0 Then
                     MessageBox.Show(DescrizioniInLingua.Item(.IndiceMsg), DescrizioniInLingua.Item(Constants.Messages.Attenzione), MessageBoxButtons.OK, MessageBoxIcon.Warning)
-                    DirectCast(objControl, MyTextEditor_from_MyTextBox).Focus()
+                    .Focus()
                     Return False
                 End If
                 '
@@ -2386,7 +2386,7 @@ Public Class ConfigurazioniSoftware
             With DirectCast(objControl, MyComboBox)
                 If .IndiceMsg > 0 AndAlso .Text.Trim.Length = 0 Then
                     MessageBox.Show(DescrizioniInLingua.Item(.IndiceMsg), DescrizioniInLingua.Item(Constants.Messages.Attenzione), MessageBoxButtons.OK, MessageBoxIcon.Warning)
-                    DirectCast(objControl, MyComboBox).Focus()
+                    .Focus()
                     Return False
                 End If
                 '
@@ -2395,8 +2395,8 @@ Public Class ConfigurazioniSoftware
                     ' value. With nothing selected they store DBNull, except the "sfondo" field,
                     ' which keeps the typed text.
                     If .DropDownStyle = Telerik.WinControls.RadDropDownStyle.DropDownList AndAlso Constants.Application.NomeSoftware.ToLower = "obnodex4cell" Then
-                        If DirectCast(objControl, MyComboBox).SelectedValue IsNot Nothing Then
-                            RigaDB.Item(.DataField) = DirectCast(objControl, MyComboBox).SelectedValue
+                        If .SelectedValue IsNot Nothing Then
+                            RigaDB.Item(.DataField) = .SelectedValue
                         Else
                             Select Case .DataField.ToLower
                                 Case "sfondo"
@@ -2409,8 +2409,8 @@ Public Class ConfigurazioniSoftware
                     ' Bound drop-down lists store the value member rather than the display text.
                     ElseIf .DropDownStyle = Telerik.WinControls.RadDropDownStyle.DropDownList AndAlso .DisplayMember IsNot Nothing AndAlso .DisplayMember.Length > 0 Then
                         'Modifica realizzata per memorizzare il valore e non il testo in caso di ComboBox con ValueMember e DisplayMember
-                        If DirectCast(objControl, MyComboBox).SelectedValue IsNot Nothing Then
-                            RigaDB.Item(.DataField) = DirectCast(objControl, MyComboBox).SelectedValue
+                        If .SelectedValue IsNot Nothing Then
+                            RigaDB.Item(.DataField) = .SelectedValue
                         Else
                             RigaDB.Item(.DataField) = DBNull.Value
                         End If
@@ -2425,7 +2425,7 @@ Public Class ConfigurazioniSoftware
             With DirectCast(objControl, MyDateBox)
                 If .IndiceMsg > 0 AndAlso .Text.Trim.Length = 0 Then
                     MessageBox.Show(DescrizioniInLingua.Item(.IndiceMsg), DescrizioniInLingua.Item(Constants.Messages.Attenzione), MessageBoxButtons.OK, MessageBoxIcon.Warning)
-                    DirectCast(objControl, MyDateBox).Focus()
+                    .Focus()
                     Return False
                 End If
                 '
@@ -2447,7 +2447,7 @@ Public Class ConfigurazioniSoftware
         ElseIf TypeOf objControl Is MyCheckBox Then
             With DirectCast(objControl, MyCheckBox)
                 If RigaDB IsNot Nothing AndAlso .DataField IsNot Nothing AndAlso .DataField.Length > 0 Then
-                    If DirectCast(objControl, MyCheckBox).Checked Then
+                    If .Checked Then
                         RigaDB.Item(.DataField) = True
                     Else
                         RigaDB.Item(.DataField) = False
@@ -2461,7 +2461,7 @@ Public Class ConfigurazioniSoftware
                     ' Written as the tags of the "ON" nodes, each followed by a comma. Tags 3 and
                     ' 7 give "3,7,", and no checked nodes give an empty string.
                     RigaDB.Item(.DataField) = String.Empty
-                    For Each objNode As MyTreeViewNodeCheck In DirectCast(objControl, MyTreeViewCheck).Nodes
+                    For Each objNode As MyTreeViewNodeCheck In .Nodes
                         If objNode.ImageKey = "ON" Then
                             RigaDB.Item(.DataField) = RigaDB.Item(.DataField).ToString & objNode.Tag.ToString & ","
                         End If
