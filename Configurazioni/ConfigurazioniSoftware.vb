@@ -1352,9 +1352,8 @@ Public Class ConfigurazioniSoftware
                 .ImageSizeNormal = New Size(CInt(CSng(36 * FormResized)), CInt(CSng(36 * FormResized)))
                 .ImageSizeLarge = New Size(CInt(CSng(48 * FormResized)), CInt(CSng(48 * FormResized)))
                 '
-                Dim tmpSize As Size = .ImageSizeLarge
                 ' Height follows the large image size so enlarged buttons are not clipped.
-                .Height = tmpSize.Height
+                .Height = .ImageSizeLarge.Height
             End With
 
 
@@ -1681,7 +1680,7 @@ Public Class ConfigurazioniSoftware
                             ' to 3 × GridCaption.
                             If DirectCast(objControl, MyDataGrid).VerticalHeading Then
                                 .Caption = String.Empty
-                                Dim strCaption As String = DescrizioniInLingua.Item(.IndiceDescrizione).ToString.TrimEnd
+                                Dim strCaption As String = DescrizioniInLingua.Item(.IndiceDescrizione).TrimEnd
                                 If strCaption.Length > 12 Then
                                     intMaxRigheCaption = 12
                                     strCaption = strCaption.Substring(0, 12)
