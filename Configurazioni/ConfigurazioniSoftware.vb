@@ -1658,7 +1658,7 @@ Public Class ConfigurazioniSoftware
             End With
 
         ElseIf TypeOf objControl Is MyDataGrid Then
-            Dim maxW, maxLeft As Integer
+            Dim maxW, intColonneVisibili As Integer
             With DirectCast(objControl, MyDataGrid)
                 ' The grid stays hidden while columns change and is shown again at the end.
                 .Visible = False
@@ -1741,7 +1741,7 @@ Public Class ConfigurazioniSoftware
                                 ' The width total and visible-column count feed the grid width
                                 ' below.
                                 maxW += .Width
-                                maxLeft += 1
+                                intColonneVisibili += 1
                             Else
                                 .AllowSizing = False
                             End If
@@ -1784,14 +1784,14 @@ Public Class ConfigurazioniSoftware
                 If .AllowAddNew OrElse .VScrollBar.Style <> C1.Win.C1TrueDBGrid.ScrollBarStyleEnum.None Then
                     ' Room for the scroll bar: 5 px with fewer than 3 visible columns, otherwise
                     ' 18.
-                    If maxLeft < 3 Then
+                    If intColonneVisibili < 3 Then
                         maxW += CInt(5 * ActiveScreen.Width_FattoreMoltiplicativo)
                     Else
                         maxW += CInt(18 * ActiveScreen.Width_FattoreMoltiplicativo)
                     End If
                 End If
                 ' Two extra pixels are added for each visible column.
-                maxW += maxLeft * 2
+                maxW += intColonneVisibili * 2
                 '
                 If .RecordSelectors Then
                     maxW += CInt(10 * ActiveScreen.Width_FattoreMoltiplicativo)
