@@ -467,20 +467,20 @@ Public Class ConfigurazioniSoftware
             ' The loop starts after the root element. Depth 1 elements are rows and depth 2
             ' elements are fields.
             rd.MoveToContent()
-            Dim IsNewRow As Boolean
+            Dim IsCampo As Boolean
             Do While rd.Read
                 '
                 strType = rd.NodeType
                 If strType = XmlNodeType.Element Then
                     ' True here means the element is a field. A matched row element sets it back
                     ' to False.
-                    IsNewRow = True
+                    IsCampo = True
                     If rd.Depth = 1 Then 'Creo una nuova riga
                         For Each dtTable In dtTables
                             If rd.Name.ToLower = dtTable.TableName.ToLower Then
                                 objNewRow = dtTable.Rows.Add
                                 strTableName = dtTable.TableName.ToLower
-                                IsNewRow = False
+                                IsCampo = False
                                 Exit For
                             End If
                         Next
@@ -490,7 +490,7 @@ Public Class ConfigurazioniSoftware
                         strTableName = rd.Name.ToLower
                     End If
                     '
-                    If IsNewRow AndAlso objNewRow IsNot Nothing AndAlso objNewRow.Table.TableName.ToLower = strTableName Then
+                    If IsCampo AndAlso objNewRow IsNot Nothing AndAlso objNewRow.Table.TableName.ToLower = strTableName Then
                         ' Fields are read only while a row exists and belongs to the table named
                         ' by the current row element.
                         Dim strField As String = rd.Name
