@@ -103,7 +103,7 @@ Public Class CataloghiStruttura
             ' Makes sure each slot from 1 to 35 has exactly one row. A missing slot is added
             ' with Codice = Ordine = i and no Tipo or Descrizione, so Load skips it. An
             ' existing row with Ordine null or 0 takes its own slot number.
-            For i As Integer = 1 To 35
+            For i As Integer = 1 To ConfigurazioniSoftware.nCampiMax
                 ' For example, with i = 7 the filter is "Codice = 7". Only the first match is
                 ' updated.
                 Dim Vista As New DataView(dtArchivio, "Codice = " & i, String.Empty, Data.DataViewRowState.CurrentRows)
@@ -131,7 +131,7 @@ Public Class CataloghiStruttura
         Else
             ' With no catalog file the result is 35 empty slots, and the definitions
             ' dictionary stays empty.
-            For i As Integer = 1 To 35
+            For i As Integer = 1 To ConfigurazioniSoftware.nCampiMax
                 Dim Riga As DataRow = dtArchivio.Rows.Add()
                 Riga("Codice") = i
                 Riga("Ordine") = i
@@ -398,7 +398,7 @@ Public Class CataloghiStruttura
                         .Columns.Add("Ordina", GetType(Boolean))
                         ' Ten sub-field slots with codes 1 to 10 and no type. Load ignores
                         ' them until they get a Tipo and Descrizione.
-                        For i As Integer = 1 To 10
+                        For i As Integer = 1 To ConfigurazioniSoftware.nCampiTabellaMax
                             Dim NuovaRiga As DataRow = .Rows.Add()
                             NuovaRiga("Codice") = i
                         Next
