@@ -23,7 +23,7 @@ Public Class ExportGrid
         Me.Visible = False
 
         Me.ConfigurazioniSoftware.DefinizioneObjStd(Me)
-        Me.Text = Me.ConfigurazioniSoftware.DescrizioniInLingua(757)
+        Me.Text = Me.ConfigurazioniSoftware.DescrizioniInLingua(Me.ConfigurazioniSoftware.Constants.StandardDescriptions.ExportExcelForm)
 
         With ProgressExport
             .Top = Configurazioni.MyUiScale.ActiveMonitor.Bounds.Height * 0.02
@@ -43,7 +43,7 @@ Public Class ExportGrid
         End With
 
         With btnEsporta
-            .IndiceDescrizione = 757
+            .IndiceDescrizione = ConfigurazioniSoftware.Constants.StandardDescriptions.ExportExcelForm
             .Visible = Not Me.HasImmediateRun
             AddHandler .Click, AddressOf btnEsporta_Click
             Me.Controls.Add(btnEsporta)

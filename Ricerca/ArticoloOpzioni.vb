@@ -97,7 +97,7 @@ Partial Public Class ArticoloOpzioni
         End With
 
         With tlbBtnHelp
-            .ToolTipText = ConfigurazioniSoftware.DescrizioniInLingua(3) & " (" & ConfigurazioniSoftware.Constants.Key.Help.ToString & ")"
+            .ToolTipText = ConfigurazioniSoftware.DescrizioniInLingua(ConfigurazioniSoftware.Constants.StandardDescriptions.Help) & " (" & ConfigurazioniSoftware.Constants.Key.Help.ToString & ")"
             .Image = ConfigurazioniSoftware.ToolbarImageList("HELP")
         End With
         tlbStandard.MenuBarTab.Items.Add(tlbBtnHelp)
@@ -273,13 +273,13 @@ Partial Public Class ArticoloOpzioni
             Me.Controls.Add(panelBtn)
         End With
         With btnOK
-            .IndiceDescrizione = 49
+            .IndiceDescrizione = ConfigurazioniSoftware.Constants.StandardDescriptions.OK
             .PosizioneRiga = 1
             .PosizioneColonna = 1
             panelBtn.Controls.Add(btnOK)
         End With
         With btnAnnulla
-            .IndiceDescrizione = 50
+            .IndiceDescrizione = ConfigurazioniSoftware.Constants.StandardDescriptions.Annulla
             .PosizioneRiga = btnOK.PosizioneRiga
             .PosizioneColonna = btnOK.PosizioneColonna + 1
             panelBtn.Controls.Add(btnAnnulla)

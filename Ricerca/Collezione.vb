@@ -64,7 +64,7 @@ Public Class Collezione
 
         'toolbar
         With tlbBtnHelp
-            .ToolTipText = ConfigurazioniSoftware.DescrizioniInLingua(3) + " (" + ConfigurazioniSoftware.Constants.Key.Help.ToString() + ")"
+            .ToolTipText = ConfigurazioniSoftware.DescrizioniInLingua(ConfigurazioniSoftware.Constants.StandardDescriptions.Help) + " (" + ConfigurazioniSoftware.Constants.Key.Help.ToString() + ")"
             .Image = ConfigurazioniSoftware.ToolbarImageList("HELP")
             tlbStandard.MenuBarTab.Items.Add(tlbBtnHelp)
             AddHandler tlbBtnHelp.Click, AddressOf tlbBtnHelp_Click
@@ -116,7 +116,7 @@ Public Class Collezione
         ConfigurazioniSoftware.ConfigurazioneStandardOggetti(Me, Nothing)
 
         With btnAnnulla
-            .Text = ConfigurazioniSoftware.DescrizioniInLingua(50)
+            .Text = ConfigurazioniSoftware.DescrizioniInLingua(ConfigurazioniSoftware.Constants.StandardDescriptions.Annulla)
             .Top = gridRicerca.Top + gridRicerca.Height + (5 * MyObjDefinition.MyGlobalScreen_Height_FattoreMoltiplicativo)
             .Left = gridRicerca.Left + gridRicerca.Width - .Width
         End With
@@ -124,7 +124,7 @@ Public Class Collezione
         Me.Controls.Add(btnAnnulla)
 
         With btnOK
-            .Text = ConfigurazioniSoftware.DescrizioniInLingua(49)
+            .Text = ConfigurazioniSoftware.DescrizioniInLingua(ConfigurazioniSoftware.Constants.StandardDescriptions.OK)
             .Top = btnAnnulla.Top
             .Left = btnAnnulla.Left - .Width - (30 * MyObjDefinition.MyGlobalScreen_Width_FattoreMoltiplicativo)
         End With

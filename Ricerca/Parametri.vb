@@ -228,7 +228,7 @@ Public Class Parametri
         Me.Text = ConfigurazioniSoftware.DescrizioniInLingua(64)
 
         With Me.tlbBtnHelp
-            .ToolTipText = ConfigurazioniSoftware.DescrizioniInLingua(3) & " (" & ConfigurazioniSoftware.Constants.Key.Help.ToString & ")"
+            .ToolTipText = ConfigurazioniSoftware.DescrizioniInLingua(ConfigurazioniSoftware.Constants.StandardDescriptions.Help) & " (" & ConfigurazioniSoftware.Constants.Key.Help.ToString & ")"
             .Image = ConfigurazioniSoftware.ToolbarImageList("HELP")
         End With
         Me.tlbStandard.MenuBarTab.Items.Add(Me.tlbBtnHelp)
@@ -850,14 +850,14 @@ Public Class Parametri
         Me.Controls.Add(Me.PanelBtn)
 
         With Me.btnOK
-            .IndiceDescrizione = 49
+            .IndiceDescrizione = ConfigurazioniSoftware.Constants.StandardDescriptions.OK
             .PosizioneRiga = 1
             .PosizioneColonna = 1
         End With
         Me.PanelBtn.Controls.Add(Me.btnOK)
 
         With Me.btnAnnulla
-            .IndiceDescrizione = 50
+            .IndiceDescrizione = ConfigurazioniSoftware.Constants.StandardDescriptions.Annulla
             ' In search mode OK and Cancel sit side by side. In the other modes Cancel goes under
             ' OK.
             If MascheraDaAprire = "RICERCA" Then

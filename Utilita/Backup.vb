@@ -53,7 +53,7 @@ Public Class Backup
             End If
         End With
 
-        tlbBtnHelp.ToolTipText = ConfigurazioniSoftware.DescrizioniInLingua(3) & " (" & ConfigurazioniSoftware.Constants.Key.Help.ToString() & ")"
+        tlbBtnHelp.ToolTipText = ConfigurazioniSoftware.DescrizioniInLingua(ConfigurazioniSoftware.Constants.StandardDescriptions.Help) & " (" & ConfigurazioniSoftware.Constants.Key.Help.ToString() & ")"
 
         tlbBtnHelp.Image = ConfigurazioniSoftware.ToolbarImageList("HELP")
         tlbStandard.MenuBarTab.Items.Add(tlbBtnHelp)

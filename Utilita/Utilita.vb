@@ -53,7 +53,7 @@ Partial Public Class Utilita
         End With
 
         With tlbBtnHelp
-            .ToolTipText = ConfigurazioniSoftware.DescrizioniInLingua(3) & " (" & ConfigurazioniSoftware.Constants.Key.Help.ToString & ")"
+            .ToolTipText = ConfigurazioniSoftware.DescrizioniInLingua(ConfigurazioniSoftware.Constants.StandardDescriptions.Help) & " (" & ConfigurazioniSoftware.Constants.Key.Help.ToString & ")"
             .Image = ConfigurazioniSoftware.ToolbarImageList("HELP")
         End With
 
